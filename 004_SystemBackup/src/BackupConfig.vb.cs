@@ -174,7 +174,7 @@ namespace SystemBackup
                 {
                     // Process.Start does not wait for the helper to finish. The fixed 2 s pause is
                     // the only time it gets before Main removes the source folder.
-                    System.Diagnostics.Process.Start(SystemBackup.ZipBinPath + @"\Zip\zipdata.php", path);
+                    System.Diagnostics.Process.Start(SystemBackup.ZipBinPath + @"\Zip\zipdata.php", "\"" + path + "\"");
                     Thread.Sleep(2000);
                 }
                 catch (Exception ex)

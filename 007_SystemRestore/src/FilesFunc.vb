@@ -99,7 +99,7 @@ Sub MoveFile(ByVal source As String, ByVal destination As String)
     Sub unzipdata()
         If File.Exists(UnZipPath + "\Zip\unzipdata.php") Then
             Try
-                System.Diagnostics.Process.Start(UnZipPath + "\Zip\unzipdata.php", TracedataDir & "\Backup")
+                System.Diagnostics.Process.Start(UnZipPath + "\Zip\unzipdata.php", """" & TracedataDir & "\Backup""")
             Catch ex As Exception
                 Log("Unable to uncompress Backup.zip folder:" & ex.ToString)
                 Log(ex.ToString)

@@ -1,0 +1,1 @@
+updateHTTPd.php

@@ -1,0 +1,241 @@
+' Test support linked into every VB test project: a sandbox for each test, the program started
+' through its own entry point, and the message boxes it shows answered.
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports Microsoft.Win32
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>A temp folder, environment variables and registry keys for one test, undone at Dispose.</summary>
+Public Class Sandbox
+    Implements IDisposable
+
+    Public ReadOnly Root As String
+    Private ReadOnly savedEnv As New Dictionary(Of String, String)
+    Private ReadOnly regKeys As New List(Of String)
+
+    ''' <summary>Each test assembly keeps its registry apart, since dotnet test runs them side by side.</summary>
+    Shared Sub New()
+        Dim store As String = Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH")
+        If store IsNot Nothing Then Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", Path.Combine(store, GetType(Sandbox).Assembly.GetName().Name))
+    End Sub
+
+    Public Sub New()
+        Root = Path.Combine(Path.GetTempPath(), "sbx_" & Guid.NewGuid().ToString("N").Substring(0, 10))
+        Directory.CreateDirectory(Root)
+    End Sub
+
+    ''' <summary>The repository's stubs/bin folder.</summary>
+    Public Shared ReadOnly Property StubsBin As String
+        Get
+            Dim d As String = AppDomain.CurrentDomain.BaseDirectory
+            Do Until Directory.Exists(Path.Combine(d, "stubs", "bin"))
+                d = Path.GetDirectoryName(d)
+            Loop
+            Return Path.Combine(d, "stubs", "bin")
+        End Get
+    End Property
+
+    ''' <summary>A folder under the sandbox, created.</summary>
+    Public Function Folder(ByVal ParamArray parts() As String) As String
+        Dim d As String = Path.Combine(Root, Path.Combine(parts))
+        Directory.CreateDirectory(d)
+        Return d
+    End Function
+
+    ''' <summary>Writes a file under the sandbox and returns its path.</summary>
+    Public Function WriteFile(ByVal relative As String, ByVal text As String) As String
+        Dim f As String = Path.Combine(Root, relative)
+        Directory.CreateDirectory(Path.GetDirectoryName(f))
+        File.WriteAllText(f, text)
+        Return f
+    End Function
+
+    ''' <summary>Copies a stand-in from stubs/bin into a folder, keeping its run bit.</summary>
+    Public Function CopyStub(ByVal name As String, ByVal folder As String, Optional ByVal asName As String = Nothing) As String
+        Dim dest As String = Path.Combine(folder, If(asName, name))
+        Directory.CreateDirectory(folder)
+        File.Copy(Path.Combine(StubsBin, name), dest, True)
+        Process.Start("chmod", "+x """ & dest & """").WaitForExit()
+        Return dest
+    End Function
+
+    Public Sub Env(ByVal name As String, ByVal value As String)
+        If Not savedEnv.ContainsKey(name) Then savedEnv(name) = Environment.GetEnvironmentVariable(name)
+        Environment.SetEnvironmentVariable(name, value)
+    End Sub
+
+    ''' <summary>Puts folders (stubs/bin when none is named) at the front of PATH.</summary>
+    Public Sub PrependPath(ByVal ParamArray folders() As String)
+        If folders.Length = 0 Then folders = {StubsBin}
+        Env("PATH", String.Join(Path.PathSeparator, folders) & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
+    End Sub
+
+    ''' <summary>Sets a registry value, e.g. Reg("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings", "InstallPath", dir).</summary>
+    Public Sub Reg(ByVal key As String, ByVal name As String, ByVal value As Object)
+        Registry.SetValue(key, name, value)
+        regKeys.Add(key)
+        ' Mono writes the registry to disk lazily; a program started by the test reads the file.
+        Dim parts() As String = key.Split("\"c)
+        Using k As RegistryKey = If(parts(0) = "HKEY_CURRENT_USER", Registry.CurrentUser, Registry.LocalMachine).OpenSubKey(String.Join("\", parts, 1, parts.Length - 1))
+            k.Flush()
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each key As String In regKeys
+            Dim parts() As String = key.Split("\"c)
+            Dim hive As RegistryKey = If(parts(0) = "HKEY_CURRENT_USER", Registry.CurrentUser, Registry.LocalMachine)
+            Try
+                hive.DeleteSubKeyTree(String.Join("\", parts, 1, Math.Min(2, parts.Length - 1)), False)
+            Catch
+            End Try
+        Next
+        For Each kv In savedEnv
+            Environment.SetEnvironmentVariable(kv.Key, kv.Value)
+        Next
+        Try
+            Directory.Delete(Root, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+''' <summary>Starts a program through its own entry point and drives its forms.</summary>
+Public Class App
+
+    ''' <summary>The texts of the message boxes answered so far.</summary>
+    Public Shared ReadOnly Seen As New List(Of String)
+    ''' <summary>The button pressed on the next message boxes.</summary>
+    Public Shared Answer As DialogResult = DialogResult.Yes
+    Private Shared watcher As Thread
+
+    ''' <summary>Runs the assembly's entry point on an STA thread and returns its main form once shown.</summary>
+    Public Shared Function Start(ByVal asm As Assembly, ByVal mainForm As String, ByVal ParamArray args() As String) As Form
+        StartWatcher()
+        Dim ep As MethodInfo = asm.EntryPoint
+        Dim t As New Thread(Sub()
+                                Try
+                                    ep.Invoke(Nothing, If(ep.GetParameters().Length = 0, Nothing, New Object() {args}))
+                                Catch ex As Exception
+                                    SyncLock Seen
+                                        Seen.Add("exited: " & ex.ToString())
+                                    End SyncLock
+                                End Try
+                            End Sub)
+        t.SetApartmentState(ApartmentState.STA)
+        t.IsBackground = True
+        t.Start()
+        Dim f As Form = Nothing
+        WaitUntil(Function()
+                      f = FindForm(mainForm)
+                      Return f IsNot Nothing AndAlso f.IsHandleCreated AndAlso f.Visible
+                  End Function, 60000)
+        Return f
+    End Function
+
+    ''' <summary>The open form whose type has this name, or Nothing.</summary>
+    Public Shared Function FindForm(ByVal typeName As String) As Form
+        Try
+            Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(x) x.GetType().Name = typeName AndAlso Not x.IsDisposed)
+        Catch ex As InvalidOperationException
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>Runs an action on the form's UI thread and waits for it.</summary>
+    Public Shared Sub OnUi(ByVal f As Control, ByVal action As Action)
+        f.Invoke(action)
+    End Sub
+
+    Public Shared Function OnUi(Of T)(ByVal f As Control, ByVal fn As Func(Of T)) As T
+        Return CType(f.Invoke(fn), T)
+    End Function
+
+    ''' <summary>Finds a control of the form by name and clicks it on the UI thread.</summary>
+    Public Shared Sub Click(ByVal f As Form, ByVal name As String)
+        OnUi(f, Sub() CType(f.Controls.Find(name, True)(0), Button).PerformClick())
+    End Sub
+
+    Public Shared Function Control(Of T As Control)(ByVal f As Form, ByVal name As String) As T
+        Return CType(f.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>Closes the form and waits until it is gone.</summary>
+    Public Shared Sub Close(ByVal f As Form)
+        If f Is Nothing OrElse f.IsDisposed Then Return
+        Try
+            f.BeginInvoke(New Action(AddressOf f.Close))
+        Catch ex As InvalidOperationException
+        End Try
+        WaitUntil(Function() f.IsDisposed OrElse Not f.Visible, 30000)
+    End Sub
+
+    Public Shared Function WaitUntil(ByVal cond As Func(Of Boolean), ByVal timeoutMs As Integer) As Boolean
+        Dim sw As Stopwatch = Stopwatch.StartNew()
+        Do Until cond()
+            If sw.ElapsedMilliseconds > timeoutMs Then Return False
+            Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
+
+    ''' <summary>Answers every message box that opens, and notes its text.</summary>
+    Private Shared Sub StartWatcher()
+        If watcher IsNot Nothing Then Return
+        watcher = New Thread(Sub()
+                                 Do
+                                     Thread.Sleep(200)
+                                     Dim boxes As List(Of Form)
+                                     Try
+                                         boxes = Application.OpenForms.Cast(Of Form)().Where(Function(x) x.GetType().Name.Contains("MessageBox")).ToList()
+                                     Catch
+                                         Continue Do
+                                     End Try
+                                     For Each box As Form In boxes
+                                         Try
+                                             box.Invoke(New Action(Sub() Dismiss(box)))
+                                         Catch
+                                         End Try
+                                     Next
+                                 Loop
+                             End Sub)
+        watcher.IsBackground = True
+        watcher.Start()
+    End Sub
+
+    Private Shared Sub Dismiss(ByVal box As Form)
+        If box.IsDisposed OrElse Not box.Visible Then Return
+        Dim text As String = box.GetType().GetFields(BindingFlags.NonPublic Or BindingFlags.Instance).
+            Where(Function(fi) fi.FieldType Is GetType(String)).
+            Select(Function(fi) CStr(fi.GetValue(box))).Where(Function(s) Not String.IsNullOrEmpty(s)).
+            OrderByDescending(Function(s) s.Length).FirstOrDefault()
+        SyncLock Seen
+            Seen.Add(If(text, box.Text))
+        End SyncLock
+        Dim buttons = box.Controls.OfType(Of Button)().ToList()
+        Dim b As Button = If(buttons.FirstOrDefault(Function(x) x.DialogResult = Answer), buttons.FirstOrDefault())
+        If b IsNot Nothing Then
+            b.PerformClick()
+        Else
+            box.DialogResult = Answer
+            box.Close()
+        End If
+    End Sub
+
+    ''' <summary>Runs a program (a .exe through mono) to its end and returns its exit code and output.</summary>
+    Public Shared Function Run(ByVal file As String, ByVal args As String, ByVal workDir As String, Optional ByVal timeoutMs As Integer = 120000) As Tuple(Of Integer, String)
+        Dim psi As New ProcessStartInfo(If(file.EndsWith(".exe"), "mono", file), If(file.EndsWith(".exe"), """" & file & """ " & args, args)) With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True,
+            .RedirectStandardInput = True, .WorkingDirectory = workDir}
+        Using p As Process = Process.Start(psi)
+            p.StandardInput.Close()
+            Dim outTask = p.StandardOutput.ReadToEndAsync()
+            Dim errTask = p.StandardError.ReadToEndAsync()
+            If Not p.WaitForExit(timeoutMs) Then p.Kill()
+            p.WaitForExit()
+            Return Tuple.Create(p.ExitCode, outTask.Result & errTask.Result)
+        End Using
+    End Function
+End Class

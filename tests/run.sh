@@ -1,0 +1,16 @@
+#!/bin/sh
+# Builds every part and runs every test: the tests run in their own PID and network namespaces
+# (loopback only), with their own registry, file-path mapping and X display.
+set -u
+cd "$(dirname "$0")/.."
+dotnet build Suite.sln || exit 1
+reg=$(mktemp -d)
+unshare -p -f --mount-proc -n sh -c '
+  ip link set lo up
+  [ -x tests/start-servers.sh ] && tests/start-servers.sh
+  MONO_IOMAP=all MONO_REGISTRY_PATH='"$reg"' xvfb-run -a dotnet test Suite.sln --no-build
+' 2>&1 | tee /tmp/suite-test.log
+status=$?
+rm -rf "$reg"
+awk '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
+     END { printf "%d passed, %d failed\n", p, f; exit (f > 0 || p == 0) }' /tmp/suite-test.log
