@@ -205,7 +205,7 @@ Public Class FormMain
                 prInfo.FileName = binPath
                 prInfo.Arguments = args
                 prInfo.WindowStyle = ProcessWindowStyle.Normal
-                prInfo.WorkingDirectory = IO.Path.GetFullPath(binPath)
+                prInfo.WorkingDirectory = IO.Path.GetDirectoryName(IO.Path.GetFullPath(binPath))
                 Process.Start(prInfo)
                 Return True
             Catch ex As Exception
@@ -229,6 +229,9 @@ Public Class FormMain
         ' and "SITE1" give "C:\RG\RTT8700-SITE1.exe -path=<configDir>\SITE1".
         Dim progName As String = RGInstallDir & "RTT8700-" & selectedListener & ".exe"
         Dim progArgs As String = "-path=" & configDir & "\" & selectedListener
+        ' Mono splits the arguments like a shell, which drops the backslashes, so there the path is
+        ' quoted. Windows hands the line over as written, and the listener reads it raw.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then progArgs = """" & progArgs & """"
 
         direct2Mode = False
         If selectedListener.ToUpper.StartsWith("DEFAULT --") Then
@@ -277,6 +280,8 @@ Public Class FormMain
 
         Dim selectedListener As String = Me.cbRGListener.SelectedItem.Trim
         Dim progName As String = "RTT8700-" & selectedListener
+        ' The standalone entry runs as RTT8700.exe, as in btnStartRG_Click.
+        If selectedListener.ToUpper.StartsWith("DEFAULT --") Then progName = "RTT8700"
         ' Stops without asking. A failed kill is reported and the loop goes on to the remaining
         ' processes.
         Dim procs() As Process = System.Diagnostics.Process.GetProcessesByName(progName)
