@@ -5,12 +5,16 @@ set -u
 cd "$(dirname "$0")/.."
 dotnet build Suite.sln || exit 1
 reg=$(mktemp -d)
+log=$(mktemp)
 unshare -p -f --mount-proc -n sh -c '
   ip link set lo up
   [ -x tests/start-servers.sh ] && tests/start-servers.sh
   MONO_IOMAP=all MONO_REGISTRY_PATH='"$reg"' xvfb-run -a dotnet test Suite.sln --no-build
-' 2>&1 | tee /tmp/suite-test.log
+  echo $? > '"$reg"'/rc
+' 2>&1 | tee "$log"
+rc=$(cat "$reg/rc" 2>/dev/null || echo 1)
+awk -v rc="$rc" '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
+     END { printf "%d passed, %d failed\n", p, f; exit (f > 0 || p == 0 || rc != 0) }' "$log"
 status=$?
-rm -rf "$reg"
-awk '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); for (i = 1; i <= NF; i++) { if ($i == "Failed:") f += $(i+1); if ($i == "Passed:") p += $(i+1) } }
-     END { printf "%d passed, %d failed\n", p, f; exit (f > 0 || p == 0) }' /tmp/suite-test.log
+rm -rf "$reg" "$log"
+exit $status

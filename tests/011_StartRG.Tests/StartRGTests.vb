@@ -95,8 +95,7 @@ Public Class StartRGTests
         Dim first As Integer = OneRunning("RTT8700")
         Assert.Empty(Args(first))
 
-        ' Mono's Yes/No box gives its No button the result Cancel; clicked, it answers No.
-        App.Answer = DialogResult.Cancel
+        App.Answer = DialogResult.No
         App.Click(form, "btnStartRG")
         Assert.Equal({"Stop existing process(es) and start a new one?"}, App.Seen)
         Assert.Equal({first}, Running("RTT8700"))

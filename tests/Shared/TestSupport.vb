@@ -215,7 +215,8 @@ Public Class App
             Seen.Add(If(text, box.Text))
         End SyncLock
         Dim buttons = box.Controls.OfType(Of Button)().ToList()
-        Dim b As Button = If(buttons.FirstOrDefault(Function(x) x.DialogResult = Answer), buttons.FirstOrDefault())
+        ' Mono's No button reports Cancel, so the button is matched by its caption.
+        Dim b As Button = If(buttons.FirstOrDefault(Function(x) x.Text.Replace("&", "") = Answer.ToString()), buttons.FirstOrDefault())
         If b IsNot Nothing Then
             b.PerformClick()
         Else
