@@ -312,7 +312,7 @@ Public Class clsBatchforLogs
             sql = sql & " order by `File_Date` asc limit " & (maxpending * 5).ToString
             Dim dbName As String = options.Opt("DBName")
             Dim b As DataBase = modDataBase.GetDB(dbName, options)
-            If Not b.OpenFilesDB(options, False, dType, Today) Then
+            If Not b.OpenFilesDB(options, False, dType, DateTime.Today) Then
                 modGeneral.Log("Error -- Unable to Open Files DB for Batch=" & dbName & " opt=" & options.AllOpts)
                 Return f.ToArray
             End If

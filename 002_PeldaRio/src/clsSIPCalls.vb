@@ -353,7 +353,7 @@ Public Class clsSIPCalls
         Dim Dup As clsFixCallIDDups
         Dim NewInfo As CallIDInfo
         Try
-            Options_Code = c_Codes.TypetoCode("Options")
+            Options_Code = c_Codes.TypetoCode("Options", False)
             modGeneral.Log("Jordan3--- DBCallstoDT enter 1")
             Dup = Nothing
             If c_Batch.bt_Site IsNot Nothing Then Dup = c_Batch.bt_Site.FixCallIDs.GetDupFixer(c_Batch.bt_CurrentDeviceType)
@@ -445,7 +445,7 @@ Public Class clsSIPCalls
         Dim NewInfo As CallIDInfo
 
         Try
-            Options_Code = c_Codes.TypetoCode("Options")
+            Options_Code = c_Codes.TypetoCode("Options", False)
             Dup = Nothing
             If c_Batch.bt_Site IsNot Nothing Then Dup = c_Batch.bt_Site.FixCallIDs.GetDupFixer(c_Batch.bt_CurrentDeviceType)
             For Each CallId In c_CallIds.Keys
