@@ -103,6 +103,9 @@ Module modGeneral
                     If arrLine(0).Trim().ToLower = "datsourcelocation" Then
                         DATSourceLocation = arrLine(1).Trim()
                     End If
+                    If arrLine(0).Trim().ToLower = "tracedatasharepath" Then
+                        BackupDirectory = Split(arrLine(1).Trim(), ":")(0) & ":\TM"
+                    End If
                     If arrLine(0).Trim().ToLower = "restartdipaz" Then
                         Try
                             ' CBool accepts True, False and numbers ("0" gives False, any other
@@ -859,7 +862,7 @@ Module modGeneral
                 If clearState Then
                     'Only for G2
                     Dim queueFile As String
-                    Dim dateS As String = Format(Now, "yyyy_MM_dd")
+                    Dim dateS As String = Format(Now, "yyyy-MM-dd")
                     Dim server As String = ""
                     Dim devType As String = "OSV"
                     Dim ar As String()
@@ -875,7 +878,7 @@ Module modGeneral
                         End If
                     End If
                     ' The queue file carries today's date, not the date in the database name.
-                    queueFile = configDir & "\Queue\FileAgent_" & server & "_" & devType & "_Pending_daily-entries_" & dateS & ".fa"
+                    queueFile = configBaseDir & "\queue\FileAgent_" & server & "_" & devType & "_Pending_daily-entries_" & dateS & ".fa"
                     Try
                         IO.File.Create(queueFile).Dispose()
                     Catch ex As Exception
@@ -1166,7 +1169,7 @@ Module modGeneral
                 System.ServiceProcess.ServiceControllerStatus.Running.ToString)
             Return True
         Catch ex As Exception
-            Log("Start service=" & servicename & " message=" & ex.Message & " Status:" & sc.Status.ToString)
+            Log("Start service=" & servicename & " message=" & ex.Message)
             Return False
         End Try
     End Function
