@@ -207,6 +207,9 @@ Public Class clsFiles
                 Me.FileNameWithExt = info.Name
                 Me.FileExt = info.Extension
                 Me.FileDir = info.DirectoryName
+                ' The times and size come from the path as given, which differs from the
+                ' lowercased one where names differ by case (Mono on Linux).
+                info = New IO.FileInfo(FullName)
                 FileCreationTime = info.CreationTime
                 FileModificationTime = info.LastWriteTime
                 FileSize = info.Length

@@ -64,6 +64,18 @@ Public Class clsLogger
             lg.log(s1)
         Next
     End Sub
+    ''' <summary>
+    ''' Each distinct message is logged once for the life of the logger.
+    ''' </summary>
+    Public Sub LogOnce(ByVal s As String)
+        Static Dim ht As New List(Of String)
+        If ht.Contains(s) Then Exit Sub
+        ht.Add(s)
+        log(s)
+    End Sub
+    Public Sub LogDebug(ByVal s As String)
+        log(s)
+    End Sub
     Public Sub log(ByVal format As String, ByVal ParamArray values As Object())
 
         lg.log(String.Format(format, values))

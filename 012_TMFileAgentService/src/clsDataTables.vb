@@ -39,7 +39,7 @@ Public Class clsDataTables
     End Function
 
     Private Sub InitDataTables()
-        For Each IB In [Enum].GetValues(GetType(TMFileAgentService.dbTable))
+        For Each IB In [Enum].GetValues(GetType(Global.TMFileAgentService.dbTable))
             Dim Table As dbTable = IB
             clsFiles.InitTables(Table)
             ' Throws unless exactly one entry exists per dbTable value. The first failure ends the
@@ -70,7 +70,7 @@ Public Class clsDataTables
 
     End Function
     Public Function GetTableIdx(TableName As String) As dbTable
-        For Each IB In [Enum].GetValues(GetType(TMFileAgentService.dbTable))
+        For Each IB In [Enum].GetValues(GetType(Global.TMFileAgentService.dbTable))
             Dim Table As dbTable = IB
             If Table.ToString = TableName Then Return Table
         Next
@@ -302,7 +302,7 @@ Public Class clsDataTables
         Friend Control As String = ""
         Friend Keys As String = ""
         Friend DateColumn As String = ""
-        Friend Agging As Agging = TMFileAgentService.Agging.None
+        Friend Agging As Agging = Global.TMFileAgentService.Agging.None
         Friend MakeDB As Boolean
 
         Public Sub New(Name As String, Control As String, Key As String, DateColumn As String, Agging As Agging, MakeDB As Boolean)
@@ -312,7 +312,7 @@ Public Class clsDataTables
             Me.MakeDB = MakeDB
             ' With no aging, an empty DateColumn becomes "None". With aging, the column is only
             ' looked for as a substring of Control, and a miss is just logged.
-            If Agging = TMFileAgentService.Agging.None Then
+            If Agging = Global.TMFileAgentService.Agging.None Then
                 If DateColumn.Equals("") Then DateColumn = "None"
             Else
 

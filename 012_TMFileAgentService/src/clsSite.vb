@@ -182,11 +182,11 @@ Public Class clsSite
             NumDays = ProcessAllDaysFilesAndUpdateDB(SiteOptions.OptDir("DataDir"), DeviceDir, Device, SiteName, ProcessAllDays)
         Else
 
-            NumQueueFiles = ProcessStatusFilesAndUpdateDB(configBaseDir & DirSep & "queue", SiteName, Device)
+            NumQueueFiles = ProcessStatusFilesAndUpdateDB(configBaseDir & DirSep & "Queue", SiteName, Device)
 
             ' Only the on-demand analysis site consumes import lists.
             If SiteName.ToUpper = "ONDEMANDANALYSIS" Then
-                NumQueueReferenceFiles = ProcessFilesByRefAndUpdateDB(Device, SiteName, configBaseDir & DirSep & "queue", ProcessAllDays)
+                NumQueueReferenceFiles = ProcessFilesByRefAndUpdateDB(Device, SiteName, configBaseDir & DirSep & "Queue", ProcessAllDays)
             End If
             NumDays = ProcessFilesAndUpdateDB(SiteOptions.OptDir("DataDir"), DeviceDir, Device, SiteName, ProcessAllDays)
 
@@ -220,9 +220,9 @@ Public Class clsSite
         Try
             Dim dirInfo As New DirectoryInfo(QueueDir)
 
-            ' Only files named for this site and device are taken, newest creation time first. A
+            ' Only files named for this site's database and device are taken, newest creation time first. A
             ' missing queue folder is logged and yields 0.
-            Dim fiEnum As IEnumerable(Of String) = (From sfi As FileInfo In (From fi As FileInfo In dirInfo.GetFiles("FileAgent_" & SiteName & "_" & Device.ToString & "_*.fa").Cast(Of FileInfo)() Order By fi.CreationTime Descending) Select sfi.FullName)
+            Dim fiEnum As IEnumerable(Of String) = (From sfi As FileInfo In (From fi As FileInfo In dirInfo.GetFiles("FileAgent_" & SiteOptions.Opt("DBName") & "_" & Device.ToString & "_*.fa").Cast(Of FileInfo)() Order By fi.CreationTime Descending) Select sfi.FullName)
             Results.AddFiles(fiEnum.ToArray)
 
         Catch ex As Exception
@@ -788,6 +788,7 @@ Public Class clsSite
             ' the previous SiteOptions is kept.
             SiteOptions = New clsBatchOptions(
                   "Text,DBName,Data Base Name" &
+                "|Text,IP,IP Address DB|Text,UserName,User Name|Text,Password,Password" &
                 "|Combo,DBType,Data Base Type,MYSQL,SQLite" &
                 "|TextBrowse,DataDir,Master Data Dir" &
                 "|TextBrowse,AuxRGDirectory,RG Data Dir" &

@@ -76,11 +76,11 @@ Public Class clsStatusFiles
 
         Public Sub New(ByVal FullName As String, ByVal Batch As clsBatchOptions)
 
-            ' The path is lowercased, so every name derived from it, including the temp-move
-            ' target, is lowercase.
-            FullFileName = FullName.ToLower
+            ' Only the bare name is lowercased, for the status tokens. The path stays as given,
+            ' so the file is still found where names differ by case (Mono on Linux).
+            FullFileName = FullName
             IntFileName = FullFileName
-            FileName = Path.GetFileNameWithoutExtension(FullFileName)
+            FileName = Path.GetFileNameWithoutExtension(FullFileName).ToLower
 
             ' If FileInfo fails, the name, extension and folder fields remain Nothing and the size
             ' remains 0. A length above Integer range also throws here, after the other fields are

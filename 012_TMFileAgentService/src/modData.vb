@@ -34,13 +34,6 @@ Public Module modData
 
     Public DataTables As clsDataTables 'used in debug form
     Public Sites As clsSites
-    Public Enum DBPartition
-        SingleDB = 0    'Files are located in the same Directory
-        ByDeviceNoDate = 1
-        ByDayByDevice = 2
-        ByWeekByDevice = 3
-        ByDateNODevice = 4
-    End Enum
 
     Public Enum Agging
         None = 0
@@ -93,6 +86,7 @@ Public Module modData
         OSCC = 8
         OSCCE = 9
         CDR = 10
+        WebC = 11   ' named by the shared database code (folded into OSUC there); not in DeviceList
     End Enum
 
     Public DiplayedDBs As New List(Of String)

@@ -88,6 +88,10 @@ Partial Module modDateTime
         End Try
         Return Now()
     End Function
+    ' True when the folder name is a day folder (yyyy_MM_dd), whose date is then put in D
+    Public Function GetFolderDate(ByVal s As String, ByRef D As Date) As Boolean
+        Return Date.TryParseExact(s, FileBrokerDateFormat, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, D)
+    End Function
     ' Return a date from the name of the path - returns NullDate if one could not be found
     Public Function GetDateFromPathName(ByVal Path As String) As Date
         Try
