@@ -29,7 +29,7 @@ Public Class clsFiles
             ' FilesToDBDT fills 18 values by position in the same order as these 18 columns, so
             ' the two lists must change together.
             Return DataTables.Add("Files", "Index,A|File,S,128|File_Date,D|Start_Time,D|End_Time,D|Duration,S,20|Seq_Diff,I|Patch,S,128|CAP_File,S,128|Event_File,S,128|Device,S,24|HSCode,LR|TransferDate,D|MoveDate,D|ProcessedDate,D|Size,I|Status,S,20|ComponentID,S,25",
-                             "File|File_Date|Device|HSCode|Status", "File_Date", Agging.Normal, True)
+                             "Index|File|File_Date|Device|HSCode|Status", "File_Date", Agging.Normal, True)
         End If
     End Function
 
