@@ -878,7 +878,7 @@ Module modGeneral
                         End If
                     End If
                     ' The queue file carries today's date, not the date in the database name.
-                    queueFile = configBaseDir & "\queue\FileAgent_" & server & "_" & devType & "_Pending_daily-entries_" & dateS & ".fa"
+                    queueFile = configBaseDir & "\Queue\FileAgent_" & server & "_" & devType & "_Pending_daily-entries_" & dateS & ".fa"
                     Try
                         IO.File.Create(queueFile).Dispose()
                     Catch ex As Exception

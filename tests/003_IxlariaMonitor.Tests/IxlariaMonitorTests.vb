@@ -122,7 +122,7 @@ Public Class IxlariaMonitorTests
     Public Sub BackupDBFile_CopiesPastDaysOnly_AndQueuesThemForTheFileAgent()
         Dim ram As String = sb.Folder("R", "srv1")
         Dim disk As String = sb.Folder("D", "srv1")
-        sb.Folder("LANTEBEX", "queue")
+        sb.Folder("LANTEBEX", "Queue")
         File.WriteAllText(Path.Combine(ram, "srv1_RG_" & Day(1) & ".db3"), "yesterday")
         File.WriteAllText(Path.Combine(ram, "srv1_RG_" & Day(0) & ".db3"), "today")
 
@@ -132,8 +132,8 @@ Public Class IxlariaMonitorTests
 
         Assert.Equal({"srv1_RG_" & Day(1) & ".db3"}, Directory.GetFiles(disk).Select(AddressOf Path.GetFileName).ToArray())
         Assert.Equal("yesterday", File.ReadAllText(Path.Combine(disk, "srv1_RG_" & Day(1) & ".db3")))
-        ' The name the File Agent (012) looks for: queue\FileAgent_<site>_<device>_*.fa, dated yyyy-MM-dd.
-        Dim queued() As String = Directory.GetFiles(Path.Combine(sb.Root, "LANTEBEX", "queue"), "FileAgent_srv1_RG_*.fa")
+        ' The name the File Agent (012) looks for: Queue\FileAgent_<DBName>_<device>_*.fa, dated yyyy-MM-dd.
+        Dim queued() As String = Directory.GetFiles(Path.Combine(sb.Root, "LANTEBEX", "Queue"), "FileAgent_srv1_RG_*.fa")
         Assert.Equal({"FileAgent_srv1_RG_Pending_daily-entries_" & Date.Today.ToString("yyyy-MM-dd") & ".fa"}, queued.Select(AddressOf Path.GetFileName).ToArray())
     End Sub
 
