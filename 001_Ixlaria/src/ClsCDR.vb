@@ -21,6 +21,13 @@ Public Class clsCDR
     Private c_Files() As String
     Private c_StartFileIDX As Integer = 0
     Private c_CDRInterval As clsCDRInterval
+    ''' <summary>
+    ''' The values of a record's Record_Type field (its second) that ReadCDRFile keeps.
+    ''' </summary>
+    Private Enum Records
+        Origination = 0
+        Termination = 1
+    End Enum
 
     Friend Sub New(ByVal DB As DataBase)
 

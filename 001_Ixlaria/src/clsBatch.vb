@@ -780,7 +780,7 @@ Public Class clsBatch
             Dim tDB As DataBase = GetDB(DBname, options, dType)
 
             ' This open is passed Today, not D, unlike the open above.
-            If Not tDB.OpenFilesDB(options, dType, False, Today) Then
+            If Not tDB.OpenFilesDB(options, dType, False, Date.Today) Then
                 Log("Error -- Unable to Open Files DB for Batch=" & DBname & " opt=" & options.AllOpts)
                 Return ReturnGoodFiles.ToArray
             End If

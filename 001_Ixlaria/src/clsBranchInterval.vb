@@ -138,14 +138,14 @@ Public Class clsBranchInterval
 
                 Dim dr As DataRow, IP As String, Type As String, binfo As Branch, cnt As Integer, SQL As String
                 For Each dr In c_Branches.Rows
-                    IP = dr.Item(dbBranches.IP).ToString
-                    Type = dr.Item(dbBranches.Type).ToString.ToLower
+                    IP = dr.Item(ColData.IP).ToString
+                    Type = dr.Item(ColData.Type).ToString.ToLower
                     ' Only rows typed branch or gw are tracked, in any case. Gateways are also
                     ' used for the off-net tests.
                     If Type.Equals("branch") Or Type.Equals("gw") Then
                         binfo = New Branch
                         binfo.IP = IP
-                        binfo.BranchIndex = dr(dbBranches.Idx)
+                        binfo.BranchIndex = dr(ColData.Idx)
                         SQL = FormSQL( _
                         "select * from %t% where %rStart and %cDevice_Idx = %v" _
                         , dbTable.Branch_Interval.ToString _
@@ -212,8 +212,8 @@ Public Class clsBranchInterval
         c_LastBranchFile = Filetime
         Dim dr As DataRow, IP As String, Type As String, binfo As Branch, cnt As Integer, SQL As String
         For Each dr In DT.Rows
-            IP = dr.Item(dbBranches.IP).ToString
-            Type = dr.Item(dbBranches.Type).ToString.ToLower
+            IP = dr.Item(ColData.IP).ToString
+            Type = dr.Item(ColData.Type).ToString.ToLower
             If Type.Equals("branch") Or Type.Equals("gw") Then
                 ' Known IPs keep their table and counts. Only new IPs are added, and branches
                 ' missing from the file are not removed.
@@ -221,7 +221,7 @@ Public Class clsBranchInterval
                 If binfo Is Nothing Then
                     binfo = New Branch
                     binfo.IP = IP
-                    binfo.BranchIndex = dr(dbBranches.Idx)
+                    binfo.BranchIndex = dr(ColData.Idx)
                     SQL = FormSQL( _
                               "select * from %t% where %rStart and %cDevice_Idx = %v" _
                               , dbTable.Branch_Interval.ToString _

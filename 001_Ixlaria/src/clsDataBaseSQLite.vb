@@ -527,7 +527,7 @@ Public Class clsDataBaseSQLite
         Return DBtoDT(FormSQL(ctl, Values), Table)
     End Function
 
-    Public Function DTtoDB_DataAdapter(ByVal SQL As String, ByVal DT As DataTable, ByVal LogQueryPerformance As Boolean) As Integer
+    Public Function DTtoDB_DataAdapter(ByVal SQL As String, ByVal DT As DataTable, ByVal LogQueryPerformance As Boolean) As Integer Implements Ixlaria.DataBase.DTtoDB_DataAdapter
         Dim CmdBuilder As SQLiteCommandBuilder
 
         Dim DA As SQLiteDataAdapter
@@ -605,7 +605,7 @@ Public Class clsDataBaseSQLite
         End Try
     End Function
 
-    Public Function GetColNames(ByVal Name As String) As DataTable
+    Public Function GetColNames(ByVal Name As String) As DataTable Implements Ixlaria.DataBase.GetColNames
         ' Restrictions are catalog, schema, table, so every column of the named table is listed.
         Dim Names(2) As String
         Dim Dt As DataTable

@@ -14,7 +14,7 @@ Public Class clsDeferedDBUpdate
     Private c_Batch As clsBatch
     Private c_Options As clsBatch.clsBatchOptions
     Private c_Device As DevType
-    Private c_BatchDate As Date = Today
+    Private c_BatchDate As Date = Date.Today
     Private c_Thread As Threading.Thread
     Sub New()
         Nop()

@@ -19,6 +19,31 @@ Public Class clsEvents
     Private callIdIndices As Dictionary(Of String, List(Of Integer))
 
     ''' <summary>
+    ''' The batch then writes the end points, CSTA events, call associations (Aux for the devices
+    ''' other than H8K), warning responses and, through clsCSeq, the CSeq, response-time and
+    ''' call-time tables. The lowest time starts above every real one, so SIPCounts finds it.
+    ''' </summary>
+    Public Sub New(ByVal Batch As clsBatch)
+        c_Batch = Batch
+        c_AllEvents = New List(Of EventData)
+        c_CSeq = New clsCSeq(Batch)
+        callIdIndices = New Dictionary(Of String, List(Of Integer))
+        c_MinTime = Integer.MaxValue
+        Batch.AddBatchData(dbTable.EndPoints, AddressOf EndPointsToDt, "", True, True, True, True, "Index,IPNumber|LastRegister|Asc")
+        Batch.AddBatchData(dbTable.CSTAEvents, AddressOf CSTAtoDT, "", True, True, True, True, "Index|Date|Asc")
+        If Batch.bt_CurrentDeviceType = DevType.H8K Then
+            Batch.AddBatchData(dbTable.CallAssociations, AddressOf CallAssociationstoDT, "", True, True, True, False, "Index|Date|Asc")
+        Else
+            Batch.AddBatchData(dbTable.AuxCallAssociations, AddressOf AuxCallAssociationstoDT, "", True, True, True, True, "Index|Date|Asc")
+        End If
+        Batch.AddBatchData(dbTable.SIPWarningResponse, AddressOf SIPWarningResptoDB, "", True, True, True, True, "Idx|Date|Asc")
+        Batch.AddBatchData(dbTable.CSeq, AddressOf c_CSeq.Save, "", True, True, True, True, "Idx|StartTime|Asc")
+        Batch.AddBatchData(dbTable.ResponseTimes, AddressOf c_CSeq.RespTime.Save, "", True, True, True, True, "Idx|Date|Asc")
+        Batch.AddExtraBatchData(dbTable.ResponseTimes, AddressOf c_CSeq.RespTime.UpdateResptimeDB)
+        Batch.AddBatchData(dbTable.CallTimes, AddressOf c_CSeq.CallTiming.Save, "", True, True, True, True, "Idx|StartTime|Asc")
+    End Sub
+
+    ''' <summary>
     ''' Registers the schema of the requested table. Types not handled here are passed on to
     ''' clsCSeq.
     ''' </summary>

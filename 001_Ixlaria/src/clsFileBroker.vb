@@ -57,7 +57,7 @@ Public Class clsFileBroker
         Dim D As Date
 
         Try
-            If c_SiteOptions.GetMaskedOPT("Opt_MarcoTest", 1) = True Then Return c_AllMoveDir
+            If c_SiteOptions.GetMaskedOPT("Opt_BelvabexTest", 1) = True Then Return c_AllMoveDir
             Dim LocalDri As String = GetLocalDrive(TraceDir)
 
             If isUpgradeSystem = True Then

@@ -246,7 +246,7 @@ Public Class clsIntervalGraph
             For Each row In DT.Rows
                 ' Value columns start at index 1 because column 0 is Date. A DBNull is written
                 ' back into the row as 0 before it is plotted.
-                xval = CType(row("Date").ToString, XDate)
+                xval = CDate(row("Date").ToString)
                 yval = xval.XLDate
                 For idr = 0 To UBound(c_Columns)
                     If row(idr + 1) Is DBNull.Value Then row(idr + 1) = CInt(0)

@@ -120,7 +120,7 @@ Public Class clsRapidStat
                 "Number,VacuumDataBase,Vacuum Database,0|" &
                 "Number,LegacyMode,Legacy Mode,0|" &
                 "Number,RAMDriveUsage,Use RAM Drive,0|" &
-                "Number,Opt_MarloTest,Options - Testing,0")
+                "Number,Opt_BelvabexTest,Options - Testing,0")
             Optitem.InitOptions(s, False, True, Site.c_isRAMDrive)
             ns.OptionsHT = Optitem
             ' Commas become underscores because the name is embedded in the comma-separated column

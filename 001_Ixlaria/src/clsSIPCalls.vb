@@ -68,6 +68,42 @@ Public Class clsSIPCalls
 
 
 	''' <summary>
+	''' As 002's: c_Codes is built first (from the stored SIPSig codes), then message types, valid
+	''' cases and dispositions are coded against it. The batch then writes the calls (CallID, or
+	''' AuxCallID for the devices other than H8K), the OPTIONS exchanges and the codes.
+	''' </summary>
+	Public Sub New(ByVal ValidCallCases() As String, ByVal SIPSIGDT As DataTable, ByVal Batch As clsBatch)
+		c_Batch = Batch
+		c_Codes = New clsCodes(SIPSIGDT)
+		c_ValidCases = New System.Collections.Generic.List(Of ValidCase)
+		c_CallCases = New System.Collections.Generic.List(Of ValidCase)
+		c_ValidCallIds = New Hashtable
+		c_CallIds = New Hashtable
+		c_CallIds_options = New Hashtable
+		Dispositions = New Generic.List(Of Disposition)
+		FoundDispositions = New Hashtable
+		InitMsgTypes()
+		If ValidCallCases IsNot Nothing Then
+			For Each VC As String In ValidCallCases
+				If VC.Length <> 0 Then NewCallCase(VC, c_ValidCases, False)
+			Next
+			For Each CC As ValidCase In c_ValidCases
+				c_ValidCasesString &= CC.Coded & ","
+			Next
+		End If
+		SetupDisposition()
+		If Batch.bt_CurrentDeviceType = DevType.H8K Then
+			Batch.AddBatchData(dbTable.CallID, AddressOf DBCallstoDT, "", True, True, True, False, "Index,IPNumA,IPNumB|Start|Asc")
+			Batch.AddBatchData(dbTable.OptionMessages, AddressOf DBCallstoDT, "", True, True, True, False, "Index,IPNumA,IPNumB|Start|Asc")
+		Else
+			Batch.AddBatchData(dbTable.AuxCallID, AddressOf DBCallstoDT, "", True, True, True, True, "Index,IPNumA,IPNumB|Start|Asc")
+			Batch.AddBatchData(dbTable.AuxOptionMessages, AddressOf DBCallstoDT, "", True, True, True, True, "Index,IPNumA,IPNumB|Start|Asc")
+		End If
+		Batch.AddBatchData(dbTable.SIPSig, AddressOf c_Codes.MsgCountstoDT, "", True, True, True, True, "Index|Message|Asc")
+		Batch.AddExtraBatchData(dbTable.SIPSig, AddressOf c_Codes.MsgCountstoDB)
+	End Sub
+
+	''' <summary>
 	''' Counts are reset, but the case definitions in c_ValidCases are kept.
 	''' </summary>
 	Public Sub Clear(ByVal HardClear As Boolean)

@@ -48,7 +48,7 @@ Public Module modGraph
 		Dim xxx As ZedGraph.XDate = New ZedGraph.XDate
 
 		'We will normalize this to the first second of the second, minute, 15 minutes, hour or day
-		Dim firstdate As XDate = datesinRows(0)("Date").ToString
+		Dim firstdate As XDate = CDate(datesinRows(0)("Date").ToString)
 		PerSec = New clsPerSecondData.clsGaps(Interval, firstdate.DateTime)
 		pane.XAxis.Scale.Format = "hh:mm:ss tt" & vbCrLf & "MM-dd"
 		Static LastgraphType As GraphType = GraphType.Line
@@ -63,7 +63,7 @@ Public Module modGraph
 			Dim cList As New StockPointList
 			Dim cList2 As New StockPointList
 			For Each row In datesinRows
-				firstdate = row("Date").ToString
+				firstdate = CDate(row("Date").ToString)
 				Dim idate As Double = firstdate.XLDate
 				Dim High As Double = Max(CInt(row("Send Max")), CInt(row("Recv Max")))
 				Dim Low As Double = Min(CInt(row("Send Min")), CInt(row("Recv Min")))
@@ -84,7 +84,7 @@ Public Module modGraph
 		Else
 			' Convert the datetime values to an ordinal double for the ZedGraph
 			For Each row In datesinRows
-				firstdate = row("Date").ToString
+				firstdate = CDate(row("Date").ToString)
 				Do
 					For Each missingDate In PerSec.GetMissingDates(firstdate.DateTime)
 						firstdate = missingDate
@@ -95,7 +95,7 @@ Public Module modGraph
 				Exit Do
 				Loop
 
-				firstdate = row("Date").ToString
+				firstdate = CDate(row("Date").ToString)
 				Dim xdate As Double = firstdate.XLDate
 				slist.Add(xdate, CDbl(row("Send Max")), CDbl(row("Send Min")))
 				slist2.Add(xdate, CDbl(row("Recv Max")), CDbl(row("Recv Min")))

@@ -1,6 +1,6 @@
 Option Compare Text
 
-Module modAnalyzeCAP
+Partial Module modAnalyzeCAP
     ''' <summary>
     ''' Epoch that every seconds count in this module is measured from; ToDate adds to it and
     ''' NumSeconds subtracts from it.
