@@ -213,10 +213,12 @@ Public Class clsInterval
     End Sub
 
     ''' <summary>
-    ''' The day's rows, for the grid and the CSV; SaveAllDataforBatch writes the database.
+    ''' The day's rows, for the grid and the CSV; SaveAllDataforBatch writes the database. It runs
+    ''' after the call and end-point tables, which add the batch's calls and registrations.
     ''' </summary>
     Private Sub toDT(ByVal dt As DataTable)
         If c_DT Is Nothing Then Return
+        UpdateSlots()
         For Each dr As DataRow In c_DT.Rows
             dt.Rows.Add(dr.ItemArray)
         Next
@@ -261,8 +263,13 @@ Public Class clsInterval
     Private Sub Close() Implements StandardTasks.Close
         c_Batch = Nothing
     End Sub
+    ''' <summary>
+    ''' The span the batch's files were read over bounds the slots UpdateSlots works out.
+    ''' </summary>
     Private Sub ReadFilesComplete() Implements StandardTasks.ReadFilesComplete
-        If c_DT IsNot Nothing Then UpdateSlots()
+        If c_Batch Is Nothing OrElse c_Batch.bt_Files Is Nothing OrElse c_Batch.bt_Files.Count = 0 Then Return
+        c_BatchStartNumSec = Math.Min(c_BatchStartNumSec, NumSeconds(c_Batch.bt_Files.GetBatchStartDate))
+        c_LastNumSec = Math.Max(c_LastNumSec, NumSeconds(c_Batch.bt_Files.GetBatchEndDate))
     End Sub
     Private Function Name() As String Implements StandardTasks.Name
         Return "Interval"
