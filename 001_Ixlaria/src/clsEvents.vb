@@ -19,8 +19,9 @@ Public Class clsEvents
     Private callIdIndices As Dictionary(Of String, List(Of Integer))
 
     ''' <summary>
-    ''' The batch then writes the end points, CSTA events, call associations (Aux for the devices
-    ''' other than H8K), warning responses and, through clsCSeq, the CSeq, response-time and
+    ''' The batch then writes the end points, the H8K's CSTA events (both H8K tables go through the
+    ''' site's deferred update, which takes H8K batches only), the call associations (Aux for the
+    ''' other devices), warning responses and, through clsCSeq, the CSeq, response-time and
     ''' call-time tables. The lowest time starts above every real one, so SIPCounts finds it.
     ''' </summary>
     Public Sub New(ByVal Batch As clsBatch)
@@ -30,8 +31,8 @@ Public Class clsEvents
         callIdIndices = New Dictionary(Of String, List(Of Integer))
         c_MinTime = Integer.MaxValue
         Batch.AddBatchData(dbTable.EndPoints, AddressOf EndPointsToDt, "", True, True, True, True, "Index,IPNumber|LastRegister|Asc")
-        Batch.AddBatchData(dbTable.CSTAEvents, AddressOf CSTAtoDT, "", True, True, True, True, "Index|Date|Asc")
         If Batch.bt_CurrentDeviceType = DevType.H8K Then
+            Batch.AddBatchData(dbTable.CSTAEvents, AddressOf CSTAtoDT, "", True, True, True, False, "Index|Date|Asc")
             Batch.AddBatchData(dbTable.CallAssociations, AddressOf CallAssociationstoDT, "", True, True, True, False, "Index|Date|Asc")
         Else
             Batch.AddBatchData(dbTable.AuxCallAssociations, AddressOf AuxCallAssociationstoDT, "", True, True, True, True, "Index|Date|Asc")

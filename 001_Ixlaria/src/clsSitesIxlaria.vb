@@ -51,7 +51,8 @@ Partial Public Class clsSites
 
     ''' <summary>
     ''' Runs the files as one batch of the Manual site (RTT files as the H8K's traces, captures as
-    ''' well), showing its tables in the grids and writing them to that site's database and CSVs.
+    ''' an RG's), showing its tables in the grids and writing them to that site's database and
+    ''' CSVs.
     ''' </summary>
     Public Sub ManuallyProcessFiles(ByVal Files() As String, ByVal FileType As FileType)
         RefreshSites(False)
@@ -72,7 +73,8 @@ Partial Public Class clsSites
             .bt_Site = Site
             .bt_Name = Site.SiteName
             .bt_FileType = FileType
-            .bt_CurrentDeviceType = DevType.H8K
+            .bt_CurrentDeviceType = DevType.RG
+            If FileType = FileType.RTT Then .bt_CurrentDeviceType = DevType.H8K
             .bt_Opt_Make_Cap_Event_Files = Options.BoolOpt("MakeCapandEventFiles", False)
         End With
         Site.Registers.StartUP(Batch)
