@@ -523,6 +523,13 @@ Public Class clsBatchforLogs
         bt_SQLs.Dump(AppPath & "sql.csv")
         Dim datecitations As List(Of Date) = New List(Of Date)
         Dim citations As List(Of String) = New List(Of String)
+        ' The selector tree gets the days and the kinds of the files read.
+        For Each f As clsFile_UC In bt_Files.Files
+            If f.FileType = modData.FileType.Unknown Or Not (ProcessDay(f.StartDate) Or ProcessDay(f.EndDate)) Or f.StartDate = #1/1/1980# Then Continue For
+            If Not datecitations.Contains(f.StartDate.Date) Then datecitations.Add(f.StartDate.Date)
+            If Not citations.Contains(f.FileSubType) Then citations.Add(f.FileSubType)
+        Next
+        c_TreeView.UpdateTreeView(datecitations, citations)
         modData.Tabs.SelectTab(modData.dbTable.Events)
 
 

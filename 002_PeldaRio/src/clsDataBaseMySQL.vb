@@ -223,7 +223,7 @@ Implements modDataBase.DataBase
                     Case "L"
                         SQL.Append(QuoteColumnName(SubItm(0)) & " BIGINT, ")
                     Case "LR"
-                        SQL.Append(QuoteColumnName(SubItm(0)) & " BIGINT  ")
+                        SQL.Append(QuoteColumnName(SubItm(0)) & " BIGINT, ")
                     Case "F"
                         SQL.Append(QuoteColumnName(SubItm(0)) & " DOUBLE, ")
                     Case "D", "T", "M"
@@ -562,7 +562,7 @@ Implements modDataBase.DataBase
                             If MySQLType <> "int(10) unsigned" Then
                                 GoodTable = False
                             End If
-                        Case "L"
+                        Case "L", "LR"
                             If MySQLType <> "bigint(20)" Then
                                 GoodTable = False
                             End If

@@ -52,6 +52,10 @@ Option Compare Text
     'Symphonia 2010-04-23 16:49:18,703 log
     'Symphonia 16:05:17,922  log
 
+    ''' <summary>For the XmlSerializer of Restore Tabs.</summary>
+    Public Sub New()
+    End Sub
+
     Public Sub New(FullPath As String, Batch As clsBatchforLogs)
         c_batch = Batch
 

@@ -13,6 +13,19 @@ Public Class clsFiles_UC
     Sub New()
     End Sub
 
+    ''' <summary>
+    ''' The file list, which Save Current Tabs writes and Restore Tabs reads back through the
+    ''' XmlSerializer (it sees public members only).
+    ''' </summary>
+    Public Property FileList As List(Of clsFile_UC)
+        Get
+            Return c_Files
+        End Get
+        Set(ByVal value As List(Of clsFile_UC))
+            c_Files = value
+        End Set
+    End Property
+
     Public Sub New(ByVal Batch As clsBatchforLogs)
         c_Batch = Batch
         ' The existing tab is deleted before the table is rebuilt.

@@ -281,6 +281,14 @@ Public Class clsOptions
 
     End Sub
 
+    ''' <summary>
+    ''' Hides the form. A dialog ends through its DialogResult, which hides it as well: Mono enables
+    ''' the main window again only then.
+    ''' </summary>
+    Private Sub HideParent(ByVal Result As DialogResult)
+        If c_Parent.Modal Then c_Parent.DialogResult = Result Else c_Parent.Visible = False
+    End Sub
+
     Private Sub btnControl_Click(ByVal Sender As System.Object _
                                 , ByVal e As System.EventArgs)
 
@@ -295,7 +303,7 @@ Public Class clsOptions
 
         ' Cancel only hides the form. The controls stay in place, so Show or ShowDialog can be
         ' called again.
-        If b.Text.Equals("Cancel") Then c_Parent.Visible = False
+        If b.Text.Equals("Cancel") Then HideParent(DialogResult.Cancel)
 
         If b.Text.Equals("OK") Then
             Dim s As String = CheckOptions(ControlString)
@@ -306,7 +314,7 @@ Public Class clsOptions
             End If
             SaveOptions(ControlString)
             lg.LogSplit("New Options -> " & OptionstoStr(False), "|"c, 80)
-            c_Parent.Visible = False
+            HideParent(DialogResult.OK)
 
         End If
         If b.Text = "Select All" Then

@@ -27,10 +27,11 @@ Partial Public Class clsTabs
             If c_Tabc.TabCount = 0 Then Return
             If c_Tabc.TabPages Is Nothing Then Return
             If c_Tabc.TabPages.Count = 0 Then Return
-            For Each TabI As TabPage In c_Tabc.TabPages
+            For Each TabI As TabPage In c_Tabc.TabPages.Cast(Of TabPage).ToArray
                 ' The "Site Status" tab is always kept, and the count is reset even when there are
                 ' no tabs.
                 If Not TabI.Text = "Site Status" Then
+                    LeavePage(TabI)
                     c_Tabc.TabPages.Remove(TabI)
                 End If
             Next
@@ -89,11 +90,20 @@ Partial Public Class clsTabs
             Return ""
         End If
     End Function
+    ''' <summary>
+    ''' Mono: a page removed while it holds the active control leaves the TabControl on a page that
+    ''' is gone, so the TabControl is made the active control first.
+    ''' </summary>
+    Private Sub LeavePage(ByVal Page As TabPage)
+        Dim cc As IContainerControl = c_Tabc.GetContainerControl()
+        If cc IsNot Nothing AndAlso cc.ActiveControl IsNot Nothing AndAlso Page.Contains(cc.ActiveControl) Then cc.ActivateControl(c_Tabc)
+    End Sub
     Public Sub DeleteTab(ByVal Title As String)
         Title = Title.Replace("_", " ")
         Dim TabI As TabPage
-        For Each TabI In c_Tabc.TabPages
+        For Each TabI In c_Tabc.TabPages.Cast(Of TabPage).ToArray
             If TabI.Text = Title Then
+                LeavePage(TabI)
                 c_Tabc.TabPages.Remove(TabI)
             End If
         Next

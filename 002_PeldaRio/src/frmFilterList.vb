@@ -213,7 +213,8 @@ Public Class frmFilterList
             If MsgBox("No items Selected - Are you sure you want to exit", MsgBoxStyle.YesNo, "No items Selected") = MsgBoxResult.No Then Exit Sub
         End If
         ' Hides rather than closes so the caller can still read Filter, Filters and FilterValues.
-        Me.Visible = False
+        ' The DialogResult hides the dialog and ends it, after which Mono enables the main window.
+        Me.DialogResult = DialogResult.OK
 
     End Sub
 

@@ -262,9 +262,10 @@ Public Class frmMain
                     MasterMode = ProgramMode.Automatic
                     AppPath = arg.Split("=")(1)
                     If Not AppPath.EndsWith(DirSep) Then AppPath &= DirSep
-                    ' A path with no drive colon and no "\\" is taken relative to the program
-                    ' folder, so "-path=res" gives "<program folder>\res\".
-                    If Not AppPath.Contains(":") And Not AppPath.Contains("\\") Then AppPath = My.Application.Info.DirectoryPath & DirSep & AppPath
+                    ' A path with no drive colon, no "\\" and no leading "/" (an absolute path under
+                    ' Mono) is taken relative to the program folder, so "-path=res" gives
+                    ' "<program folder>\res\".
+                    If Not AppPath.Contains(":") And Not AppPath.Contains("\\") And Not AppPath.StartsWith("/") Then AppPath = My.Application.Info.DirectoryPath & DirSep & AppPath
                 End If
                 If arg.StartsWith("-device=") Then
                     Devs = ""
@@ -630,14 +631,16 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuCloseFiles_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuCloseFiles.Click
-        c_MasterBatch.Close()
+        If c_MasterBatch IsNot Nothing Then c_MasterBatch.Close()
     End Sub
 
     Private Sub mnuEditOptions_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuEditOptions.Click
         MasterOptions.ShowDialog()
         Dim s = MasterOptions.Opt("MasterDir")
         ' Only AppPath changes here; the logger opened at startup keeps writing its original file.
-        If s <> AppPath Then AppPath = s & DirSep
+        ' An empty MasterDir keeps the current folder, as at startup.
+        If s <> "" And Not s.EndsWith(DirSep) Then s &= DirSep
+        If s <> "" And s <> AppPath Then AppPath = s
     End Sub
     Private Sub mnuViewLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuViewLog.Click
         lg.View()
@@ -1080,7 +1083,7 @@ Public Class frmMain
         Try
             If DGV.Columns.Contains("File Name") Then
                 FileCell = DGV.Columns.IndexOf(DGV.Columns.Item("File Name"))
-            ElseIf DGV.Columns.Contains("Fileinfo") Then
+            ElseIf DGV.Columns.Contains("FileInfo") Then
                 FileCell = DGV.Columns.IndexOf(DGV.Columns.Item("FileInfo"))
             ElseIf DGV.Columns.Contains("File") Then
                 FileCell = DGV.Columns.IndexOf(DGV.Columns.Item("File"))
@@ -1201,6 +1204,8 @@ Public Class frmMain
             End If
 
             Site = .Columns(c.ColumnIndex).HeaderText
+            ' The DB_Table columns are named <site>_<device>; the site's folder is <site>.
+            If Site.Contains("_") Then Site = Site.Substring(0, Site.LastIndexOf("_"))
             ' The first column holds the table name and the clicked column's header holds the site
             ' name, which is why column 0 is rejected above.
             Table = .Item(0, c.RowIndex).Value.ToString
