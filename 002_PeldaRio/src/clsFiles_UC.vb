@@ -129,16 +129,17 @@ Public Class clsFiles_UC
     End Function
 
     ''' <summary>
-    ''' Looks up by position: n returns the nth file added, whatever FileNumber is now stored on it.
+    ''' The file whose FileNumber is n, the number that GetInfo puts in the rows. AddFile keeps
+    ''' numbering across batches, so the second batch of a session starts above 1.
     ''' </summary>
     Public Function GetFileData(ByVal FileNumber As Integer) As clsFile_UC
 
-        If FileNumber < 1 Or FileNumber > c_Files.Count Then
-            Dim Str As String = "Error -- GetFileData Invalid File Number " & FileNumber
-            Log(Str)
-            Throw New Exception(Str)
-        End If
-        Return c_Files(FileNumber - 1)
+        For Each f As clsFile_UC In c_Files
+            If f.FileNumber = FileNumber Then Return f
+        Next
+        Dim Str As String = "Error -- GetFileData Invalid File Number " & FileNumber
+        Log(Str)
+        Throw New Exception(Str)
     End Function
     Public Sub DBFilestoDT(ByVal dt As DataTable)
 
