@@ -562,7 +562,7 @@ Implements modDataBase.DataBase
                             If MySQLType <> "int(10) unsigned" Then
                                 GoodTable = False
                             End If
-                        Case "L"
+                        Case "L", "LR"
                             If MySQLType <> "bigint(20)" Then
                                 GoodTable = False
                             End If
