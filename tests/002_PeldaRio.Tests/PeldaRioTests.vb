@@ -318,8 +318,8 @@ Public Class PeldaRioTests
         Assert.True(File.Exists(moved), log)
         Assert.Empty(Directory.GetFiles(incoming))
         Assert.True(File.Exists(Path.Combine(Path.GetDirectoryName(moved), "PeldaRio_msg.cap")))
-        Dim queued As String = Directory.GetFiles(Path.Combine(sb.Root, "cfg", "Queue"), "FileAgent_" & name & "_OSUC_processed_*.fa").
-            Select(Function(f) File.ReadAllText(f)).FirstOrDefault(Function(t) t.Contains(moved))
+        Dim queued As String() = Directory.GetFiles(Path.Combine(sb.Root, "cfg", "Queue"), "FileAgent_" & name & "_OSUC_processed_*.fa").
+            Select(Function(f) File.ReadAllLines(f)).FirstOrDefault(Function(t) t.Contains("oscuc_node1.log".GetHashCode.ToString))
         Assert.NotNull(queued)
     End Sub
 
