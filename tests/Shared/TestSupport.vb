@@ -132,6 +132,9 @@ Public Class App
                       f = FindForm(mainForm)
                       Return f IsNot Nothing AndAlso f.IsHandleCreated AndAlso f.Visible
                   End Function, 60000)
+        ' Mono shows the form before its Load has ended: a call through its queue waits for it.
+        If f IsNot Nothing Then OnUi(f, Sub()
+                                        End Sub)
         Return f
     End Function
 
