@@ -13,7 +13,7 @@ Public Class Sandbox
 
     Public ReadOnly Root As String
     Private ReadOnly savedEnv As New Dictionary(Of String, String)
-    Private ReadOnly regKeys As New List(Of String)
+    Private ReadOnly regValues As New List(Of String())
 
     ''' <summary>Each test assembly keeps its registry apart, since dotnet test runs them side by side.</summary>
     Shared Sub New()
@@ -75,7 +75,7 @@ Public Class Sandbox
     ''' <summary>Sets a registry value, e.g. Reg("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings", "InstallPath", dir).</summary>
     Public Sub Reg(ByVal key As String, ByVal name As String, ByVal value As Object)
         Registry.SetValue(key, name, value)
-        regKeys.Add(key)
+        regValues.Add({key, name})
         ' Mono writes the registry to disk lazily; a program started by the test reads the file.
         Dim parts() As String = key.Split("\"c)
         Using k As RegistryKey = If(parts(0) = "HKEY_CURRENT_USER", Registry.CurrentUser, Registry.LocalMachine).OpenSubKey(String.Join("\", parts, 1, parts.Length - 1))
@@ -84,11 +84,18 @@ Public Class Sandbox
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each key As String In regKeys
-            Dim parts() As String = key.Split("\"c)
-            Dim hive As RegistryKey = If(parts(0) = "HKEY_CURRENT_USER", Registry.CurrentUser, Registry.LocalMachine)
+        ' HKLM keys go with their product key; in HKCU only the values go, since Mono fails later
+        ' writes of the same process under a key deleted beneath it.
+        For Each kv As String() In regValues
+            Dim parts() As String = kv(0).Split("\"c)
             Try
-                hive.DeleteSubKeyTree(String.Join("\", parts, 1, Math.Min(2, parts.Length - 1)), False)
+                If parts(0) = "HKEY_CURRENT_USER" Then
+                    Using k As RegistryKey = Registry.CurrentUser.OpenSubKey(String.Join("\", parts, 1, parts.Length - 1), True)
+                        If k IsNot Nothing Then k.DeleteValue(kv(1), False)
+                    End Using
+                Else
+                    Registry.LocalMachine.DeleteSubKeyTree(String.Join("\", parts, 1, Math.Min(2, parts.Length - 1)), False)
+                End If
             Catch
             End Try
         Next
@@ -147,13 +154,18 @@ Public Class App
         End Try
     End Function
 
+    ''' <summary>Under Mono a Form answers InvokeRequired False on any thread; its first child does not.</summary>
+    Private Shared Function UiTarget(ByVal c As Control) As Control
+        Return If(TypeOf c Is Form AndAlso c.Controls.Count > 0, c.Controls(0), c)
+    End Function
+
     ''' <summary>Runs an action on the form's UI thread and waits for it.</summary>
     Public Shared Sub OnUi(ByVal f As Control, ByVal action As Action)
-        f.Invoke(action)
+        UiTarget(f).Invoke(action)
     End Sub
 
     Public Shared Function OnUi(Of T)(ByVal f As Control, ByVal fn As Func(Of T)) As T
-        Return CType(f.Invoke(fn), T)
+        Return CType(UiTarget(f).Invoke(fn), T)
     End Function
 
     ''' <summary>Finds a control of the form by name and clicks it on the UI thread.</summary>
@@ -169,7 +181,7 @@ Public Class App
     Public Shared Sub Close(ByVal f As Form)
         If f Is Nothing OrElse f.IsDisposed Then Return
         Try
-            f.BeginInvoke(New Action(AddressOf f.Close))
+            UiTarget(f).BeginInvoke(New Action(AddressOf f.Close))
         Catch ex As InvalidOperationException
         End Try
         WaitUntil(Function() f.IsDisposed OrElse Not f.Visible, 30000)
@@ -198,7 +210,7 @@ Public Class App
                                      End Try
                                      For Each box As Form In boxes
                                          Try
-                                             box.Invoke(New Action(Sub() Dismiss(box)))
+                                             UiTarget(box).Invoke(New Action(Sub() Dismiss(box)))
                                          Catch
                                          End Try
                                      Next
