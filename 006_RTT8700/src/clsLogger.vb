@@ -109,7 +109,7 @@ Public Class clsLogger
         ' line has been added.
         If LogForm.List1.InvokeRequired Then
             Dim d As New SetLoggingCallBack(AddressOf Me.Log)
-            LogForm.Invoke(d, New Object() {s})
+            LogForm.List1.Invoke(d, New Object() {s})
         Else
             If m_logToFile Then c_Log.WritetoLogFile(String.Format("{0:MM/dd},{0:HH:mm:ss-ffff},""{1}""", Now, s))
             With LogForm.List1
@@ -250,7 +250,7 @@ Public Class clsLogger
             Dim Dir As String = ParmStr("txtCaptureDirectory", LogOpts, LogPath)
             ' Names are base_NNNN_yyMMddHHmmss.ext, so sorting by name orders the files by number,
             ' oldest first.
-            Dim fi() As String = Directory.GetFiles(Dir & "\", m_BaseName & "*.*")
+            Dim fi() As String = Directory.GetFiles(Dir, m_BaseName & "*.*")
             Array.Sort(fi)
             ' Aggressive keeps no files. Normal keeps txtRingFiles when the ring buffer is on,
             ' otherwise 10. The file now being written is never deleted, but it still counts
@@ -285,7 +285,7 @@ Public Class clsLogger
                 Exit Function
             End If
             Dim BasDir As String = ParmStr("txtCaptureDirectory", LogOpts, LogPath)
-            Dim fi() As String = Directory.GetFiles(BasDir & "\", m_BaseName & "*.*")
+            Dim fi() As String = Directory.GetFiles(BasDir, m_BaseName & "*.*")
             Dim delcnt As Integer = 0
             Dim Op As String = CStr(IIf(Move, "Move", "Copy"))
             Lg.Log(Op & " Logs for RG=" & m_BaseName & " to """ & Dir & """")
@@ -400,7 +400,7 @@ Public Class clsLogger
             ' Falls back to LogPath when the capture directory cannot be reached.
             If Not Directory.Exists(Dir) Then Dir = LogPath
 
-            Dim FileName As String = Dir & "\" & m_BaseName & "_" & Format(m_FileNumber, "0000") & "_" & Format(Now, "yyMMddHHmmss") & "." & m_BaseExt
+            Dim FileName As String = IO.Path.Combine(Dir, m_BaseName & "_" & Format(m_FileNumber, "0000") & "_" & Format(Now, "yyMMddHHmmss") & "." & m_BaseExt)
             Return FileName
         End Function
         Public Function SplitFile(ByVal FileName As String, ByRef BaseName As String, ByRef Count As String, ByRef [Date] As Date) As Boolean

@@ -230,8 +230,9 @@ Public Class clsRGTracer
 #Region "Commands"
 
     Function m_StartUPCommand() As String
-        ' Produces the same string that SendRTTTraceCommand(String) parses back.
-        Return m_LastType.ToString & "~" & m_lastCmd.ToString & "~" & m_Parameter
+        ' Produces the same string that SendRTTTraceCommand(String) parses back, without the NUL
+        ' that ends a debug parameter.
+        Return m_LastType.ToString & "~" & m_lastCmd.ToString & "~" & m_Parameter.Replace(ControlChars.NullChar, "")
     End Function
 
     Function GetSIPOn() As Boolean
@@ -1008,7 +1009,7 @@ Public Class clsRGTracer
                 ElseIf Hdr.Packet_Type = RTTType.RTT_Q931 Then
 
                     If DisplayDebugs Or DisplayMessages Then
-                        str = StrtoHex(modByte.BytetoStr(Ar, Start, d))
+                        str = StrtoHex(modByte.ArtoStr(Ar, Start, d))
 
                         If DisplayDebugs Then Lg.Log(m_RGName & " Trace " & DispRttHeader(Hdr) & " Msg=" & Dump(str))
                         If DisplayMessages Then Lg.Log(m_RGName & " Seq=" & CStr(Hdr.Seq_Number) & " " & _

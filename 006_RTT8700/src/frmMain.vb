@@ -460,6 +460,7 @@ Friend Class frmMain
                 Idx = r.Index
                 Dim rgt As clsRGTracer = CType(r.Tag, clsRGTracer)
                 rgt.RGClose()
+                ActiveRGTracers.Remove(rgt)
                 rgt = Nothing
                 r.Visible = False
             End If
@@ -861,6 +862,14 @@ Friend Class frmMain
             s &= List1.SelectedItems(i).ToString() & vbCrLf
         Next
         Clipboard.SetText(RemoveLast(s, 2))
+    End Sub
+
+    Private Sub CopyMoveCaps_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CopyLToolStripMenuItem.Click, MoveLogsForSelectedRgsToolStripMenuItem.Click
+        If activeRG Is Nothing Then
+            MsgBox("No Actives RG's -- create one and try again", MsgBoxStyle.Critical, "No RG Created")
+        ElseIf FolderBrowserDialog1.ShowDialog() = Windows.Forms.DialogResult.OK Then
+            activeRG.m_Logger.CopyMove(FolderBrowserDialog1.SelectedPath, sender Is MoveLogsForSelectedRgsToolStripMenuItem)
+        End If
     End Sub
 
     ''' <summary>

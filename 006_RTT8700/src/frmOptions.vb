@@ -83,6 +83,12 @@ Public Class frmOptions
         HTtoControls(ht, Me)
     End Function
 
+    Public Sub SetDefaults()
+        Dim ht As New Hashtable
+        SetDefaultstoStartUpwithPath(ht)
+        HTtoControls(ht, Me)
+    End Sub
+
     Public Function ParmsValid() As Boolean
         Dim numbers() As TextBox = New TextBox() {txtNextFileMegs, txtNextFileMinutes, txtRingFiles, txtMaxLoggingSize, txtStatusSeconds, txtTimeOffset}
         Dim c As TextBox

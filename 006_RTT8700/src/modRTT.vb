@@ -1,7 +1,7 @@
 Option Compare Text
 Option Explicit On
 
-Module modRTT
+Public Module modRTT
     Public ActiveRGTracers As New List(Of clsRGTracer)
     Public Const RTTSig As String = "RGDump01"
     Public Const RTTClientName As String = "xx000001"
@@ -24,6 +24,7 @@ Module modRTT
         RTT_DEBUG = 4
         RTT_ONLINE_CMDS = 8
         RTT_STATUS = 16 'will use for rg status - instead of cmd
+        RTT_ALL = 31
     End Enum
 
     Public Enum RTTCmd As UShort
@@ -39,6 +40,11 @@ Module modRTT
         RTT_STATUS_RG_MODE = 9
         RTT_STATUS_CPU_USAGE = 10
         RTT_STATUS_BUILD_INFO = 11
+        RTT_CATALOG = 12
+        RTT_STATISTICS = 13
+        RTT_CONFIG = 14
+        RTT_INFO = 15
+        RTT_REGISTRATION = 16
     End Enum
 
     Public Enum RTTCause As UShort
@@ -48,6 +54,7 @@ Module modRTT
         RTT_ERROR_SIGNATURE = 12
         RTT_ERROR_IP_ADDRESS = 13
         RTT_ERROR_PORT = 14
+        RTT_TRACE_FLAG_V2_CONT_MORE = 16
     End Enum
 
     Public Enum Protocol As UShort
@@ -285,8 +292,7 @@ Module modRTT
             Cmd.IPaddr = NtoHl(ar, 44)
             Cmd.Port = NtoHs(ar, 48)
             Cmd.TempData = NtoHs(ar, 50)
-            ' Only 32 of the 64 bytes packed at offset 52 are read back.
-            Cmd.Parameters = BytetoStr(ar, 52, 32)
+            Cmd.Parameters = BytetoStr(ar, 52, 64)
         Catch ex As Exception
             Lg.Log("Very Bad -- Could not decode RTT Commnad err=" & ex.Message)
             Lg.Log("RTT Command ->" & Dump(ar))
