@@ -370,6 +370,34 @@ Public Class RTT8700Tests
     End Sub
 
     <Fact>
+    Public Sub CopyAndMove_TakeTheSelectedRGsCapsToTheChosenFolder()
+        Reg("RGs", "RG1", "127.0.0.1")
+        For i As Integer = 1 To 2
+            File.WriteAllText(Path.Combine(cap, String.Format("RG1_{0:0000}_260101000000.cap", i)), "x")
+        Next
+        File.WriteAllText(Path.Combine(cap, "RG2_0001_260101000000.cap"), "x")
+        Start()
+        Dim copied As String = sb.Folder("copied")
+        ChooseFolder("CopyLToolStripMenuItem", copied)
+        Assert.True(App.WaitUntil(Function() Directory.GetFiles(copied).Length = 2, 10000))
+        Assert.Equal(2, Directory.GetFiles(cap, "RG1_*").Length)
+        Dim moved As String = sb.Folder("moved")
+        ChooseFolder("MoveLogsForSelectedRgsToolStripMenuItem", moved)
+        Assert.True(App.WaitUntil(Function() Directory.GetFiles(cap, "RG1_*").Length = 0, 10000))
+        Assert.Equal(2, Directory.GetFiles(moved, "RG1_*").Length)
+        Assert.Single(Directory.GetFiles(cap, "RG2_*"))
+    End Sub
+
+    ''' <summary>Picks a menu item that asks for a folder, and answers the dialog with it.</summary>
+    Private Sub ChooseFolder(ByVal menuName As String, ByVal folder As String)
+        Dim dlg As FolderBrowserDialog = CType(form.GetType().GetProperty("FolderBrowserDialog1", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form), FolderBrowserDialog)
+        dlg.SelectedPath = folder
+        form.Controls(0).BeginInvoke(New Action(Sub() Menu(menuName)))
+        Dim box As Form = WaitForm("DialogForm")
+        Ui(box, Sub() box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick())
+    End Sub
+
+    <Fact>
     Public Sub Header_And_Command_PackAndUnpack()
         Dim h As New RTTHeader With {.Protocol = Protocol.Version_2, .Msg_Len = 70000, .Packet_Type = RTTType.RTT_SIP, .Command = RTTCmd.RTT_TRACE_DATA,
             .Cause = RTTCause.RTT_TRACE_FLAG_V2_CONT_MORE, .Seq_Number = 65535, .Packet_Len = 300, .Direction = RTTDir.RG_OUT, .CapTime = 3000000000UI, .Ticks = 999999000}
