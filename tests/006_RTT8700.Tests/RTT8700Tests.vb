@@ -37,7 +37,7 @@ Public Class RTT8700Tests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If form IsNot Nothing AndAlso Not form.IsDisposed Then
-            Ui(form, Sub() Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot form).ToList().ForEach(Sub(x) x.Close()))
+            Ui(Sub() Application.OpenForms.Cast(Of Form)().Where(Function(x) x IsNot form).ToList().ForEach(Sub(x) x.Close()))
         End If
         App.Close(form)
         ClearSettings()
@@ -88,20 +88,20 @@ Public Class RTT8700Tests
     ''' Runs on the program's UI thread. Mono's Form.InvokeRequired is always False (its handle is
     ''' made without noting the thread), so this goes through a control of the main form.
     ''' </summary>
-    Private Sub Ui(ByVal f As Form, ByVal a As Action)
+    Private Sub Ui(ByVal a As Action)
         form.Controls(0).Invoke(a)
     End Sub
 
-    Private Function Ui(Of T)(ByVal f As Form, ByVal fn As Func(Of T)) As T
+    Private Function Ui(Of T)(ByVal fn As Func(Of T)) As T
         Return CType(form.Controls(0).Invoke(fn), T)
     End Function
 
     Private Sub Click(ByVal f As Form, ByVal name As String)
-        Ui(f, Sub() App.Control(Of Button)(f, name).PerformClick())
+        Ui(Sub() App.Control(Of Button)(f, name).PerformClick())
     End Sub
 
     Private Sub Menu(ByVal name As String)
-        Ui(form, Sub() FindItem(App.Control(Of MenuStrip)(form, "MainMenu1").Items, name).PerformClick())
+        Ui(Sub() FindItem(App.Control(Of MenuStrip)(form, "MainMenu1").Items, name).PerformClick())
     End Sub
 
     Private Shared Function FindItem(ByVal items As ToolStripItemCollection, ByVal name As String) As ToolStripItem
@@ -114,15 +114,15 @@ Public Class RTT8700Tests
     End Function
 
     Private Function Cell(ByVal row As Integer, ByVal col As String) As String
-        Return Ui(form, Function() CStr(App.Control(Of DataGridView)(form, "dgAllRGs").Rows(row).Cells(col).Value))
+        Return Ui(Function() CStr(App.Control(Of DataGridView)(form, "dgAllRGs").Rows(row).Cells(col).Value))
     End Function
 
     Private Function RowCount() As Integer
-        Return Ui(form, Function() App.Control(Of DataGridView)(form, "dgAllRGs").Rows.GetRowCount(DataGridViewElementStates.Visible))
+        Return Ui(Function() App.Control(Of DataGridView)(form, "dgAllRGs").Rows.GetRowCount(DataGridViewElementStates.Visible))
     End Function
 
     Private Function Logged(ByVal text As String) As Boolean
-        Return Ui(form, Function() App.Control(Of ListBox)(form, "List1").Items.Cast(Of Object)().Any(Function(x) x.ToString().Contains(text)))
+        Return Ui(Function() App.Control(Of ListBox)(form, "List1").Items.Cast(Of Object)().Any(Function(x) x.ToString().Contains(text)))
     End Function
 
     Private Function WaitForm(ByVal name As String) As Form
@@ -136,7 +136,7 @@ Public Class RTT8700Tests
     End Function
 
     Private Sub Check(ByVal name As String, ByVal value As Boolean)
-        Ui(form, Sub() App.Control(Of CheckBox)(form, name).Checked = value)
+        Ui(Sub() App.Control(Of CheckBox)(form, name).Checked = value)
     End Sub
 
     Private Shared Function ReadShared(ByVal file As String) As Byte()
@@ -255,7 +255,7 @@ Public Class RTT8700Tests
 
         Start()
         Dim auto As Form = WaitForm("frmAutoStart")
-        Assert.Equal({"RG1 -> RTT_Q931, RTT_DEBUG"}, Ui(auto, Function() App.Control(Of ListBox)(auto, "ListBox1").Items.Cast(Of String)().ToArray()))
+        Assert.Equal({"RG1 -> RTT_Q931, RTT_DEBUG"}, Ui(Function() App.Control(Of ListBox)(auto, "ListBox1").Items.Cast(Of String)().ToArray()))
         Assert.Equal("Waiting", Cell(0, "Status"))
         Click(auto, "btnOk")
         Assert.True(App.WaitUntil(Function() Cell(0, "Status") = "Tracing" AndAlso Cell(0, "Last Cmd") = "Q931 CATs ", 10000))
@@ -266,18 +266,18 @@ Public Class RTT8700Tests
         Start()
         Menu("AddNewRGToolStripMenuItem")
         Dim ed As Form = WaitForm("frmEditRG")
-        Ui(ed, Sub()
-                         App.Control(Of TextBox)(ed, "txtRGName").Text = "RG1"
-                         App.Control(Of TextBox)(ed, "txtRGIPAddress").Text = "127.0.0.1"
-                     End Sub)
+        Ui(Sub()
+            App.Control(Of TextBox)(ed, "txtRGName").Text = "RG1"
+            App.Control(Of TextBox)(ed, "txtRGIPAddress").Text = "127.0.0.1"
+        End Sub)
         Click(ed, "btnOK")
         Assert.Equal(1, RowCount())
         Assert.Equal("127.0.0.1", Setting("RGs", "RG1"))
 
         Menu("ModifySelectedRGToolStripMenuItem")
         ed = WaitForm("frmEditRG")
-        Assert.Equal("127.0.0.1", Ui(ed, Function() App.Control(Of TextBox)(ed, "txtRGIPAddress").Text))
-        Ui(ed, Sub() App.Control(Of TextBox)(ed, "txtRGName").Text = "RG2")
+        Assert.Equal("127.0.0.1", Ui(Function() App.Control(Of TextBox)(ed, "txtRGIPAddress").Text))
+        Ui(Sub() App.Control(Of TextBox)(ed, "txtRGName").Text = "RG2")
         Click(ed, "btnOK")
         Assert.Equal(1, RowCount())
         Assert.Equal("", Setting("RGs", "RG1"))
@@ -285,7 +285,7 @@ Public Class RTT8700Tests
 
         Menu("ModifySelectedRGToolStripMenuItem")
         ed = WaitForm("frmEditRG")
-        Ui(ed, Sub() App.Control(Of CheckBox)(ed, "chkDeleteRG").Checked = True)
+        Ui(Sub() App.Control(Of CheckBox)(ed, "chkDeleteRG").Checked = True)
         App.Answer = DialogResult.OK
         Click(ed, "btnOK")
         Assert.Equal(0, RowCount())
@@ -300,10 +300,10 @@ Public Class RTT8700Tests
         Start()
         Menu("AddNewRGToolStripMenuItem")
         Dim ed As Form = WaitForm("frmEditRG")
-        Ui(ed, Sub()
-                         App.Control(Of TextBox)(ed, "txtRGName").Text = "RG2"
-                         App.Control(Of TextBox)(ed, "txtRGIPAddress").Text = "127.0.0.1"
-                     End Sub)
+        Ui(Sub()
+            App.Control(Of TextBox)(ed, "txtRGName").Text = "RG2"
+            App.Control(Of TextBox)(ed, "txtRGIPAddress").Text = "127.0.0.1"
+        End Sub)
         Click(ed, "btnOK")
         Assert.Contains("IP 127.0.0.1 already in use", App.Seen)
         Assert.Equal(1, RowCount())
@@ -316,14 +316,14 @@ Public Class RTT8700Tests
         Start()
         Menu("OptionsToolStripMenuItem")
         Dim op As Form = WaitForm("frmOptions")
-        Assert.Equal("10", Ui(op, Function() App.Control(Of TextBox)(op, "txtRingFiles").Text))
-        Ui(op, Sub() App.Control(Of TextBox)(op, "txtMaxLoggingSize").Text = "many")
+        Assert.Equal("10", Ui(Function() App.Control(Of TextBox)(op, "txtRingFiles").Text))
+        Ui(Sub() App.Control(Of TextBox)(op, "txtMaxLoggingSize").Text = "many")
         Click(op, "btnOK")
         Assert.Contains("Field MaxLoggingSize with value =many is not numeric", App.Seen)
-        Ui(op, Sub()
-                         App.Control(Of TextBox)(op, "txtMaxLoggingSize").Text = "3"
-                         App.Control(Of CheckBox)(op, "chkDisplayMessages").Checked = True
-                     End Sub)
+        Ui(Sub()
+            App.Control(Of TextBox)(op, "txtMaxLoggingSize").Text = "3"
+            App.Control(Of CheckBox)(op, "chkDisplayMessages").Checked = True
+        End Sub)
         Click(op, "btnOK")
         Assert.Equal("3", Setting("options", "txtMaxLoggingSize"))
         Assert.Equal("True", Setting("options", "chkDisplayMessages"))
@@ -335,18 +335,18 @@ Public Class RTT8700Tests
         Reg("RGs", "RG1", "127.0.0.1")
         Reg("Setting", "CatOns-RG1", "9")
         Start()
-        Ui(form, Sub()
-                           Dim c As CheckBox = App.Control(Of CheckBox)(form, "chkCats")
-                           c.Checked = False
-                           GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
-                       End Sub)
+        Ui(Sub()
+            Dim c As CheckBox = App.Control(Of CheckBox)(form, "chkCats")
+            c.Checked = False
+            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(c, {EventArgs.Empty})
+        End Sub)
         Dim co As Form = WaitForm("frmCatOns")
-        Ui(co, Sub()
-                         Dim l As CheckedListBox = App.Control(Of CheckedListBox)(co, "lstCats")
-                         Assert.Equal({"9"}, l.CheckedItems.Cast(Of String)().Select(Function(s) s.Split(ControlChars.Tab)(0)))
-                         l.SetItemChecked(0, True)
-                         l.SetItemChecked(2, True)
-                     End Sub)
+        Ui(Sub()
+            Dim l As CheckedListBox = App.Control(Of CheckedListBox)(co, "lstCats")
+            Assert.Equal({"9"}, l.CheckedItems.Cast(Of String)().Select(Function(s) s.Split(ControlChars.Tab)(0)))
+            l.SetItemChecked(0, True)
+            l.SetItemChecked(2, True)
+        End Sub)
         Click(co, "btnOk")
         Assert.Equal("5 9 17", Setting("Setting", "CatOns-RG1"))
     End Sub
@@ -394,7 +394,7 @@ Public Class RTT8700Tests
         dlg.SelectedPath = folder
         form.Controls(0).BeginInvoke(New Action(Sub() Menu(menuName)))
         Dim box As Form = WaitForm("DialogForm")
-        Ui(box, Sub() box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick())
+        Ui(Sub() box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick())
     End Sub
 
     <Fact>
