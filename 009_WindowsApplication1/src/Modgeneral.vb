@@ -89,7 +89,7 @@ Module Modgeneral
             SFTPBinDir = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\70DBC326-7505-4913-A0C1-C6BD87C1859D_is1", "InstallLocation", Nothing)
             SFTPUninstallString = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\70DBC326-7505-4913-A0C1-C6BD87C1859D_is1", "UninstallString", Nothing)
             BzipBinDir = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\GnuWin32\Bzip2", "InstallPath", Nothing)
-            BzipUninstallString = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall\Bzip2-1.0.5_is1", "UninstallString", Nothing)
+            BzipUninstallString = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\Bzip2-1.0.5_is1", "UninstallString", Nothing)
             IxlariaPath = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\IXLARIA", "InstallDir", Nothing)
             PeldaRioPath = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\PELDARIO", "InstallDir", Nothing)
             FadePath = getRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\FADE", "InstallDir", Nothing)
@@ -396,11 +396,10 @@ Module Modgeneral
                         strArryInst = Split(strOutInst, vbCrLf)
                         Dim lineInst As String
                         For Each lineInst In strArryInst
-                            detach = False
                             ' Any trimmed line ending in a letter counts as a drive letter line,
-                            ' and driveLet keeps the last one matched. detach is reset on every
-                            ' such line. Unless the FENNOTIX.INFO marker is found, which exits the
-                            ' loop, the decision comes from the last matching line only.
+                            ' and driveLet keeps the last one matched. The unit is detached when
+                            ' the FENNOTIX.INFO marker is found, which exits the loop, or when the
+                            ' ImDisk box is checked.
                             Dim am2 As System.Text.RegularExpressions.Match = Regex.Match(lineInst.Trim, "([A-Z])$", RegexOptions.IgnoreCase)
                             If am2.Success Then
                                 driveLet = am2.Groups(1).Value.ToUpper
