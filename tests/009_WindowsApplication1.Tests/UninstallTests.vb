@@ -76,6 +76,12 @@ Public Class UninstallTests
         Return sb.CopyStub("unins000.exe", Path.Combine(sb.Root, folder), name)
     End Function
 
+    ''' <summary>Mono ties a form to its thread only once its handle is made; until then Invoke runs on the caller.</summary>
+    Private Sub Start()
+        form = App.Start(GetType(WindowsApplication1.FormMain).Assembly, "FormMain")
+        Assert.True(App.WaitUntil(Function() form.InvokeRequired, 30000))
+    End Sub
+
     Private Function Box(ByVal name As String) As CheckBox
         Return App.Control(Of CheckBox)(form, name)
     End Function
@@ -86,7 +92,7 @@ Public Class UninstallTests
 
     ''' <summary>Starts the program, ticks the boxes as the user would, and runs the removal to its end.</summary>
     Private Sub Uninstall(ByVal ParamArray boxes() As String)
-        form = App.Start(GetType(WindowsApplication1.FormMain).Assembly, "FormMain")
+        Start()
         For Each b As String In boxes
             App.OnUi(form, Sub() Box(b).Checked = True)
         Next
@@ -166,7 +172,7 @@ Public Class UninstallTests
     <Fact>
     Public Sub Load_ImDiskMarkedForDelete_OffersNoDriverRemoval()
         sb.Reg("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\services\ImDisk", "DeleteFlag", 1)
-        form = App.Start(GetType(WindowsApplication1.FormMain).Assembly, "FormMain")
+        Start()
 
         Assert.Equal("ImDisk Virtual Disk Driver (Not Installed)", App.OnUi(form, Function() Box("cbImDisk").Text))
         Assert.False(App.OnUi(form, Function() Box("cbImDisk").Enabled OrElse Box("cbTracedata").Visible OrElse Box("cbSecurity").Visible))
@@ -174,7 +180,7 @@ Public Class UninstallTests
 
     <Fact>
     Public Sub ConfigBox_Cancelled_StaysUnticked()
-        form = App.Start(GetType(WindowsApplication1.FormMain).Assembly, "FormMain")
+        Start()
         App.Answer = DialogResult.Cancel
 
         App.OnUi(form, Sub() Box("cbConfig").Checked = True)
