@@ -139,9 +139,13 @@ Public Class App
                       f = FindForm(mainForm)
                       Return f IsNot Nothing AndAlso f.IsHandleCreated AndAlso f.Visible
                   End Function, 60000)
-        ' Mono shows the form before its Load has ended: a call through its queue waits for it.
-        If f IsNot Nothing Then OnUi(f, Sub()
-                                        End Sub)
+        ' Mono shows the form before it is tied to its thread and before its Load has ended: once
+        ' tied, a call through its queue waits for the Load.
+        If f IsNot Nothing Then
+            WaitUntil(Function() UiTarget(f).InvokeRequired, 10000)
+            OnUi(f, Sub()
+                    End Sub)
+        End If
         Return f
     End Function
 
