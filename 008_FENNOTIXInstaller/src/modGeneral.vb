@@ -588,7 +588,7 @@ Module modGeneral
     ''' status starts at 1, so a missing SetupThirdParty.exe or a failed launch is reported just
     ''' like a non-zero exit code. WaitForExit(-1) waits without limit.
     ''' </summary>
-    Public Sub installThirdPartySW()
+    Public Function installThirdPartySW() As Boolean
         Dim mysqlinstallproc As New Process()
         Dim myProcessStartInfo As New ProcessStartInfo()
         Dim status As Integer = 1
@@ -613,13 +613,14 @@ Module modGeneral
         Else
             log("Done.")
         End If
-    End Sub
+        Return status = 0
+    End Function
 
     ''' <summary>
     ''' status starts at 1, so a missing SetupApplications.exe or a failed launch is reported as a
     ''' problem too.
     ''' </summary>
-    Public Sub installFENNOTIXApplications()
+    Public Function installFENNOTIXApplications() As Boolean
         Dim osvtminstallproc As New Process()
         Dim myProcessStartInfo As New ProcessStartInfo()
         Dim status As Integer = 1
@@ -644,7 +645,8 @@ Module modGeneral
         Else
             log("Done.")
         End If
-    End Sub
+        Return status = 0
+    End Function
 
     ''' <summary>
     ''' Lists ImDisk units with "imdisk -l", then asks each unit for its mount point. Returns the
@@ -1120,8 +1122,8 @@ Module modGeneral
                 myProcessStartInfo.FileName = modData.FENNOTIXInstallDir & "\configure_TM.bat"
                 myProcessStartInfo.WorkingDirectory = modData.FENNOTIXInstallDir
                 ' The redirection is passed as arguments and is carried out by cmd running the
-                ' batch file. The log path is unquoted, so it must not contain spaces.
-                myProcessStartInfo.Arguments = " > " & configureLogFile & " 2>&1"
+                ' batch file. The log path is quoted, so it keeps its spaces and backslashes.
+                myProcessStartInfo.Arguments = " > """ & configureLogFile & """ 2>&1"
                 myProcess = Process.Start(myProcessStartInfo)
                 myProcess.WaitForExit()
                 log("Checking configuration logs...")
@@ -1558,9 +1560,8 @@ Module modGeneral
                 inTreeNode.Text = modData.RemoteWebAccessEnabled.ToString
             End If
             If inXmlNode.ParentNode.Name.ToLower = "daysinrear" Then
-                modData.DaysInRear = CInt(inXmlNode.InnerText.Trim)
                 Try
-                    modData.DaysInRear = modData.DaysInRear
+                    modData.DaysInRear = CInt(inXmlNode.InnerText.Trim)
                     ' Zero or a negative number falls back to 7.
                     If modData.DaysInRear <= 0 Then
                         modData.DaysInRear = 7
@@ -1634,10 +1635,10 @@ Module modGeneral
             End If
         Next
         If nodeChecked = False Then
-            TreeView.Nodes.Remove(treeNode)
+            treeNode.Remove()
             Exit Function
         End If
-        For Each tn As TreeNode In treeNode.Nodes
+        For Each tn As TreeNode In New System.Collections.ArrayList(treeNode.Nodes)
             If tn.Nodes.Count > 0 Then
 
                 CheckAllChildNodes(TreeView, tn)

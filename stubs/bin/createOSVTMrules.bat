@@ -1,0 +1,4 @@
+#!/bin/sh
+# Stand-in for the install's createOSVTMrules.bat, which creates the security rules: records its
+# call as a line in the file that STUB_CALLS names, and succeeds.
+[ -z "$STUB_CALLS" ] || echo "$(basename "$0") $*" >> "$STUB_CALLS"
