@@ -8,7 +8,7 @@ Public Class clsCAPLogger
 
     Public ActualFileName As String
     Dim c_BinStream As System.IO.FileStream
-    Dim c_FileName As String = "" 'FN used to create BinStream
+    Public c_FileName As String = "" 'FN used to create BinStream
 
 
     Dim c_Cnt As Integer = 0
@@ -115,6 +115,13 @@ Public Class clsCAPLogger
     Public Sub Close()
         c_LastPostionWritten = 0
         c_BinStream.Close()
+    End Sub
+    Public Sub Flush()
+        c_BinStream.Flush()
+    End Sub
+    Public Sub RemoveFile()
+        Close()
+        KillFile(ActualFileName)
     End Sub
 
     ''' <summary>

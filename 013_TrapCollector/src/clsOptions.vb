@@ -388,7 +388,7 @@ Public Class clsOptions
         Dim xStart As Integer
         xStart = Left + 60
         ' Buttons start at Left + 60 and step 80 across: 85, 165, 245 with the default Left.
-        For Each x As String In InitArray("OK|Cancel|New Profile")
+        For Each x As String In InitArray("OK", "Cancel", "New Profile")
             Dim btnControl As New Button
             c_Parent.Controls.Add(btnControl)
             btnControl.Top = Top + 15

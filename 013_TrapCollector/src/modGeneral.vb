@@ -1232,7 +1232,7 @@ Module modGeneral
         Dim logger As New clsCSVLogger(FileName, line)
         For Each row As DataRow In DT.Rows
             line = ""
-            For Each data In row.ItemArray
+            For Each data As Object In row.ItemArray
                 If data Is Nothing Then
                     line &= ","
                 Else
@@ -1261,7 +1261,7 @@ Module modGeneral
         End If
         For Each row As DataRow In DT.Rows
             line = ""
-            For Each data In row.ItemArray
+            For Each data As Object In row.ItemArray
                 If data Is Nothing Then
                     line &= ","
                 Else
@@ -1514,7 +1514,7 @@ Module modGeneral
     ''' len 10 and "..." gives five characters, a space and "...". len must be at least
     ''' Append.Length+2.
     ''' </summary>
-    Public Function TruncateStr(ByVal s As String, ByVal len As Integer, ByVal Append As String) As String
+    Public Function TruncateStr(ByVal s As String, ByVal len As Integer, Optional ByVal Append As String = "") As String
         If s.Length < len Then Return s
         Return Mid(s, 1, len - Append.Length - 2) & " " & Append
     End Function
@@ -1776,6 +1776,15 @@ Module modGeneral
     End Function
 
     ''' <summary>
+    ''' A folder given as this computer's administrative share (\\host\d$\dir) in its local drive
+    ''' form (d:\dir); any other path as it is.
+    ''' </summary>
+    Public Function GetLocalDrive(ByVal Dir As String) As String
+        Dim m As Match = Regex.Match(Dir, "^\\\\([^\\]+)\\([a-z])\$(.*)$", RegexOptions.IgnoreCase)
+        If m.Success AndAlso (m.Groups(1).Value = Environment.MachineName Or m.Groups(1).Value = "localhost") Then Return m.Groups(2).Value & ":" & m.Groups(3).Value
+        Return Dir
+    End Function
+    ''' <summary>
     ''' A new directory is not write-tested. An existing one is tested by writing and deleting
     ''' t.tmp, which replaces any file of that name.
     ''' </summary>
@@ -1947,11 +1956,13 @@ Module modGeneral
     End Function
 
     ''' <summary>
-    ''' Takes the second underscore field and turns "-" back into ":", since Windows file names
-    ''' cannot hold ":". "t_fe80-1_x" gives "fe80:1". Names with no underscore throw.
+    ''' Takes the second underscore field of the file name and turns "-" back into ":", since
+    ''' Windows file names cannot hold ":". "t_fe80-1_x" gives "fe80:1". A name with no underscore
+    ''' gives IP8.
     ''' </summary>
     Public Function getIPAddressFromFileName(ByVal fname As String) As String
-        Dim s() As String = Split(fname, "_")
+        Dim s() As String = Split(IO.Path.GetFileName(fname), "_")
+        If s.Length < 2 Then Return IP8
         If s(1).Contains("-") Then Return s(1).Replace("-", ":")
         Return s(1)
     End Function

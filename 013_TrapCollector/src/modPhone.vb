@@ -88,13 +88,14 @@ Module modPhone
 
         Cnt = Start
         Dim DT As New DataTable("traps")
+        Dim ctl As String = modPhone.ctl
 
-        ' The first report byte is the protocol version. 0 keeps the current layout, 1 switches to
-        ' the IPv6 layout, and anything higher is rejected.
+        ' The first report byte is the protocol version. 0 keeps the current layout, 1 takes the
+        ' IPv6 layout for this report, and anything higher is rejected.
         If Ar(Start) = 1 Then
             ctl = ctlV6
         ElseIf Ar(Start) > 1 Then
-            Log("invalid  -- protocol = " & protocol_version & "String = " & DumpAr(Ar, Start, Ar.Length, True))
+            Log("invalid  -- protocol = " & Ar(Start) & "String = " & DumpAr(Ar, Start, Ar.Length, True))
             Exit Sub
         End If
 
@@ -188,8 +189,8 @@ Module modPhone
             End If
 
         Catch ex As Exception
-            Log("SaveTrapData", ex.Message)
-            Log("SaveTrapData", DumpAr(Ar, Start, Ar.Length, True))
+            Log("SaveTrapData " & ex.Message)
+            Log("SaveTrapData " & DumpAr(Ar, Start, Ar.Length, True))
         End Try
 
     End Sub
@@ -271,7 +272,7 @@ Module modPhone
         End If
         Dim Parm() As String
         Dim Sql As String
-        If DB.TablePresent("traps") Then DB.Execute(FormSQL("Drop Table %ttrap"), False)
+        If DB.TablePresent("traps") Then DB.Execute(FormSQL("Drop Table %ttraps"), False)
         Dim Map As String = ",T>,D|,U>,I"
 
         Sql = "idx,A|"
