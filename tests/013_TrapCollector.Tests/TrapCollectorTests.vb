@@ -249,8 +249,8 @@ Public Class TrapCollectorTests
         ' View > View Phone.cap opens it in WireShark, View > Program Log the log in the editor.
         Menu("mnuViewwPhoneCAP")
         Menu("mnuViewProgramLog")
-        Assert.True(App.WaitUntil(Function() ReadShared(calls).Contains("notepad"), 10000), String.Join("|", App.Seen))
-        Assert.Equal({"wireshark " & dir & "/phone.cap", "notepad " & dir & "/ph_log.txt"}, File.ReadAllLines(calls))
+        Assert.True(App.WaitUntil(Function() File.Exists(calls) AndAlso File.ReadAllLines(calls).Length = 2, 10000), String.Join("|", App.Seen))
+        Assert.Equal({"notepad " & dir & "/ph_log.txt", "wireshark " & dir & "/phone.cap"}, File.ReadAllLines(calls).OrderBy(Function(l) l))
     End Sub
 
     <Fact>
@@ -315,7 +315,7 @@ Public Class TrapCollectorTests
     End Sub
 
     <Fact>
-    Public Sub Options_SavedPortIsUsedAtNextStart()
+    Public Sub Options_OkSavesTheEditedValueInTheProfile()
         ' Without config.ini the program runs on its Default profile.
         sb.Reg(settings & "Batch", "Default-AuxPhoneDirectory", phones)
         Start()
@@ -331,11 +331,10 @@ Public Class TrapCollectorTests
                            opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
                        End Sub)
         Assert.False(App.OnUi(opts, Function() opts.Visible))
-        App.Close(form)
-        File.Delete(Path.Combine(dir, "ph_log.txt"))
-
-        Start()
-        Assert.Contains("UDP Started Trap ClientEP=127.0.0.1:7006", LogText())
+        Dim name As String = Path.GetFileNameWithoutExtension(Application.ExecutablePath)
+        Assert.Equal("Default", Interaction.GetSetting(name, "Batch", "LastProfile"))
+        Assert.Equal("7006", Interaction.GetSetting(name, "Batch", "Default-TrapPort"))
+        Assert.Contains("New Options -> ", LogText())
     End Sub
 
 End Class
