@@ -140,7 +140,10 @@ Public Class TrapCollectorTests
         Dim exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "TrapCollector.exe")
         ' Under Linux -path= takes a folder relative to the program's own.
         Dim rel As String = String.Concat(Enumerable.Repeat("../", Path.GetDirectoryName(exe).Split("/"c).Length - 1)) & dir.TrimStart("/"c)
-        proc = Process.Start(New ProcessStartInfo("mono", """" & exe & """ -path=" & rel) With {.UseShellExecute = False})
+        Dim psi As New ProcessStartInfo("mono", """" & exe & """ -path=" & rel) With {.UseShellExecute = False}
+        ' Mono keeps HKCU, where the settings go, under $HOME/.mono/registry: the run gets its own.
+        psi.EnvironmentVariables("HOME") = sb.Folder("home")
+        proc = Process.Start(psi)
         Assert.True(App.WaitUntil(Function() LogText().Contains("UDP Started Trap ClientEP=127.0.0.1:7005"), 30000), LogText())
 
         Send(7005, Hex(Trap1))
