@@ -83,15 +83,28 @@ Public Class Sandbox
         End Using
     End Sub
 
+    Private Shared Sub ClearValues(ByVal k As RegistryKey)
+        If k Is Nothing Then Return
+        For Each name As String In k.GetValueNames()
+            k.DeleteValue(name, False)
+        Next
+        For Each name As String In k.GetSubKeyNames()
+            Using sk As RegistryKey = k.OpenSubKey(name, True)
+                ClearValues(sk)
+            End Using
+        Next
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
-        ' HKLM keys go with their product key; in HKCU only the values go, since Mono fails later
-        ' writes of the same process under a key deleted beneath it.
+        ' HKLM keys go with their product key; in HKCU the program's settings key is emptied of
+        ' values (its own saved settings too) but stays, since Mono fails later writes of the same
+        ' process under a key deleted beneath it.
         For Each kv As String() In regValues
             Dim parts() As String = kv(0).Split("\"c)
             Try
                 If parts(0) = "HKEY_CURRENT_USER" Then
-                    Using k As RegistryKey = Registry.CurrentUser.OpenSubKey(String.Join("\", parts, 1, parts.Length - 1), True)
-                        If k IsNot Nothing Then k.DeleteValue(kv(1), False)
+                    Using k As RegistryKey = Registry.CurrentUser.OpenSubKey(String.Join("\", parts, 1, Math.Min(3, parts.Length - 1)), True)
+                        ClearValues(k)
                     End Using
                 Else
                     Registry.LocalMachine.DeleteSubKeyTree(String.Join("\", parts, 1, Math.Min(2, parts.Length - 1)), False)
