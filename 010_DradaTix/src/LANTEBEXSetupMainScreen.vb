@@ -417,7 +417,7 @@ Public Class LANTEBEXSetupMainScreen
                     logEvent("INFO: Installing Apache HTTP Server...")
                     ' The target folder passed with /DIR is inside TARGET_INSTALL_DIR, which may
                     ' be on another drive than ProgramFilesDir.
-                    APACHECMD = "/VERYSILENT /SP /NORESTART /SUPPRESSMSGBOXES /DIR=""" & TARGET_INSTALL_DIR & "\Apache Software Foundation\Apache2.4\"""
+                    APACHECMD = "/VERYSILENT /SP /NORESTART /SUPPRESSMSGBOXES /DIR=""" & TARGET_INSTALL_DIR & "\Apache Software Foundation\Apache2.4"""
                     Dim myProcess As Process = System.Diagnostics.Process.Start(WhereApache, APACHECMD)
                     myProcess.WaitForExit(-1)
                     wait(3000)
