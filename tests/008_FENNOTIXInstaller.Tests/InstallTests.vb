@@ -48,11 +48,18 @@ Public Class InstallTests
         GetType(FENNOTIXInstaller.FormMain).Assembly.GetType("FENNOTIXInstaller.modData").TypeInitializer.Invoke(Nothing, Nothing)
     End Sub
 
-    ''' <summary>Part 010's SetupThirdParty.exe, which takes -s: here a stand-in that exits with the code given.</summary>
+    ''' <summary>
+    ''' Part 010's SetupThirdParty.exe, which 008 runs with -s: it ends with 0 where its install.ini offers
+    ''' nothing to install, and with 1 where there is no install.ini.
+    ''' </summary>
     Private Sub ThirdPartySetup(ByVal exitCode As Integer)
-        sb.WriteFile("drv/FENNOTIX/SetupThirdParty.exe", "#!/bin/sh" & vbLf & "echo ""SetupThirdParty.exe $*"" >> ""$STUB_CALLS""; exit " & exitCode & vbLf)
-        Process.Start("chmod", "+x """ & Path.Combine(inst, "SetupThirdParty.exe") & """").WaitForExit()
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SetupThirdParty.exe"), Path.Combine(inst, "SetupThirdParty.exe"), True)
+        If exitCode = 0 Then File.WriteAllText(Path.Combine(inst, "install.ini"), "") Else File.Delete(Path.Combine(inst, "install.ini"))
     End Sub
+
+    Private Function ThirdPartyLog() As String
+        Return File.ReadAllText(Path.Combine(inst, "Log", "third_party_install.log"))
+    End Function
 
     ''' <summary>install.xml with values that Load corrects, and further nodes before DBPartition.</summary>
     Private Sub XmlFile(ByVal folder As String, ByVal more As String)
@@ -102,7 +109,7 @@ Public Class InstallTests
 
         Assert.Equal({"Complete", "Complete", "Complete"}, Status())
         Dim c() As String = Calls()
-        Assert.Contains("SetupThirdParty.exe -s", c)
+        Assert.Contains("INFO: No Third Party software to install.", ThirdPartyLog())
         Assert.Contains("SetupApplications.exe -s", c)
         Assert.Contains("mkuser.bat tracedata pw1", c)
         Dim xml As String = File.ReadAllText(cfgXml)
@@ -129,6 +136,7 @@ Public Class InstallTests
 
         Assert.Equal({"Errored", "Aborted", "Aborted"}, Status())
         Assert.Contains("Problem installing third party applications!", App.Seen)
+        Assert.Contains("install.ini", ThirdPartyLog())
         Assert.DoesNotContain(Calls(), Function(l) l.StartsWith("SetupApplications.exe") OrElse l.StartsWith("configure_TM.bat") OrElse l.StartsWith("mkuser.bat"))
         Assert.Equal("Stopped", File.ReadAllText(Path.Combine(svc, "Apache2.4")))
         Assert.Contains(File.ReadAllLines(Directory.GetFiles(Path.Combine(inst, "Log"), "InstallLog_*.log").Single()), Function(l) l.EndsWith("- Problem installing third party applications!"))
@@ -151,7 +159,8 @@ Public Class InstallTests
 
         Assert.Equal({"Complete", "Complete", "Complete"}, Status())
         Dim c() As String = Calls()
-        Assert.Equal({"mysqld-nt.exe --remove MySQL", "uninstall.bat min", "SetupThirdParty.exe -s"}, c.SkipWhile(Function(l) Not l.StartsWith("mysqld")).Take(3))
+        Assert.Equal({"mysqld-nt.exe --remove MySQL", "uninstall.bat min"}, c.SkipWhile(Function(l) Not l.StartsWith("mysqld")).Take(2))
+        Assert.Contains("INFO: No Third Party software to install.", ThirdPartyLog())
         Assert.False(File.Exists(Path.Combine(svc, "MySQL")))
         Assert.True(plink.HasExited)
         Assert.Contains("ImDisk.exe -a -s 1G -m D: -p /fs:ntfs /q /y", c)
