@@ -128,7 +128,7 @@ Public Class clsCDR
 
     End Function
 
-    Friend Function CDRTask(ByVal DB As DataBase, ByVal Files() As String, ByVal StartIndex As Integer, ByVal FirstTime As Boolean) As Integer
+    Friend Function CDRTask(ByVal DB As DataBase, ByVal Files() As String, ByVal StartIndex As Integer, ByVal FirstTime As Boolean, Optional ByVal DBName As String = Nothing) As Integer
         c_Files = Files
         c_StartFileIDX = StartIndex
         ' Reference tables are seeded from CSV only on the first run, and only when they are
@@ -150,7 +150,7 @@ Public Class clsCDR
         Dim Cnt As Integer = clsDataTables.UpdateDB(dbTable.CDRs, DB, AddressOf SaveCDRs)
         clsDataTables.UpdateDB(dbTable.CDRFiles, DB, AddressOf SaveCDRFiles)
 
-        If Files.Count > 0 Then ARtoFileAgent(Files, Split(DB.DBName, "_")(0), DevType.CDR, "Processed")
+        If Files.Count > 0 Then ARtoFileAgent(Files, If(DBName, Split(DB.DBName, "_")(0)), DevType.CDR, "Processed")
         Return Cnt
     End Function
 

@@ -130,7 +130,7 @@ Public Class clsBatch
             ' All CDR rows for the batch go in one transaction.
             DB.BeginTransaction()
             Dim acdr As New clsCDR(DB)
-            ReturnValue = acdr.CDRTask(DB, Files, NumFilesinDB, FirstTime)
+            ReturnValue = acdr.CDRTask(DB, Files, NumFilesinDB, FirstTime, bt_Options.Opt("DBName"))
             DB.EndTransaction()
             Log("Complete with CDRs path=" & CDRDir)
 
@@ -804,9 +804,9 @@ Public Class clsBatch
                 ' files don't, though every row is bounded by the query limit.
                 If FilesAdded >= NumFilestoRun Then Exit For
 
-                Dim file As String = dr.Item(0).ToString.ToLower
+                Dim file As String = dr.Item(0).ToString
                 If IO.File.Exists(file) Then
-                    If ExistingFileInDB.BinarySearch(IO.Path.GetFileName(file)) < 0 Then
+                    If ExistingFileInDB.BinarySearch(IO.Path.GetFileName(file).ToLower) < 0 Then
                         ReturnGoodFiles.Add(file)
                         FilesAdded += 1
                     Else

@@ -227,14 +227,15 @@ NextFile:
         Dim sIXLARIA As String
         Dim newDirs(2) As String
 
-        dSTD = c_SiteOptions.OptDir("DataDir").ToLower()
-        dIXLARIA = GetLocalDrive(c_SiteOptions.OptDir("DataDir")).ToLower()
+        dSTD = c_SiteOptions.OptDir("DataDir")
+        dIXLARIA = GetLocalDrive(c_SiteOptions.OptDir("DataDir"))
 
-        sSTD = c_SitePath.ToLower()
-        sIXLARIA = GetLocalDrive(c_SitePath).ToLower()
+        sSTD = c_SitePath
+        sIXLARIA = GetLocalDrive(c_SitePath)
 
-        newDirs(0) = sIXLARIA.Replace(dIXLARIA, dIXLARIA & "\" & d)
-        newDirs(1) = sSTD.Replace(dSTD, dSTD & "\" & d)
+        ' The data folder is matched in any letter case; the rest of the path keeps its own.
+        newDirs(0) = Replace(sIXLARIA, dIXLARIA, dIXLARIA & "\" & d, 1, -1, CompareMethod.Text)
+        newDirs(1) = Replace(sSTD, dSTD, dSTD & "\" & d, 1, -1, CompareMethod.Text)
 
         Return newDirs
     End Function

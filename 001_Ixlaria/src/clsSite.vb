@@ -357,7 +357,7 @@ Public Class clsSite
 
                     Select Case partitionMode
                         Case DBPartition.ByWeekByDevice, DBPartition.ByDayByDevice
-                            l = System.IO.Directory.GetFiles(c_SiteOptions.Opt("DBConfigPath") & DirSep & SiteName, SiteName & deviceNAme & "_20*.db3")
+                            l = System.IO.Directory.GetFiles(c_SiteOptions.Opt("DBConfigPath") & DirSep & SiteName, SiteName.ToLower & deviceNAme & "_20*.db3")
                             Array.Reverse(l)
 
                             For Each fn In l
@@ -616,11 +616,11 @@ done:
 
             Dim filesToInsert As New Generic.List(Of String)
             For Each row As DataRow In fileDT.Rows
-                Dim fileName As String = row(0).ToString.ToLower
+                Dim fileName As String = row(0).ToString
 
-                ' Both sides are lower-cased and compared by file name only, so the directory and
+                ' Both names are lower-cased and compared by file name only, so the directory and
                 ' letter case do not affect the match.
-                If IO.File.Exists(fileName) AndAlso processedFiles.BinarySearch(IO.Path.GetFileName(fileName)) < 0 Then
+                If IO.File.Exists(fileName) AndAlso processedFiles.BinarySearch(IO.Path.GetFileName(fileName).ToLower) < 0 Then
                     filesToInsert.Add(fileName)
                 End If
             Next

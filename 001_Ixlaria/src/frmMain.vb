@@ -229,7 +229,7 @@ Public Class frmMain
 
 
     ''' <summary>
-    ''' Arguments are lower-cased before matching, so a -path= value is stored in lower case. Later
+    ''' Arguments are lower-cased before matching; a -path= value keeps its case. Later
     ''' arguments override earlier ones for the mode settings. The returned text lists every
     ''' argument for the startup log.
     ''' </summary>
@@ -239,8 +239,8 @@ Public Class frmMain
 
         Try
 
-            For Each s In Commands
-                s = s.ToLower
+            For Each Arg As String In Commands
+                s = Arg.ToLower
                 s2 &= s & "|"
                 If s.StartsWith("-auto") Then
                     DisplayMode = UserMode.Batch
@@ -255,10 +255,10 @@ Public Class frmMain
                     DisplayMode = UserMode.Batch
                     MasterMode = ProgramMode.Automatic
                     ' Only the text between the first and second "=" is kept.
-                    AppPath = s.Split("=")(1)
-                    ' A path with neither ":" nor "\\" is taken as relative to the program
-                    ' directory. Example: "-path=data" becomes "<exe dir>\data".
-                    If Not (AppPath.Contains(":") Or AppPath.Contains("\\")) Then AppPath = My.Application.Info.DirectoryPath & DirSep & AppPath
+                    AppPath = Arg.Split("=")(1)
+                    ' A path with neither ":" nor "\\" (nor a leading "/") is taken as relative to
+                    ' the program directory. Example: "-path=data" becomes "<exe dir>\data".
+                    If Not (AppPath.Contains(":") Or AppPath.Contains("\\") Or AppPath.StartsWith("/")) Then AppPath = My.Application.Info.DirectoryPath & DirSep & AppPath
                 End If
 
                 'If the Device List is Dynamic override

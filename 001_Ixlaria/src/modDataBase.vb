@@ -33,6 +33,8 @@ Function GetDBFilesName(Name As String, Options As clsBatch.clsBatchOptions, Dev
     TP = Options.Opt("DBType")
     If TP = DB_Type.SQLite.ToString Then
         Dim DeviceName As String = "_" & Device.ToString & "_Files"
+        ' The File Agent (012) keeps the H8K's files under its name OSV.
+        If Device = DevType.H8K Then DeviceName = "_OSV_Files"
         Return Name & DeviceName
     End If
 End Function
@@ -390,8 +392,9 @@ Sub writeQueueFile(batchoptions As clsBatch.clsBatchOptions, fn As String, devic
 
     dateStr = dateStr.Replace("_", "-")
 
-    ' Example: "FileAgent_<DBName>_RG_Pending_daily-entries_yyyy-MM-dd.fa".
-    Dim fileName As String = filepath & "\Queue\FileAgent_" & batchoptions.Opt("DBName") & "_" & device.ToString & "_Pending" & partitionStr & dateStr & ".fa"
+    ' Example: "FileAgent_<DBName>_RG_Pending_daily-entries_yyyy-MM-dd.fa" (the H8K named OSV, as
+    ' the File Agent names it).
+    Dim fileName As String = filepath & "\Queue\FileAgent_" & batchoptions.Opt("DBName") & "_" & If(device = DevType.H8K, "OSV", device.ToString) & "_Pending" & partitionStr & dateStr & ".fa"
     Try
         ' The file is created empty, and an existing one is truncated. A failure is only
         ' logged.
