@@ -38,10 +38,12 @@ Public Class clsLogger
 
             If c_ListBox IsNot Nothing Then
                 If Not c_data.Length = 0 Then
-                    Data = c_data.ToString
-                    ' The buffer is emptied before the write, so lines are not kept for a retry if
-                    ' the append throws.
-                    c_data.Remove(0, c_data.Length)
+                    SyncLock c_data
+                        Data = c_data.ToString
+                        ' The buffer is emptied before the write, so lines are not kept for a retry if
+                        ' the append throws.
+                        c_data.Remove(0, c_data.Length)
+                    End SyncLock
 
                     With c_ListBox
                         For Each a In Split(Data, vbCrLf)
@@ -60,8 +62,10 @@ Public Class clsLogger
                     End With
                 End If
             ElseIf Count Mod 5 = 0 AndAlso Not c_data.Length = 0 Then
-                Data = c_data.ToString
-                c_data.Remove(0, c_data.Length)
+                SyncLock c_data
+                    Data = c_data.ToString
+                    c_data.Remove(0, c_data.Length)
+                End SyncLock
                 ' Without a list box, buffered data is discarded when the log directory does not
                 ' exist.
                 If Directory.Exists(c_Directory) Then File.AppendAllText(Me.FileName, Data)
@@ -105,7 +109,9 @@ Public Class clsLogger
     End Sub
 
     Sub log(ByVal s As String)
-        c_data.AppendLine(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s)
+        SyncLock c_data
+            c_data.AppendLine(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s)
+        End SyncLock
     End Sub
 
     Sub LogDiff(ByVal s As String, ByVal s_old As String, ByVal s_new As String)
@@ -144,7 +150,9 @@ Public Class clsLogger
 
     Sub LogFileOnly(ByVal s As String)
         ' The leading "-" keeps this line out of the list box in Flush.
-        c_data.AppendLine(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s)
+        SyncLock c_data
+            c_data.AppendLine(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s)
+        End SyncLock
     End Sub
 
     Sub LogOnce(ByVal s As String)
@@ -249,8 +257,10 @@ Public Class clsLogger
     Sub Close()
         ' The buffer is cleared even when the file does not exist, so pending lines are then
         ' dropped.
-        If IO.File.Exists(Me.FileName) Then IO.File.AppendAllText(Me.FileName, c_data.ToString)
-        c_data.Remove(0, c_data.Length)
+        SyncLock c_data
+            If IO.File.Exists(Me.FileName) Then IO.File.AppendAllText(Me.FileName, c_data.ToString)
+            c_data.Remove(0, c_data.Length)
+        End SyncLock
     End Sub
 
     Private Sub TestSizeofLog(ByVal FileName As String)

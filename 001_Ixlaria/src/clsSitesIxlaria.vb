@@ -51,8 +51,8 @@ Partial Public Class clsSites
 
     ''' <summary>
     ''' Runs the files as one batch of the Manual site (RTT files as the H8K's traces, captures as
-    ''' an RG's), showing its tables in the grids and writing them to that site's database and
-    ''' CSVs.
+    ''' an RG's), showing its tables in the grids and writing them to that site's database, and
+    ''' the CSVs and the batch's capture into AppPath, where View > Last Generated CAP File looks.
     ''' </summary>
     Public Sub ManuallyProcessFiles(ByVal Files() As String, ByVal FileType As FileType)
         RefreshSites(False)
@@ -67,12 +67,13 @@ Partial Public Class clsSites
         End If
         Dim Options As New clsBatch.clsBatchOptions(Site_Options)
         Options.InitOptions(Site.SiteDirectory & "config.ini", False, False)
-        Dim Batch As New clsBatch(Options, Site.SiteDirectory)
+        Dim Batch As New clsBatch(Options, AppPath)
         With Batch
             .bt_Mode = ProgramMode.UserMode
             .bt_Site = Site
             .bt_Name = Site.SiteName
             .bt_FileType = FileType
+            .bt_CallAssociationCallIDs = New clsIntList
             .bt_CurrentDeviceType = DevType.RG
             If FileType = FileType.RTT Then .bt_CurrentDeviceType = DevType.H8K
             .bt_Opt_Make_Cap_Event_Files = Options.BoolOpt("MakeCapandEventFiles", False)
@@ -104,8 +105,9 @@ Partial Public Class clsSites
     End Sub
 
     ''' <summary>
-    ''' The options dialog for the selected site's config.ini; the values changed are written
-    ''' back to it.
+    ''' The options dialog for the selected site's config.ini, shown on the file's values (its
+    ''' Startup profile, which a dialog made after InitOptions loads); the values changed of the
+    ''' options the file holds are written back to it.
     ''' </summary>
     Public Sub ShowOptionsSelectedSite()
         Dim Site As clsSite = GetSite(SelectedSite)
@@ -113,14 +115,15 @@ Partial Public Class clsSites
             MsgBox("Select a site in the Site Status tab first", MsgBoxStyle.Information, "Site Options")
             Return
         End If
-        Dim Dialog As New clsOptions(Site_Options, "Options for site " & Site.SiteName, "Site-" & Site.SiteName, False)
-        Dialog.InitOptions(Site.SiteDirectory & "config.ini", True)
+        Dim Title As String = "Options for site " & Site.SiteName
+        Call New clsOptions(Site_Options, Title, "Site-" & Site.SiteName, False).InitOptions(Site.SiteDirectory & "config.ini", True)
+        Dim Dialog As New clsOptions(Site_Options, Title, "Site-" & Site.SiteName, False)
         Dim Before As Dictionary(Of String, String) = Dialog.OptionstoHT("")
         Dialog.ShowDialog()
         Dim After As Dictionary(Of String, String) = Dialog.OptionstoHT("")
         For Each Key As String In After.Keys
             If Key = "profile" OrElse After(Key) = Before(Key) Then Continue For
-            SetSiteOption(Site, Key, After(Key), True)
+            SetSiteOption(Site, Key, After(Key))
         Next
     End Sub
 
@@ -131,10 +134,10 @@ Partial Public Class clsSites
     Public Function EditOptionforSite(ByVal SiteName As String, ByVal OptionName As String, ByVal Value As String) As Boolean
         Dim Site As clsSite = GetSite(SiteName)
         If Site Is Nothing Then Return False
-        Return SetSiteOption(Site, OptionName, Value, False)
+        Return SetSiteOption(Site, OptionName, Value)
     End Function
 
-    Private Function SetSiteOption(ByVal Site As clsSite, ByVal OptionName As String, ByVal Value As String, ByVal AddMissing As Boolean) As Boolean
+    Private Function SetSiteOption(ByVal Site As clsSite, ByVal OptionName As String, ByVal Value As String) As Boolean
         Dim fn As String = Site.SiteDirectory & "config.ini"
         If Not IO.File.Exists(fn) Then Return False
         Dim Lines As New List(Of String)(IO.File.ReadAllLines(fn))
@@ -149,10 +152,7 @@ Partial Public Class clsSites
                 Lines(i) = kv(0).Trim & "=" & Value.Trim
             End If
         Next
-        If Not Found Then
-            If Not AddMissing Or Value.Trim = "" Then Return False
-            Lines.Add(OptionName & "=" & Value.Trim)
-        End If
+        If Not Found Then Return False
         IO.File.WriteAllLines(fn, Lines.ToArray)
         Log("Site " & Site.SiteName & " option " & OptionName & "=" & Value.Trim)
         Site.RefreshSiteOptions(Site.c_isRAMDrive)

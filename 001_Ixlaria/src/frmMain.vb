@@ -1073,7 +1073,7 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuViewLastCAPFile_Click(sender As System.Object, e As System.EventArgs) Handles mnuViewLastCAPFile.Click
-        ViewFileinWireShark(AppPath & AppName & "_msg.cap", "")
+        ViewFileinWireShark(AppPath & AppName & "_Msg.cap", "")
     End Sub
 
     ''' <summary>

@@ -643,15 +643,15 @@ Partial Public Module modGeneral
 
     ''' <summary>
     ''' The files picked in an open dialog (none when cancelled). Key names the setting that keeps
-    ''' the folder last used.
+    ''' the folder last used; an empty Key keeps none.
     ''' </summary>
     Public Function OpenMultiFileDialog(ByVal Key As String, ByVal Filter As String, Optional ByVal Multi As Boolean = True) As String()
         Using Dlg As New OpenFileDialog
             Dlg.Filter = Filter
             Dlg.Multiselect = Multi
-            Dlg.InitialDirectory = modMono.GetSetting(AppName, "Dialogs", Key, "")
+            If Key <> "" Then Dlg.InitialDirectory = modMono.GetSetting(AppName, "Dialogs", Key, "")
             If Dlg.ShowDialog <> DialogResult.OK Then Return New String() {}
-            modMono.SaveSetting(AppName, "Dialogs", Key, Path.GetDirectoryName(Dlg.FileName))
+            If Key <> "" Then modMono.SaveSetting(AppName, "Dialogs", Key, Path.GetDirectoryName(Dlg.FileName))
             Return Dlg.FileNames
         End Using
     End Function
