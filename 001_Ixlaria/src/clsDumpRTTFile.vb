@@ -33,6 +33,7 @@ Public Class clsDumpRTTFile
         c_Batch = New clsBatch(c_Options, AppPath)
         c_Files = New clsFiles(c_Batch)
         c_Files.AddFiles(Files, FileType.RTT, 0)
+        c_Batch.bt_Files = c_Files
         c_Reader = New clsRTTReader(c_Batch)
         c_Batch.bt_Events = New clsEvents(c_Batch)
         AddTask("OP_RTT", AddressOf RTTDecoder)
@@ -41,6 +42,7 @@ Public Class clsDumpRTTFile
         c_CSTA = New clsCSTATask(c_Reader, AddressOf CSTADump)
         c_SIP = New clsSIPTask(c_Reader, AddressOf SIPDump)
         c_Reader.ProcessRTTFiles(c_Files, Cnt)
+        c_CSV.Close()
 
     End Sub
     Private Sub AddTask(ByVal FindStr As String, ByVal Decoder As clsRTTReader.d_Task)

@@ -241,7 +241,9 @@ Public Class clsOptions
         End If
         If b.Text.Equals("Cancel") Then
             ' Cancel only hides the form. Nothing is saved, and the edited values stay in the
-            ' controls.
+            ' controls. The dialog result ends a ShowDialog (under Mono it also enables the
+            ' window beneath again).
+            c_Parent.DialogResult = DialogResult.Cancel
             c_Parent.Visible = False
 
         End If
@@ -253,6 +255,7 @@ Public Class clsOptions
             Else
                 SaveOptions(c_Control)
                 lg.LogSplit("New Options -> " & OptionstoStr(False), "|"c, 80)
+                c_Parent.DialogResult = DialogResult.OK
                 c_Parent.Visible = False
             End If
         End If
