@@ -24,13 +24,19 @@ Function GetDB(Name As String, Options As clsBatch.clsBatchOptions, Device As De
 End Function
 
 ''' <summary>
-''' The database that holds the File Agent's (012) Files table for the device: the one it opens
-''' for the device and day D, the H8K's under the File Agent's name OSV. For example
-''' "name_OSV_2016_02_10", or "name_RG" where the site's databases carry no date.
+''' For SQLite this gives, for example, "Name_RG_Files", the File Agent's (012) database of the
+''' device's files; the H8K's is "Name_OSV_Files", as the File Agent names it. Other store types
+''' return Name unchanged.
 ''' </summary>
 Function GetDBFilesName(Name As String, Options As clsBatch.clsBatchOptions, Device As DevType, D As Date) As String
-    If Device <> DevType.H8K Then Return GetDBName(Name, Options, Device, D)
-    Return GetDBName(Name, Options, Device, D).Replace("_" & DevType.H8K.ToString, "_OSV")
+    Dim TP As String
+    GetDBFilesName = Name
+    TP = Options.Opt("DBType")
+    If TP = DB_Type.SQLite.ToString Then
+        Dim DeviceName As String = "_" & Device.ToString & "_Files"
+        If Device = DevType.H8K Then DeviceName = "_OSV_Files"
+        Return Name & DeviceName
+    End If
 End Function
 
 ''' <summary>

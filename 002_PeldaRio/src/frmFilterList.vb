@@ -212,10 +212,9 @@ Public Class frmFilterList
         If Me.Filter = "" Then
             If MsgBox("No items Selected - Are you sure you want to exit", MsgBoxStyle.YesNo, "No items Selected") = MsgBoxResult.No Then Exit Sub
         End If
-        ' Hides rather than closes so the caller can still read Filter, Filters and FilterValues;
-        ' the dialog result ends ShowDialog, which under Mono also enables the main window again.
+        ' Hides rather than closes so the caller can still read Filter, Filters and FilterValues.
+        ' The DialogResult hides the dialog and ends it, after which Mono enables the main window.
         Me.DialogResult = DialogResult.OK
-        Me.Visible = False
 
     End Sub
 

@@ -472,21 +472,21 @@ Partial Public Module modGeneral
 
     ''' <summary>
     ''' Tells the File Agent the state of these files (Processed, Missing, Pending): a queue file
-    ''' FileAgent_&lt;DBName&gt;_&lt;device&gt;_&lt;status&gt;_&lt;time&gt;.fa, each file's HSCode (the hash of its
-    ''' lower-cased name, as the Files table holds it) a line, in the Queue folder of the
-    ''' registry's ConfigPath (as modDataBase.writeQueueFile). WebC is queued as OSUC, H8K as OSV.
+    ''' FileAgent_&lt;DBName&gt;_&lt;device&gt;_&lt;status&gt;_&lt;time&gt;.fa, in the Queue folder
+    ''' of the registry's ConfigPath (as modDataBase.writeQueueFile), a line a file holding its HSCode (the
+    ''' hash of its lower-case name, as the Files table keeps it). WebC is queued as OSUC.
     ''' </summary>
     Public Sub ARtoFileAgent(ByVal Files() As String, ByVal DBName As String, ByVal Device As DevType, ByVal Status As String)
         Dim Dev As String = Device.ToString
         If Dev = "WebC" Then Dev = "OSUC"
-        If Dev = "H8K" Then Dev = "OSV"
+        If Dev = "H8K" Then Dev = "OSV" ' 001's H8K, which the File Agent (012) names OSV
         Dim Key As String = "HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings"
         If Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE") = "AMD64" Then Key = "HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\FENNOTIX\Settings"
         Dim ConfigPath As String = CStr(My.Computer.Registry.GetValue(Key, "ConfigPath", "C:\LANTEBEX"))
         If ConfigPath = "" Then ConfigPath = "C:\LANTEBEX"
         Dim fn As String = ConfigPath & "\Queue\FileAgent_" & DBName & "_" & Dev & "_" & Status.ToLower & "_" & Format(Now, "yyyy-MM-dd_HHmmss_fff") & ".fa"
         Try
-            File.WriteAllLines(fn, Files.Select(Function(f) Path.GetFileName(f).ToLower.GetHashCode.ToString).ToArray)
+            File.WriteAllLines(fn, Files.Select(Function(f) Path.GetFileName(f).ToLower.GetHashCode.ToString))
             Log("Queued " & Files.Length & " " & Status & " files for the File Agent in " & fn)
         Catch ex As Exception
             Log("Error -- Unable to create queue file: " & fn & " " & ex.Message)

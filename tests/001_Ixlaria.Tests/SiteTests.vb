@@ -69,9 +69,8 @@ Public Class SiteTests
             Directory.CreateDirectory(Path.Combine(ix.Site("Site1", False), Format(Ix.T0, "yyyy_MM_dd")))
             Dim rtt As String = Path.Combine(ix.Sb.Folder("Traces"), "oprtt_trace.raw." & Format(Ix.T0, "yyyyMMddHHmmss") & ".000.log")
             Inputs.Rtt(rtt, Ix.T0, "r1@x")
-            ' The File Agent's (012) record of the file: its Files table in the OSV database of the day.
-            ix.Sb.Folder("db", "Site1")
-            Ix.Query(ix.Db("Site1", "OSV"),
+            ' The File Agent's (012) record of the file: the Files table of its OSV (H8K) files database.
+            Ix.Query(Path.Combine(ix.Sb.Folder("db", "Site1"), "site1_OSV_Files.db3"),
                      "create table Files (""Index"" integer primary key autoincrement, File text, File_Date datetime, Device text, HSCode integer, Status text); " &
                      "insert into Files (File, File_Date, Device, Status) values ('" & rtt & "', '" & Format(Ix.T0, "yyyy-MM-dd HH:mm:ss") & "', 'OSV', 'Pending')")
             ix.Start("-auto", "-device=H8K")
