@@ -24,8 +24,9 @@ Function GetDB(Name As String, Options As clsBatch.clsBatchOptions, Device As De
 End Function
 
 ''' <summary>
-''' For SQLite this gives, for example, "Name_RG_Files". Other
-''' store types return Name unchanged.
+''' For SQLite this gives, for example, "Name_RG_Files", the File Agent's (012) database of the
+''' device's files; the H8K's is "Name_OSV_Files", as the File Agent names it. Other store types
+''' return Name unchanged.
 ''' </summary>
 Function GetDBFilesName(Name As String, Options As clsBatch.clsBatchOptions, Device As DevType, D As Date) As String
     Dim TP As String
@@ -33,6 +34,7 @@ Function GetDBFilesName(Name As String, Options As clsBatch.clsBatchOptions, Dev
     TP = Options.Opt("DBType")
     If TP = DB_Type.SQLite.ToString Then
         Dim DeviceName As String = "_" & Device.ToString & "_Files"
+        If Device = DevType.H8K Then DeviceName = "_OSV_Files"
         Return Name & DeviceName
     End If
 End Function
@@ -390,8 +392,9 @@ Sub writeQueueFile(batchoptions As clsBatch.clsBatchOptions, fn As String, devic
 
     dateStr = dateStr.Replace("_", "-")
 
-    ' Example: "FileAgent_<DBName>_RG_Pending_daily-entries_yyyy-MM-dd.fa".
-    Dim fileName As String = filepath & "\Queue\FileAgent_" & batchoptions.Opt("DBName") & "_" & device.ToString & "_Pending" & partitionStr & dateStr & ".fa"
+    ' Example: "FileAgent_<DBName>_RG_Pending_daily-entries_yyyy-MM-dd.fa" (the H8K named OSV, as
+    ' the File Agent names it).
+    Dim fileName As String = filepath & "\Queue\FileAgent_" & batchoptions.Opt("DBName") & "_" & If(device = DevType.H8K, "OSV", device.ToString) & "_Pending" & partitionStr & dateStr & ".fa"
     Try
         ' The file is created empty, and an existing one is truncated. A failure is only
         ' logged.

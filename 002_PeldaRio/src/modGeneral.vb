@@ -479,6 +479,7 @@ Partial Public Module modGeneral
     Public Sub ARtoFileAgent(ByVal Files() As String, ByVal DBName As String, ByVal Device As DevType, ByVal Status As String)
         Dim Dev As String = Device.ToString
         If Dev = "WebC" Then Dev = "OSUC"
+        If Dev = "H8K" Then Dev = "OSV" ' 001's H8K, which the File Agent (012) names OSV
         Dim Key As String = "HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings"
         If Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE") = "AMD64" Then Key = "HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\FENNOTIX\Settings"
         Dim ConfigPath As String = CStr(My.Computer.Registry.GetValue(Key, "ConfigPath", "C:\LANTEBEX"))
@@ -642,15 +643,15 @@ Partial Public Module modGeneral
 
     ''' <summary>
     ''' The files picked in an open dialog (none when cancelled). Key names the setting that keeps
-    ''' the folder last used.
+    ''' the folder last used; an empty Key keeps none.
     ''' </summary>
     Public Function OpenMultiFileDialog(ByVal Key As String, ByVal Filter As String, Optional ByVal Multi As Boolean = True) As String()
         Using Dlg As New OpenFileDialog
             Dlg.Filter = Filter
             Dlg.Multiselect = Multi
-            Dlg.InitialDirectory = modMono.GetSetting(AppName, "Dialogs", Key, "")
+            If Key <> "" Then Dlg.InitialDirectory = modMono.GetSetting(AppName, "Dialogs", Key, "")
             If Dlg.ShowDialog <> DialogResult.OK Then Return New String() {}
-            modMono.SaveSetting(AppName, "Dialogs", Key, Path.GetDirectoryName(Dlg.FileName))
+            If Key <> "" Then modMono.SaveSetting(AppName, "Dialogs", Key, Path.GetDirectoryName(Dlg.FileName))
             Return Dlg.FileNames
         End Using
     End Function
