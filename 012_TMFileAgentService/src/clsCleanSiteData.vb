@@ -67,7 +67,7 @@ Friend Class clsCleanSiteData
         Dim t As String = ""
         StartDateClause = ""
 
-        If Not Db.OpenDB(c_SiteOptions, False, Device, Date.Today) Then
+        If Not Db.OpenFilesDB(c_SiteOptions, False, Device, Date.Today) Then
             Return False
         End If
 

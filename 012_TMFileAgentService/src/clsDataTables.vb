@@ -109,7 +109,13 @@ Public Class clsDataTables
         End If
 
         If Not (DB.isDataBaseOpen) Then
-            If Not (DB.OpenDB(Options, True, Device, D)) Then
+            ' The files database is the File Agent's to make: the analysers' OpenFilesDB only opens it.
+            Dim FilesDB As String = Options.Opt("DBConfigPath") & DirSep & Options.Opt("DBName") & DirSep & GetDBFilesName(Options.Opt("DBName").ToLower(), Options, Device, D) & ".db3"
+            If DB.DBType = DB_Type.SQLite AndAlso Not IO.File.Exists(FilesDB) Then
+                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(FilesDB))
+                Data.SQLite.SQLiteConnection.CreateFile(FilesDB)
+            End If
+            If Not (DB.OpenFilesDB(Options, True, Device, D)) Then
                 Log("Error -- Can not open DataBase " & Name & " -- check options and try again")
                 Return
             End If

@@ -252,7 +252,7 @@ Public Class clsSite
         Dim sqlfilter As String
         Dim count As Integer = 0
 
-        If Not db.OpenDB(SiteOptions, True, Device, Now) Then
+        If Not db.OpenFilesDB(SiteOptions, True, Device, Now) Then
             Log("Error -- Unable to Open Data Base for UpdateDBFilesStatus Site=" & sitename & " dev=" & Device)
             Return 0
         End If
@@ -571,7 +571,7 @@ Public Class clsSite
 
         ' The database is opened with the options held in the Sites registry for this name, not
         ' this instance's SiteOptions field.
-        If Not db.OpenDB(Sites.GetSite(sitename).SiteOptions, True, Device, Now) Then
+        If Not db.OpenFilesDB(Sites.GetSite(sitename).SiteOptions, True, Device, Now) Then
             Log("Error -- Unable to Open Data Base for PostBatchActions Site=" & sitename & " dev=" & Device)
             Return
         End If
@@ -668,7 +668,7 @@ Public Class clsSite
 
             db = GetDB(SiteName, ActualSite.SiteOptions)
 
-            If Not db.OpenDB(ActualSite.SiteOptions, True, Device, Now) Then
+            If Not db.OpenFilesDB(ActualSite.SiteOptions, True, Device, Now) Then
                 Log("Error -- Unable to Open Database for getUnProcessFiles Site=" & SiteName & " dev=" & Device)
                 Return UnProcessed.ToArray
             End If

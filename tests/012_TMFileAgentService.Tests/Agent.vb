@@ -76,7 +76,7 @@ Public Class Agent
     ''' <summary>The rows of the site's Files table for a device, as column name to value.</summary>
     Public Function Rows(ByVal device As String, Optional ByVal where As String = "1=1") As List(Of Dictionary(Of String, Object))
         Dim result As New List(Of Dictionary(Of String, Object))
-        Using c As New SQLiteConnection("Data Source=" & Path.Combine(Box.Root, "db", "site1", "site1_" & device & ".db3"))
+        Using c As New SQLiteConnection("Data Source=" & Path.Combine(Box.Root, "db", "site1", "site1_" & device & "_Files.db3"))
             c.Open()
             Using cmd As New SQLiteCommand("select * from Files where " & where & " order by File", c), r = cmd.ExecuteReader()
                 While r.Read()
