@@ -575,9 +575,9 @@ Public Class clsSite
             Log("Error -- Unable to Open Data Base for PostBatchActions Site=" & sitename & " dev=" & Device)
             Return
         End If
-        ' MaxId is the next auto-increment value minus one. For example, 101 gives 100, and
-        ' FilesToDBDT builds the new rows from that base.
-        MaxId = db.GetAutoIncrement("Files") - 1
+        ' MaxId is the next auto-increment value, the first free Index. For example, 101 gives
+        ' 101, and FilesToDBDT numbers the new rows from there.
+        MaxId = db.GetAutoIncrement("Files")
 
         ' need to take all the files that are going to be processed and
         ' load them into the Base for sitename

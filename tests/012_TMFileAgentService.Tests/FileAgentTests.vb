@@ -69,6 +69,32 @@ Public Class FileAgentTests
     End Sub
 
     <Fact>
+    Public Sub MySqlSite_RecordsTheFilesOfEveryDevice()
+        Using a As New Agent()
+            Dim name As String = "fileagent_" & Guid.NewGuid().ToString("N").Substring(0, 8)
+            Dim rgInbox As String = a.Box.Folder("in", "rg")
+            a.Box.WriteFile("site/config.ini", String.Join(vbCrLf, "DBName=" & name, "DBType=MYSQL", "IP=127.0.0.1", "UserName=root", "Password=",
+                                                         "DataDir=" & a.Data, "AuxRGDirectory=" & rgInbox, "AuxPhoneDirectory=" & a.Inbox, "DBPartition=1", "CleanDaysinRear=10"))
+            For i As Integer = 1 To 2
+                a.Incoming("ph_dev" & i & "_" & Agent.Stamp(0) & ".cap")
+                a.Box.WriteFile(Path.Combine("in", "rg", "rg_" & Agent.Stamp(0) & "_00000000000" & i & ".cap"), "rg")
+            Next
+
+            a.Start()
+            a.WaitRuns(2)
+
+            Using c As New MySql.Data.MySqlClient.MySqlConnection("server=127.0.0.1;user=root;password=;database=" & name)
+                c.Open()
+                Try
+                    Assert.Equal(4L, CLng(New MySql.Data.MySqlClient.MySqlCommand("select count(*) from Files", c).ExecuteScalar()))
+                Finally
+                    Call New MySql.Data.MySqlClient.MySqlCommand("drop database " & name, c).ExecuteNonQuery()
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StatusFile_WithCodes_SetsTheStatusOfThoseFiles()
         Using a As New Agent()
             a.Incoming("ph_dev1_" & Agent.Stamp(0) & ".cap")
