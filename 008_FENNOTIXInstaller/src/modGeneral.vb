@@ -1486,11 +1486,12 @@ Module modGeneral
                     If m.Success Then
                         Dim sint As Integer = CInt(m.Groups(0).Value)
                         If Not modData.RAMDriveManualOverride Then
-                            ' Without the override, the size must lie strictly between
-                            ' RAMDefaultDiskSize and AvailableMemory. With a default of 4 and 16
-                            ' available, 8 is taken and 16 prompts. A value of 4 or less turns
-                            ' RAMDriveSupport off and writes the current RAMDiskSize into the XML.
-                            If sint > modData.RAMDefaultDiskSize Then
+                            ' Without the override, the size must be at least RAMDefaultDiskSize,
+                            ' the size that validateTreeView sets, and below AvailableMemory. With a
+                            ' default of 4 and 16 available, 4 and 8 are taken and 16 prompts. A value
+                            ' below 4 turns RAMDriveSupport off and writes the current RAMDiskSize
+                            ' into the XML.
+                            If sint >= modData.RAMDefaultDiskSize Then
                                 If sint < modData.AvailableMemory Then
                                     log("Setting RAM disk size to " & sint & "GB")
                                     modData.RAMDiskSize = sint

@@ -190,6 +190,27 @@ Public Class InstallTests
         Assert.Empty(App.Seen)
     End Sub
 
+    <Fact>
+    Public Sub EditTree_AnotherValue_KeepsTheRamDriveThatLoadSet()
+        sb.WriteFile("drv/LANTEBEX/Config/Options.ini", "RAMDriveMEMRequirement=1GB" & vbLf & "RAMDefaultDiskSize=1GB" & vbLf)
+        File.WriteAllText(Path.Combine(inst, "install.xml"), File.ReadAllText(Path.Combine(inst, "install.xml")).Replace("<RAMDrive>No", "<RAMDrive>Yes").Replace("16GB", "2GB"))
+        Start()
+        Dim loaded As String() = Tree()
+        Assert.Contains("DBPartition=daily", loaded)
+
+        App.OnUi(form, Sub()
+                           Dim n As TreeNode = App.Control(Of TreeView)(form, "TreeView1").Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(x) x.Text = "RemoteWebAccessEnabled").Nodes(0)
+                           n.BeginEdit()
+                           n.TreeView.Controls.OfType(Of TextBox)().Single().Text = "No"
+                           n.EndEdit(False)
+                       End Sub)
+
+        Assert.True(App.WaitUntil(Function() Tree().Contains("RemoteWebAccessEnabled=No"), 10000), String.Join(", ", Tree()))
+        Assert.Equal(loaded.Select(Function(l) l.Replace("RemoteWebAccessEnabled=Yes", "RemoteWebAccessEnabled=No")), Tree())
+        Assert.True(CBool(GetType(FENNOTIXInstaller.FormMain).Assembly.GetType("FENNOTIXInstaller.modData").GetField("RAMDriveSupport").GetValue(Nothing)))
+        Assert.Contains("   <DBPartition>daily</DBPartition>", File.ReadAllText(Path.Combine(drv, "LANTEBEX/Config/install.xml")))
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         App.Close(form)
         sb.Dispose()
