@@ -457,6 +457,7 @@ Public Class clsOptions
     Private Sub SaveOptions(ByVal Ctl As String)
         Dim c As Control
         Dim xc, cx As String
+        c_ActiveProfile = c_Profile.Text
         For Each ctlx As String In Ctl.Split("|")
             Dim x() As String = ctlx.Split(",")
             c = GetControl(x(1))

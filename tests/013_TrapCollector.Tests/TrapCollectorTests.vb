@@ -340,4 +340,36 @@ Public Class TrapCollectorTests
         Assert.Contains("New Options -> ", LogText())
     End Sub
 
+    <Fact>
+    Public Sub Options_NewProfileIsTheOneSaved()
+        Config()
+        Start()
+        Menu("mnuOptions")
+        Dim opts As Form = Nothing
+        Assert.True(App.WaitUntil(Function()
+                                      opts = App.FindForm("Form")
+                                      Return opts IsNot Nothing AndAlso opts.Visible
+                                  End Function, 10000))
+        ' New Profile asks for the name in an input box.
+        App.OnUi(opts, Sub() opts.BeginInvoke(New Action(AddressOf opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "New Profile").PerformClick)))
+        Dim ask As Form = Nothing
+        Assert.True(App.WaitUntil(Function()
+                                      ask = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form AndAlso f IsNot opts AndAlso f.Visible)
+                                      Return ask IsNot Nothing
+                                  End Function, 10000))
+        App.OnUi(ask, Sub()
+                          ask.Controls.OfType(Of TextBox)().Single().Text = "Lab"
+                          ask.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+                      End Sub)
+        Assert.True(App.WaitUntil(Function() LogText().Contains("Hit New Profile for Options=Trap Dump Options for Profile=Lab"), 10000), LogText())
+        App.OnUi(opts, Sub()
+                           For Each n As String In {"TrapPort", "TracePort", "CleanDaysinRear", "MaxCAPMB", "MaxTraceMB"}
+                               opts.Controls.OfType(Of TextBox)().Single(Function(t) CStr(t.Tag) = n).Text = If(n = "TrapPort", "7006", "9")
+                           Next
+                           opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+                       End Sub)
+        Dim name As String = Path.GetFileNameWithoutExtension(Application.ExecutablePath)
+        Assert.Equal({"Lab", "7006", "7005"}, {"LastProfile", "Lab-TrapPort", "Startup-TrapPort"}.Select(Function(k) Interaction.GetSetting(name, "Batch", k)))
+    End Sub
+
 End Class
