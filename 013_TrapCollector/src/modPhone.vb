@@ -453,8 +453,8 @@ Module modPhone
         Dim AllLines() As String = System.IO.File.ReadAllLines(FileNameIn)
 
         For Each line As String In AllLines
-            ' A marker line starts a new block. The previous block is processed only when the next
-            ' marker arrives.
+            ' A marker line starts a new block. The previous block is processed when the next
+            ' marker arrives, the last one after the loop.
             If line.Contains("___TRACE:__") Then
                 TraceAdd = LastAdd
                 LastAdd = line
@@ -462,30 +462,38 @@ Module modPhone
                 LastAdd = LastAdd & line & " " & vbLf
                 Continue For
             End If
-
-
-            If TraceAdd.StartsWith("___TRACE:__") Then
-                ' Padding moves the marker off index 0, so the "> 0" position checks here and in
-                ' PhoneTracetoCAP succeed.
-                TraceAdd = Space(30) & TraceAdd
-            End If
-            If TraceAdd.Contains("SIP Messages") Then
-                ' Opt_syslog_format is module-wide and is set per block before PhoneTracetoCAP
-                ' reads it.
-                If TraceAdd.Contains("<010>") Then Opt_syslog_format = True Else Opt_syslog_format = False
-                If Opt_syslog_format Then
-                    TraceAdd = Replace(TraceAdd, "<010>", vbLf)
-                    TraceAdd = Replace(TraceAdd, "<013>", vbCr)
-                    TraceAdd = Replace(TraceAdd, "<009>", " ")
-                End If
-                Dim Idx As Integer = TraceAdd.IndexOf("In<----")
-                If Idx > 0 Then PhoneTracetoCAP(TraceAdd, Idx + 7, False, CAP, "") : Cnt = Cnt + 1
-                Idx = TraceAdd.IndexOf("Out--->")
-                If Idx > 0 Then PhoneTracetoCAP(TraceAdd, Idx + 7, True, CAP, "") : Cnt = Cnt + 1
-            End If
+            Cnt = Cnt + TraceBlocktoCAP(TraceAdd, CAP)
         Next
+        Cnt = Cnt + TraceBlocktoCAP(LastAdd, CAP)
 
         CAP.Close()
+        Return Cnt
+    End Function
+
+    ''' <summary>
+    ''' Writes the SIP messages of one trace block and returns how many.
+    ''' </summary>
+    Private Function TraceBlocktoCAP(ByVal TraceAdd As String, ByVal CAP As clsCAPLogger) As Integer
+        Dim Cnt As Integer = 0
+        If TraceAdd.StartsWith("___TRACE:__") Then
+            ' Padding moves the marker off index 0, so the "> 0" position checks here and in
+            ' PhoneTracetoCAP succeed.
+            TraceAdd = Space(30) & TraceAdd
+        End If
+        If TraceAdd.Contains("SIP Messages") Then
+            ' Opt_syslog_format is module-wide and is set per block before PhoneTracetoCAP
+            ' reads it.
+            If TraceAdd.Contains("<010>") Then Opt_syslog_format = True Else Opt_syslog_format = False
+            If Opt_syslog_format Then
+                TraceAdd = Replace(TraceAdd, "<010>", vbLf)
+                TraceAdd = Replace(TraceAdd, "<013>", vbCr)
+                TraceAdd = Replace(TraceAdd, "<009>", " ")
+            End If
+            Dim Idx As Integer = TraceAdd.IndexOf("In<----")
+            If Idx > 0 Then PhoneTracetoCAP(TraceAdd, Idx + 7, False, CAP, "") : Cnt = Cnt + 1
+            Idx = TraceAdd.IndexOf("Out--->")
+            If Idx > 0 Then PhoneTracetoCAP(TraceAdd, Idx + 7, True, CAP, "") : Cnt = Cnt + 1
+        End If
         Return Cnt
     End Function
 

@@ -236,7 +236,7 @@ Public Class TrapCollectorTests
     <Fact>
     Public Sub ConvertTraceToCap_WritesPhoneCapThatViewOpens()
         Config()
-        ' A saved phone trace: a block is converted when the next one begins.
+        ' A saved phone trace: two SIP blocks and one without SIP.
         Dim trace As String = sb.WriteFile("app/phones/PH_127.0.0.9_20140916123456.txt", Invite & "___TRACE:__ 02 Tue Sep 16 12:34:57 2014.456 SIP Messages" & vbLf &
             "In<----127.0.0.2 SIP/2.0 200 OK" & vbCrLf & "To: <sip:100@127.0.0.2>" & vbCrLf & vbCrLf & "___TRACE:__ 03 Tue Sep 16 12:34:58 2014.000 end" & vbLf)
         Start()
@@ -254,6 +254,18 @@ Public Class TrapCollectorTests
         Menu("mnuViewProgramLog")
         Assert.True(App.WaitUntil(Function() File.Exists(calls) AndAlso File.ReadAllLines(calls).Length = 2, 10000), String.Join("|", App.Seen))
         Assert.Equal({"notepad " & dir & "/ph_log.txt", "wireshark " & dir & "/phone.cap"}, File.ReadAllLines(calls).OrderBy(Function(l) l))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertTraceToCap_TakesTheLastBlockToo()
+        Config()
+        Dim trace As String = sb.WriteFile("app/phones/PH_127.0.0.9_20140916123456.txt", Invite & Invite.Replace(" 01 ", " 02 ").Replace("Out--->127.0.0.2 INVITE", "In<----127.0.0.2 BYE"))
+        Start()
+        Menu("mnuTracetoCAP")
+        ChooseFile(trace)
+        Assert.True(App.WaitUntil(Function() LogText().Contains("Complete found "), 10000), LogText())
+        Assert.Contains("Complete found 2 cap records", LogText())
+        Assert.Contains("BYE sip:100@127.0.0.2 SIP/2.0" & vbCrLf & "To: <sip:100@127.0.0.2>", ReadShared(Path.Combine(dir, "phone.cap")))
     End Sub
 
     <Fact>
