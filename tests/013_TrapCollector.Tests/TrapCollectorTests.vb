@@ -236,7 +236,7 @@ Public Class TrapCollectorTests
     <Fact>
     Public Sub ConvertTraceToCap_WritesPhoneCapThatViewOpens()
         Config()
-        ' A saved phone trace: a block is converted when the next one begins.
+        ' A saved phone trace: two SIP blocks and one without SIP.
         Dim trace As String = sb.WriteFile("app/phones/PH_127.0.0.9_20140916123456.txt", Invite & "___TRACE:__ 02 Tue Sep 16 12:34:57 2014.456 SIP Messages" & vbLf &
             "In<----127.0.0.2 SIP/2.0 200 OK" & vbCrLf & "To: <sip:100@127.0.0.2>" & vbCrLf & vbCrLf & "___TRACE:__ 03 Tue Sep 16 12:34:58 2014.000 end" & vbLf)
         Start()
@@ -254,6 +254,18 @@ Public Class TrapCollectorTests
         Menu("mnuViewProgramLog")
         Assert.True(App.WaitUntil(Function() File.Exists(calls) AndAlso File.ReadAllLines(calls).Length = 2, 10000), String.Join("|", App.Seen))
         Assert.Equal({"notepad " & dir & "/ph_log.txt", "wireshark " & dir & "/phone.cap"}, File.ReadAllLines(calls).OrderBy(Function(l) l))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertTraceToCap_TakesTheLastBlockToo()
+        Config()
+        Dim trace As String = sb.WriteFile("app/phones/PH_127.0.0.9_20140916123456.txt", Invite & Invite.Replace(" 01 ", " 02 ").Replace("Out--->127.0.0.2 INVITE", "In<----127.0.0.2 BYE"))
+        Start()
+        Menu("mnuTracetoCAP")
+        ChooseFile(trace)
+        Assert.True(App.WaitUntil(Function() LogText().Contains("Complete found "), 10000), LogText())
+        Assert.Contains("Complete found 2 cap records", LogText())
+        Assert.Contains("BYE sip:100@127.0.0.2 SIP/2.0" & vbCrLf & "To: <sip:100@127.0.0.2>", ReadShared(Path.Combine(dir, "phone.cap")))
     End Sub
 
     <Fact>
@@ -338,6 +350,38 @@ Public Class TrapCollectorTests
         Assert.Equal("Default", Interaction.GetSetting(name, "Batch", "LastProfile"))
         Assert.Equal("7006", Interaction.GetSetting(name, "Batch", "Default-TrapPort"))
         Assert.Contains("New Options -> ", LogText())
+    End Sub
+
+    <Fact>
+    Public Sub Options_NewProfileIsTheOneSaved()
+        Config()
+        Start()
+        Menu("mnuOptions")
+        Dim opts As Form = Nothing
+        Assert.True(App.WaitUntil(Function()
+                                      opts = App.FindForm("Form")
+                                      Return opts IsNot Nothing AndAlso opts.Visible
+                                  End Function, 10000))
+        ' New Profile asks for the name in an input box.
+        App.OnUi(opts, Sub() opts.BeginInvoke(New Action(AddressOf opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "New Profile").PerformClick)))
+        Dim ask As Form = Nothing
+        Assert.True(App.WaitUntil(Function()
+                                      ask = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form AndAlso f IsNot opts AndAlso f.Visible)
+                                      Return ask IsNot Nothing
+                                  End Function, 10000))
+        App.OnUi(ask, Sub()
+                          ask.Controls.OfType(Of TextBox)().Single().Text = "Lab"
+                          ask.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+                      End Sub)
+        Assert.True(App.WaitUntil(Function() LogText().Contains("Hit New Profile for Options=Trap Dump Options for Profile=Lab"), 10000), LogText())
+        App.OnUi(opts, Sub()
+                           For Each n As String In {"TrapPort", "TracePort", "CleanDaysinRear", "MaxCAPMB", "MaxTraceMB"}
+                               opts.Controls.OfType(Of TextBox)().Single(Function(t) CStr(t.Tag) = n).Text = If(n = "TrapPort", "7006", "9")
+                           Next
+                           opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+                       End Sub)
+        Dim name As String = Path.GetFileNameWithoutExtension(Application.ExecutablePath)
+        Assert.Equal({"Lab", "7006", "7005"}, {"LastProfile", "Lab-TrapPort", "Startup-TrapPort"}.Select(Function(k) Interaction.GetSetting(name, "Batch", k)))
     End Sub
 
 End Class
