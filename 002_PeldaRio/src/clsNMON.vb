@@ -114,6 +114,8 @@ Public Class clsNMON
     Public Sub MakeGraph(ByVal Name As String, ByVal Pid As Integer, ByVal Type As String, ByVal YAxis As String, ByVal Title As String, ByVal GraphTitle As String)
         Dim dt = DataTables.InitDT(Name, "Idx,A|Date,D,20,10|Count,F,,10")
         For Each Row As DataRow In c_Batch.bt_Events.GetDT.Rows
+            ' Only the nmon rows hold a process id; other logs opened with it share the table.
+            If Row(clsEvents.Evt_FileType).ToString <> FileType.NMON.ToString Then Continue For
             Dim iPid As Integer = CInt(Row(6))
             ' Equals is ordinal even under Option Compare Text, so Type must match the stored text
             ' exactly.

@@ -1,0 +1,25 @@
+Imports System.Drawing
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports PeldaRio
+
+''' <summary>Issue 22: nmon with other logs, skunk logs, Rapid Stat texts, the site menu, filters with brackets.</summary>
+Partial Public Class PeldaRioTests
+
+    <Fact>
+    Public Sub NmonOpenedWithAnotherLog_GraphsItsProcesses()
+        File.WriteAllText(Path.Combine(logs, "oscuc_node1.log"), UcLog(#3/5/2024 10:00:00 AM#))
+        File.WriteAllText(Path.Combine(logs, "host_nmon.csv"),
+            "ZZZZ,T0001,10:00:00,05-MAR-2024" & vbLf &
+            "UARG,T0001,1234,java,/opt/symphonia-daemon-current/bin/java" & vbLf &
+            "TOP,1234,T0001,5.50,4.00,1.50,20480,10240" & vbLf &
+            "ZZZZ,T0002,10:01:00,05-MAR-2024" & vbLf &
+            "TOP,1234,T0002,7.25,5.00,2.25,20480,10300" & vbLf)
+        Start()
+        App.OnUi(form, Sub() form.ProcessBatch(logs, Nothing, modData.FileType.Unknown, False))
+
+        Assert.Contains("CPU1234", Tabs())
+        Assert.Contains("MEM1234", Tabs())
+    End Sub
+
+End Class
