@@ -982,6 +982,8 @@ Public Class frmMain
                 c_MasterBatch.BatchAllLines = tnStartDate.ShowAllDates
                 c_MasterBatch.BatchSpecialRegex = tnStartDate.SearchRegex
                 c_MasterBatch.BatchSpecialSearchStr = tnStartDate.SearchStr
+                ' Ixlaria Logs Files or Skunk Logs Files gives that type to the log. files; Automatic keeps FileType.
+                If tnStartDate.cmbFileType.SelectedIndex > 0 Then FileType = {modData.FileType.IXLARIA, modData.FileType.Skunk}(tnStartDate.cmbFileType.SelectedIndex - 1)
                 ExtraStatus("Path=" & Path & " " & tnStartDate.Results)
             Else
                 Exit Sub

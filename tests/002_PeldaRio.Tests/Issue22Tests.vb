@@ -22,4 +22,24 @@ Partial Public Class PeldaRioTests
         Assert.Contains("MEM1234", Tabs())
     End Sub
 
+    <Fact>
+    Public Sub RestrictedOpen_SkunkLogsFiles_ReadsTheLogAsSkunk()
+        File.WriteAllText(Path.Combine(logs, "node1.log.1"),
+            "10:00:00,100 [main] {BTS: NONE} ERROR  trunk 7 lost" & vbLf &
+            "10:00:01,200 [main] {BTS: NONE} INFO  heartbeat" & vbLf &
+            "10:00:02,300 [main] {BTS: OFF} WARN  trunk 7 slow" & vbLf)
+        Start()
+        WithDialog(Sub() form.ProcessBatch(logs, Nothing, modData.FileType.Unknown, True), "tnStartDate",
+                   Sub(d)
+                       CType(d.Controls.Find("cmbFileType", True)(0), ComboBox).SelectedIndex = 2
+                       ClickOK(d)
+                   End Sub)
+
+        Assert.Contains("Events", Tabs())
+        Dim events As DataGridView = Grid("Events")
+        Assert.Equal({"ERROR", "WARN"}, Column(events, "Event"))
+        Assert.Equal({"BTS: NONE", "BTS: OFF"}, Column(events, "UserType"))
+        Assert.Equal({"trunk 7 lost", "trunk 7 slow"}, Column(events, "Information"))
+    End Sub
+
 End Class
