@@ -129,7 +129,8 @@ Partial Public Module modGeneral
     Public Function CleanPrintable(ByVal s As String) As String
         Dim ret As String = ""
         For Each C As Char In s.ToCharArray
-            If C >= " " And C <= "~" Then ret &= C
+            ' Code points: Option Compare Text orders characters by culture, not by code.
+            If AscW(C) >= 32 And AscW(C) <= 126 Then ret &= C
         Next
         Return ret
     End Function

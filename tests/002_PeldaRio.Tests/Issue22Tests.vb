@@ -42,4 +42,15 @@ Partial Public Class PeldaRioTests
         Assert.Equal({"trunk 7 lost", "trunk 7 slow"}, Column(events, "Information"))
     End Sub
 
+    <Fact>
+    Public Sub RapidStatReport_EventKeepsItsText()
+        File.WriteAllText(Path.Combine(logs, "rapid_node1.txt"),
+            "-----------------------------" & vbLf & "Tue Mar 05 10:00:00 CET 2024" & vbLf &
+            "WARNING: disk /var usage at 91 percent" & vbLf)
+        Start()
+        App.OnUi(form, Sub() form.ProcessBatch(logs, Nothing, modData.FileType.Unknown, False))
+
+        Assert.Equal({"WARNING: disk /var usage at 91 percent"}, Column(Grid("Rapid Stat"), "Information"))
+    End Sub
+
 End Class
