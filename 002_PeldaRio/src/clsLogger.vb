@@ -102,6 +102,18 @@ Public Class clsLogger
             log("Error --  Could not Find File " & FileName)
         End If
     End Sub
+    ''' <summary>
+    ''' Counts the log's errors and exceptions into the log, and opens its errors and gaps over 5 seconds in NotePad.
+    ''' </summary>
+    Public Sub Analyse()
+        If IO.File.Exists(FileName) Then
+            Dim ana As New clsLogAnalysis(FileName)
+            log("The log has " & CStr(ana.Exceptions()) & " Exceptions and " & CStr(ana.Errors()) & " Errors")
+            Dim fn = FileName.Replace(AppName & ".log", "log-" & AppName & "-snap.txt")
+            ana.AnalyzeLog(fn, True, 5)
+            Shell("notepad """ & fn & """", AppWinStyle.NormalFocus)
+        End If
+    End Sub
     Public Sub ViewVisible()
         ' For example, "...\X.log" becomes "...\log-X-snap.txt". If FileName lacks AppName &
         ' ".log", the case-sensitive Replace leaves fn equal to FileName.

@@ -339,6 +339,8 @@ Public Class frmMain
             ' On the site status grid, any button on a data row opens the site log menu, ahead of
             ' the right and left click handling below.
             If dg.Name = "Site Status" And info.RowIndex >= 0 Then
+                ' Column 0 holds the site name, for the menu's handlers.
+                mnuRightClickSiteLog.Tag = dg.Item(0, info.RowIndex).Value.ToString
                 mnuRightClickSiteLog.Show(dg, e.X, e.Y)
                 Exit Sub
             End If
@@ -1146,6 +1148,14 @@ Public Class frmMain
 
     Private Sub mnuStopRunningBatches_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuStopRunningBatches.Click
         Sites.StopAllSites()
+    End Sub
+
+    Private Sub mnuViewSiteLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuViewSiteLog.Click
+        Sites.GetSite(mnuRightClickSiteLog.Tag).Logger.View()
+    End Sub
+
+    Private Sub mnuAnalyseSiteLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuAnalyseSiteLog.Click
+        Sites.GetSite(mnuRightClickSiteLog.Tag).Logger.Analyse()
     End Sub
 
     Public Sub myDGV_CellToolTipTextNeeded(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellToolTipTextNeededEventArgs)

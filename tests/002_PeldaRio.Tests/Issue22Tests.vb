@@ -53,4 +53,27 @@ Partial Public Class PeldaRioTests
         Assert.Equal({"WARNING: disk /var usage at 91 percent"}, Column(Grid("Rapid Stat"), "Information"))
     End Sub
 
+    <Fact>
+    Public Sub SiteStatusMenu_ViewsAndAnalysesTheClickedSitesLog()
+        Site("site1", "DBType=SQLite" & vbLf & "DBConfigPath=" & sb.Folder("db"), "")
+        Site("site2", "DBType=SQLite" & vbLf & "DBConfigPath=" & sb.Folder("db"), "")
+        Dim log As String = sb.WriteFile("results/site2/" & modData.AppName & ".log",
+            "03-05 10:00:00.0001 -- Startup" & vbCrLf & "03-05 10:00:01.0001 Error -- disk full" & vbCrLf)
+        Start()
+        Assert.True(App.WaitUntil(Function() modData.Sites.GetSitesNames().Length = 2, 10000))
+        Dim status As DataGridView = Grid("Site Status")
+        App.OnUi(form, Sub() modData.Tabs.SelectTab("Site Status"))
+        Dim r As Rectangle = App.OnUi(form, Function() status.GetCellDisplayRectangle(0,
+            status.Rows.Cast(Of DataGridViewRow)().First(Function(x) x.Cells(0).Value.ToString = "site2").Index, False))
+        Dim menu As ContextMenuStrip = CType(GetType(frmMain).GetProperty("mnuRightClickSiteLog", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(form), ContextMenuStrip)
+        App.OnUi(form, Sub() form.DGV_MouseDown(status, New MouseEventArgs(MouseButtons.Left, 1, r.X + 5, r.Y + 5, 0)))
+
+        App.OnUi(form, Sub() menu.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "View Site Log").PerformClick())
+        Assert.True(App.WaitUntil(Function() Calls().Contains("notepad " & log), 10000), Calls())
+        App.OnUi(form, Sub() menu.Items.Cast(Of ToolStripItem)().First(Function(i) i.Text = "Analyze Log").PerformClick())
+        Dim snap As String = Path.Combine(res, "site2", "log-" & modData.AppName & "-snap.txt")
+        Assert.True(App.WaitUntil(Function() Calls().Contains("notepad " & snap), 10000), Calls())
+        Assert.Contains("Error -- disk full", File.ReadAllText(snap))
+    End Sub
+
 End Class
