@@ -163,7 +163,9 @@ Public Class frmFilterList
             If c_UseLike Then
 
                 For Each val In Values
-                    Dim Exp As String = "[" & c_ColumnName & "] like '*" & Replace(val, "'", "''") & "*'"
+                    ' [ ] * % in the value are bracketed, so the like pattern takes them as themselves.
+                    Dim Pat As String = RegularExpressions.Regex.Replace(Replace(val, "'", "''"), "[\[\]*%]", "[$0]")
+                    Dim Exp As String = "[" & c_ColumnName & "] like '*" & Pat & "*'"
                     Filters.Add(Exp)
                     FilterValues.Add(val)
                     Filter &= Exp & " or "
@@ -171,7 +173,7 @@ Public Class frmFilterList
                     ' calls where the number is on either side. This only applies to DN columns
                     ' with All DNs ticked.
                     If c_Alt_ColumnName <> "" And cbAllDNs.Checked Then
-                        Filter &= "[" & c_Alt_ColumnName & "] like '*" & Replace(val, "'", "''") & "*' or "
+                        Filter &= "[" & c_Alt_ColumnName & "] like '*" & Pat & "*' or "
                     End If
                 Next
                 ' Each value appends " or ", which is 4 characters, so the last one has to be

@@ -76,4 +76,28 @@ Partial Public Class PeldaRioTests
         Assert.Contains("Error -- disk full", File.ReadAllText(snap))
     End Sub
 
+    <Fact>
+    Public Sub HeaderFilter_ValueWithBrackets_MakesItsTab()
+        File.WriteAllText(Path.Combine(logs, "oscuc_node1.log"), UcLog(#3/5/2024 10:00:00 AM#))
+        Start()
+        App.OnUi(form, Sub() form.ProcessBatch(logs, Nothing, modData.FileType.Unknown, False))
+        Dim events As DataGridView = Grid("Events")
+        App.OnUi(form, Sub()
+                           modData.Tabs.SelectTab("Events")
+                           events.FirstDisplayedScrollingColumnIndex = events.Columns("UserData").Index
+                       End Sub)
+
+        Dim x As Integer = App.OnUi(form, Function() events.GetColumnDisplayRectangle(events.Columns("UserData").Index, False).X + 5)
+        Dim y As Integer = App.OnUi(form, Function() events.ColumnHeadersHeight \ 2)
+        WithDialog(Sub() form.DGV_MouseDown(events, New MouseEventArgs(MouseButtons.Right, 1, x, y, 0)), "frmFilterList",
+                   Sub(d)
+                       Dim values As DataGridView = CType(d.Controls.Find("dgv_filter", True)(0), DataGridView)
+                       values.ClearSelection()
+                       values.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(0).Value.ToString = "[com.uc.Call]").Cells(0).Selected = True
+                       ClickOK(d)
+                   End Sub)
+        Assert.Contains("[com.uc.Call]", Tabs())
+        Assert.Equal(4, Column(Grid("[com.uc.Call]"), "UserData").Count(Function(u) u = "[com.uc.Call]"))
+    End Sub
+
 End Class
