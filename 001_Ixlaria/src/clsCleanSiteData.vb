@@ -174,6 +174,9 @@ Class clsCleanSiteData
                 DeleteFiles(.OptDir("CDRDirectory"), CleanDate, False, True)
             End If
         End With
+        ' Dated folders and databases go by the plain CleanDaysinRear cutoff, even in Today mode.
+        CleanOutDateBasedDirs(StartDay.Subtract(TimeSpan.FromDays(c_SiteOptions.IntOpt("CleanDaysinRear"))))
+        CleanOutDateBasedDataBases(StartDay.Subtract(TimeSpan.FromDays(c_SiteOptions.IntOpt("CleanDaysinRear"))))
 
         Db.Close()
         Return True
@@ -190,7 +193,7 @@ Class clsCleanSiteData
         For Each DateBasedDir As String In DateBasedDirs
             DateOfDir = GetDateFromPathName(DateBasedDir)
 
-            If DateOfDir <> New Date() _
+            If DateOfDir <> NullDate _
         And DateOfDir < DayinRear Then
                 Log("Delete Date Based Dir " & DateBasedDir)
                 ' Deletes the folder with all its contents.
@@ -209,7 +212,7 @@ Class clsCleanSiteData
         For Each DateBasedFile As String In DateBasedDataBases
             DateOfFile = GetDateFromPathName(DateBasedFile)
 
-            If DateOfFile <> New Date() _
+            If DateOfFile <> NullDate _
             And DateOfFile < DayinRear Then
                 Log("Delete Date Based Directory " & DateBasedFile)
                 KillFileNoTest(DateBasedFile)

@@ -46,19 +46,26 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Public Sub ForcedDailyCleanup_DeletesTheRowsOlderThanCleanDaysinRear()
+    Public Sub ForcedDailyCleanup_DeletesTheRowsDayFoldersAndDatabasesOlderThanCleanDaysinRear()
         Using ix As New Ix()
             Dim dir As String = ix.Site("Site1", True, "DBPartition=1", "DaysinRear=20")
             For Each t In {Ix.T0.AddDays(-12), Ix.T0}
                 Inputs.Pcap(Path.Combine(dir, "rg", "rg_" & Format(t, "yyMMddHHmmss") & ".cap"), t, {Format(t, "MMdd") & "@x"}, False)
             Next
+            ' A day's folder and a dated database of 2020; the site's own database has no date.
+            Dim oldDir As String = ix.Sb.Folder("in", "site1", "2020_01_01")
+            Dim oldDb As String = ix.Sb.WriteFile(Path.Combine("db", "Site1", "site1_RG_2020_01_01.db3"), "")
             ix.Start("-auto", "-device=RG")
             Dim db As String = Path.Combine(ix.Sb.Root, "db", "Site1", "site1_RG.db3")
             Dim calls = Function() Ix.Query(db, "select CallID from AuxCallID order by Start").Select(Function(r) r(0)).ToArray()
-            Assert.True(App.WaitUntil(Function() File.Exists(db) AndAlso calls().Length = 2, 60000), ix.Log())
+            ' The batch makes the database file before its tables.
+            Dim made = Function() File.Exists(db) AndAlso Ix.Query(db, "select name from sqlite_master where name = 'AuxCallID'").Count = 1
+            Assert.True(App.WaitUntil(Function() made() AndAlso calls().Length = 2, 60000), ix.Log())
             ix.Click("mnuForceAutoClean")
             Assert.True(App.WaitUntil(Function() calls().Length = 1, 60000), ix.Log())
             Assert.Equal(Format(Ix.T0, "MMdd") & "@x", calls()(0))
+            Assert.True(App.WaitUntil(Function() Not Directory.Exists(oldDir) AndAlso Not File.Exists(oldDb), 10000), ix.Log())
+            Assert.True(File.Exists(db))
         End Using
     End Sub
 
