@@ -318,9 +318,10 @@ Public Class clsCAPReader
       End If
 
       If EthStart + 24 <= Ar.Length Then
-        ' Source address and port come from IP bytes 12 and 20, destination from 16 and 22.
-        IPA = ArtoIPV4(Ar, EthStart + 12, EthStart + 20)
-        IPB = ArtoIPV4(Ar, EthStart + 16, EthStart + 22)
+        ' Source address and port come from IP bytes 12 and 20, destination from 16 and 22; the
+        ' ports in network order.
+        IPA = New IPEndPoint(ArtoHUI(Ar, EthStart + 12), NtoHs(Ar, EthStart + 20))
+        IPB = New IPEndPoint(ArtoHUI(Ar, EthStart + 16), NtoHs(Ar, EthStart + 22))
       Else
         Log("Unable to Find IP address length=" & Length)
       End If

@@ -238,7 +238,7 @@ Public Module Inputs
         Return values.Select(Function(v) CByte(v)).ToArray()
     End Function
 
-    Private Function Frame(ByVal src As String, ByVal dst As String, ByVal port As Integer, ByVal payload() As Byte, ByVal tcp As Boolean) As Byte()
+    Public Function Frame(ByVal src As String, ByVal dst As String, ByVal port As Integer, ByVal payload() As Byte, ByVal tcp As Boolean) As Byte()
         Dim l4 As New List(Of Byte)(B(port >> 8, port And 255, port >> 8, port And 255))
         l4.AddRange(If(tcp, B(0, 0, 0, 1, 0, 0, 0, 0, &H50, &H18, &H20, 0, 0, 0, 0, 0), B((8 + payload.Length) >> 8, (8 + payload.Length) And 255, 0, 0)))
         Dim total As Integer = 20 + l4.Count + payload.Length
@@ -266,6 +266,11 @@ Public Module Inputs
                 recs.Add(Frame(If(fromA, "10.2.2.1", "10.2.2.2"), If(fromA, "10.2.2.2", "10.2.2.1"), 1720, B(3, 0, 0, q.Length + 4).Concat(q).ToArray(), True))
             Next
         End If
+        Pcap(file, t, recs)
+    End Sub
+
+    ''' <summary>A capture of these frames, a frame a second from t.</summary>
+    Public Sub Pcap(ByVal file As String, ByVal t As Date, ByVal recs As List(Of Byte()))
         Using w As New BinaryWriter(IO.File.Create(file))
             w.Write(&HA1B2C3D4UI) : w.Write(2S) : w.Write(4S) : w.Write(0) : w.Write(0) : w.Write(65535) : w.Write(1)
             For i As Integer = 0 To recs.Count - 1

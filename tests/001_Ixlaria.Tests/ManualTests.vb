@@ -49,6 +49,20 @@ Public Class ManualTests
     End Sub
 
     <Fact>
+    Public Sub AnalyzeCstaTcp_TakesMessagesFromPort1040AsSent()
+        Dim msg = Function(xml As String) B(0, 0, 0, 8 + xml.Length).Concat(Text.Encoding.ASCII.GetBytes("0001" & xml)).ToArray()
+        Dim f As String = Path.Combine(caps, "csta.cap")
+        Inputs.Pcap(f, Ix.T0, New List(Of Byte()) From {
+            Inputs.Frame("10.4.4.1", "10.4.4.2", 1040, msg("<MakeCall><callingDevice>2001</callingDevice></MakeCall>"), True),
+            Inputs.Frame("10.4.4.2", "10.4.4.1", 2000, msg("<MakeCallResponse><callID>7</callID></MakeCallResponse>"), True)})
+        Dialogs.Files(f)
+        ix.Click("mnuAnalyzeCSTACap")
+        Dim csv As String = Path.Combine(ix.Data, "Ixlaria_csta.csv")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete with Analyse TCP CSTA"), 20000), ix.Log())
+        Assert.Equal({"Send MakeCall", "Recv MakeCallResponse"}, File.ReadAllLines(csv).Skip(1).Select(Function(l) l.Split(","c)(2) & " " & l.Split(","c)(3)))
+    End Sub
+
+    <Fact>
     Public Sub MalformedCapture_IsReportedAndGivesNoCalls()
         Dim f As String = Cap("bad", Ix.T0, "c1@x")
         Dim b() As Byte = File.ReadAllBytes(f)
