@@ -63,6 +63,18 @@ Public Class ManualTests
     End Sub
 
     <Fact>
+    Public Sub BatchMenus_DropAndCreateTheManualSitesDatabase_AddItsSipContexts()
+        File.WriteAllText(Path.Combine(ix.Sb.Folder("in", "manual", "SIP"), "sip_" & Format(Ix.T0, "yyyyMMddHHmmss") & ".log"),
+            "Context 1" & vbLf & "Call ID = ctx1@x" & vbLf & "Creation Time (" & CLng((Ix.T0 - #1/1/1970#).TotalSeconds) & ")" & vbLf &
+            "Current Call State (Connected)" & vbLf & "Session State = Active" & vbLf)
+        ix.Click("mnuDropAndCreateDB")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Will Drop and Create Database -> Manual with DBType=SQLite"), 20000), ix.Log())
+        ix.Click("mnuAddSIPContext")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete context update"), 20000), ix.Log())
+        Assert.Equal("ctx1@x", Ix.Query(ix.Db("Manual", "H8K"), "select CallID from Contexts").Single()(0))
+    End Sub
+
+    <Fact>
     Public Sub MalformedCapture_IsReportedAndGivesNoCalls()
         Dim f As String = Cap("bad", Ix.T0, "c1@x")
         Dim b() As Byte = File.ReadAllBytes(f)
