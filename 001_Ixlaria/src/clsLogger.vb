@@ -110,7 +110,7 @@ Public Class clsLogger
 
     Sub log(ByVal s As String)
         SyncLock c_data
-            c_data.AppendLine(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s)
+            c_data.Append(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s & vbCrLf)
         End SyncLock
     End Sub
 
@@ -151,7 +151,7 @@ Public Class clsLogger
     Sub LogFileOnly(ByVal s As String)
         ' The leading "-" keeps this line out of the list box in Flush.
         SyncLock c_data
-            c_data.AppendLine(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s)
+            c_data.Append(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s & vbCrLf)
         End SyncLock
     End Sub
 

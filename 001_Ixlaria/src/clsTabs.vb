@@ -34,7 +34,7 @@ Partial Public Class clsTabs
             If c_Tabc.TabPages.Count = 0 Then
                 Exit Sub
             End If
-            For Each TB As TabPage In c_Tabc.TabPages
+            For Each TB As TabPage In c_Tabc.TabPages.Cast(Of TabPage).ToArray
                 ' Option Compare Text makes this match case-insensitive, so any casing of Site
                 ' Status is kept.
                 If TB.Text <> "Site Status" Then

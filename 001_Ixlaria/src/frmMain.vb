@@ -720,8 +720,9 @@ Public Class frmMain
 
     ''' <summary>
     ''' A new ContextMenuStrip is built on every right click. The shared WithEvents items are
-    ''' reused, and WinForms moves an item to whichever strip it was last added to, so only the
-    ''' newest menu holds them. Separators are created fresh each time for the same reason.
+    ''' reused: each is first taken out of the strip that held it, which Windows does on Add but
+    ''' Mono does not (the old strip would take it back, drawn blank in the new one). Separators
+    ''' are created fresh each time.
     ''' </summary>
     Public Function SetupRightClick(ByVal DGV As DataGridView) As ContextMenuStrip
         Dim F As List(Of ToolStripItem)
@@ -758,6 +759,7 @@ Public Class frmMain
 
         End With
 
+        F.ForEach(Sub(I) If I.Owner IsNot Nothing Then I.Owner.Items.Remove(I))
         Tmp = New ContextMenuStrip()
         Tmp.Items.AddRange(F.ToArray)
 

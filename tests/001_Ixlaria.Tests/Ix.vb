@@ -98,6 +98,21 @@ Public Class Ix
         Form.BeginInvoke(New Action(Sub() CType(p.GetValue(Form), ToolStripItem).PerformClick()))
     End Sub
 
+    ''' <summary>Clicks a grid menu item with the mouse, on the menu that shows it, as a user does.</summary>
+    Public Sub MouseClick(ByVal item As String)
+        Form.BeginInvoke(New Action(Sub()
+                                        Dim it As ToolStripItem = CType(Form.GetType().GetProperty(item, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ToolStripItem)
+                                        For Each m In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+                                            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(it.Owner, {New MouseEventArgs(If(m = "OnMouseMove", MouseButtons.None, MouseButtons.Left), 1, it.Bounds.X + 5, it.Bounds.Y + 5, 0)})
+                                        Next
+                                    End Sub))
+    End Sub
+
+    ''' <summary>The texts of the window's tabs.</summary>
+    Public Function Tabs() As String()
+        Return App.OnUi(Form, Function() App.Control(Of TabControl)(Form, "tabControl").TabPages.Cast(Of TabPage)().Select(Function(p) p.Text).ToArray())
+    End Function
+
     ''' <summary>A mouse button pressed on a grid tab's cell (row -1: its header), as the window's grid handler takes it.</summary>
     Public Sub Mouse(ByVal tab As String, ByVal col As Integer, ByVal row As Integer, ByVal button As MouseButtons)
         Form.BeginInvoke(New Action(Sub()

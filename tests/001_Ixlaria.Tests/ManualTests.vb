@@ -49,6 +49,21 @@ Public Class ManualTests
     End Sub
 
     <Fact>
+    Public Sub GridMenus_WorkAtEveryRightClick_ClearAllTabsLeavesSiteStatus()
+        Dialogs.Files(Cap("a", Ix.T0, "c1@x", "c2@x"))
+        ix.Click("mnuOpenCAPs")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Manually processed 1 files"), 30000), ix.Log())
+        ' Each right click builds its menu anew from the same items: Delete Tab, clicked in each.
+        For Each title In {"AuxCallID", "AuxQ931Calls"}
+            ix.Mouse(title, 1, 0, MouseButtons.Right)
+            ix.MouseClick("mnuDeleteTab")
+            Assert.True(App.WaitUntil(Function() Not ix.Tabs().Contains(title), 10000), title & " | " & String.Join("|", ix.Tabs()))
+        Next
+        ix.Click("mnuClearTabs")
+        Assert.True(App.WaitUntil(Function() ix.Tabs().SequenceEqual({"Site Status"}), 10000), String.Join("|", ix.Tabs()))
+    End Sub
+
+    <Fact>
     Public Sub AnalyzeCstaTcp_TakesMessagesFromPort1040AsSent()
         Dim msg = Function(xml As String) B(0, 0, 0, 8 + xml.Length).Concat(Text.Encoding.ASCII.GetBytes("0001" & xml)).ToArray()
         Dim f As String = Path.Combine(caps, "csta.cap")
