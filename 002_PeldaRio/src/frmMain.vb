@@ -1003,8 +1003,10 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' Builds a new strip on each right click from the shared menu items. Which items appear
-    ''' depends on the grid's column names and its tab name.
+    ''' Builds a new strip on each right click from the shared menu items, each first taken out of
+    ''' the strip that held it, which Windows does on Add but Mono does not (the old strip would
+    ''' take it back, drawn blank in the new one). Which items appear depends on the grid's column
+    ''' names and its tab name.
     ''' </summary>
     Public Function SetupRightClick(ByVal DGV As DataGridView) As ContextMenuStrip
         Dim mnu As New List(Of ToolStripItem)
@@ -1024,6 +1026,7 @@ Public Class frmMain
         If DGV.Name.Equals("DB_Table") Then mnu.Add(mnuDisplayTable)
         ' Names containing "-" are Site-Table tabs from DisplayTable, which can be reloaded.
         If DGV.Name.Contains("-") Then mnu.Add(mnuRefreshPage)
+        mnu.ForEach(Sub(I) If I.Owner IsNot Nothing Then I.Owner.Items.Remove(I))
         Dim rtn As New ContextMenuStrip
         rtn.Items.AddRange(mnu.ToArray)
         Return (rtn)
