@@ -98,6 +98,21 @@ Public Class Ix
         Form.BeginInvoke(New Action(Sub() CType(p.GetValue(Form), ToolStripItem).PerformClick()))
     End Sub
 
+    ''' <summary>Clicks a grid menu item with the mouse, on the menu that shows it, as a user does.</summary>
+    Public Sub MouseClick(ByVal item As String)
+        Form.BeginInvoke(New Action(Sub()
+                                        Dim it As ToolStripItem = CType(Form.GetType().GetProperty(item, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ToolStripItem)
+                                        For Each m In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+                                            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(it.Owner, {New MouseEventArgs(If(m = "OnMouseMove", MouseButtons.None, MouseButtons.Left), 1, it.Bounds.X + 5, it.Bounds.Y + 5, 0)})
+                                        Next
+                                    End Sub))
+    End Sub
+
+    ''' <summary>The texts of the window's tabs.</summary>
+    Public Function Tabs() As String()
+        Return App.OnUi(Form, Function() App.Control(Of TabControl)(Form, "tabControl").TabPages.Cast(Of TabPage)().Select(Function(p) p.Text).ToArray())
+    End Function
+
     ''' <summary>A mouse button pressed on a grid tab's cell (row -1: its header), as the window's grid handler takes it.</summary>
     Public Sub Mouse(ByVal tab As String, ByVal col As Integer, ByVal row As Integer, ByVal button As MouseButtons)
         Form.BeginInvoke(New Action(Sub()
@@ -238,7 +253,7 @@ Public Module Inputs
         Return values.Select(Function(v) CByte(v)).ToArray()
     End Function
 
-    Private Function Frame(ByVal src As String, ByVal dst As String, ByVal port As Integer, ByVal payload() As Byte, ByVal tcp As Boolean) As Byte()
+    Public Function Frame(ByVal src As String, ByVal dst As String, ByVal port As Integer, ByVal payload() As Byte, ByVal tcp As Boolean) As Byte()
         Dim l4 As New List(Of Byte)(B(port >> 8, port And 255, port >> 8, port And 255))
         l4.AddRange(If(tcp, B(0, 0, 0, 1, 0, 0, 0, 0, &H50, &H18, &H20, 0, 0, 0, 0, 0), B((8 + payload.Length) >> 8, (8 + payload.Length) And 255, 0, 0)))
         Dim total As Integer = 20 + l4.Count + payload.Length
@@ -266,6 +281,11 @@ Public Module Inputs
                 recs.Add(Frame(If(fromA, "10.2.2.1", "10.2.2.2"), If(fromA, "10.2.2.2", "10.2.2.1"), 1720, B(3, 0, 0, q.Length + 4).Concat(q).ToArray(), True))
             Next
         End If
+        Pcap(file, t, recs)
+    End Sub
+
+    ''' <summary>A capture of these frames, a frame a second from t.</summary>
+    Public Sub Pcap(ByVal file As String, ByVal t As Date, ByVal recs As List(Of Byte()))
         Using w As New BinaryWriter(IO.File.Create(file))
             w.Write(&HA1B2C3D4UI) : w.Write(2S) : w.Write(4S) : w.Write(0) : w.Write(0) : w.Write(65535) : w.Write(1)
             For i As Integer = 0 To recs.Count - 1

@@ -49,6 +49,47 @@ Public Class ManualTests
     End Sub
 
     <Fact>
+    Public Sub GridMenus_WorkAtEveryRightClick_ClearAllTabsLeavesSiteStatus()
+        Dialogs.Files(Cap("a", Ix.T0, "c1@x", "c2@x"))
+        ix.Click("mnuOpenCAPs")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Manually processed 1 files"), 30000), ix.Log())
+        ' Each right click builds its menu anew from the same items: Delete Tab, clicked in each.
+        For Each title In {"AuxCallID", "AuxQ931Calls"}
+            ix.Mouse(title, 1, 0, MouseButtons.Right)
+            ix.MouseClick("mnuDeleteTab")
+            Assert.True(App.WaitUntil(Function() Not ix.Tabs().Contains(title), 10000), title & " | " & String.Join("|", ix.Tabs()))
+        Next
+        ix.Click("mnuClearTabs")
+        Assert.True(App.WaitUntil(Function() ix.Tabs().SequenceEqual({"Site Status"}), 10000), String.Join("|", ix.Tabs()))
+    End Sub
+
+    <Fact>
+    Public Sub AnalyzeCstaTcp_TakesMessagesFromPort1040AsSent()
+        Dim msg = Function(xml As String) B(0, 0, 0, 8 + xml.Length).Concat(Text.Encoding.ASCII.GetBytes("0001" & xml)).ToArray()
+        Dim f As String = Path.Combine(caps, "csta.cap")
+        Inputs.Pcap(f, Ix.T0, New List(Of Byte()) From {
+            Inputs.Frame("10.4.4.1", "10.4.4.2", 1040, msg("<MakeCall><callingDevice>2001</callingDevice></MakeCall>"), True),
+            Inputs.Frame("10.4.4.2", "10.4.4.1", 2000, msg("<MakeCallResponse><callID>7</callID></MakeCallResponse>"), True)})
+        Dialogs.Files(f)
+        ix.Click("mnuAnalyzeCSTACap")
+        Dim csv As String = Path.Combine(ix.Data, "Ixlaria_csta.csv")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete with Analyse TCP CSTA"), 20000), ix.Log())
+        Assert.Equal({"Send MakeCall", "Recv MakeCallResponse"}, File.ReadAllLines(csv).Skip(1).Select(Function(l) l.Split(","c)(2) & " " & l.Split(","c)(3)))
+    End Sub
+
+    <Fact>
+    Public Sub BatchMenus_DropAndCreateTheManualSitesDatabase_AddItsSipContexts()
+        File.WriteAllText(Path.Combine(ix.Sb.Folder("in", "manual", "SIP"), "sip_" & Format(Ix.T0, "yyyyMMddHHmmss") & ".log"),
+            "Context 1" & vbLf & "Call ID = ctx1@x" & vbLf & "Creation Time (" & CLng((Ix.T0 - #1/1/1970#).TotalSeconds) & ")" & vbLf &
+            "Current Call State (Connected)" & vbLf & "Session State = Active" & vbLf)
+        ix.Click("mnuDropAndCreateDB")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Will Drop and Create Database -> Manual with DBType=SQLite"), 20000), ix.Log())
+        ix.Click("mnuAddSIPContext")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete context update"), 20000), ix.Log())
+        Assert.Equal("ctx1@x", Ix.Query(ix.Db("Manual", "H8K"), "select CallID from Contexts").Single()(0))
+    End Sub
+
+    <Fact>
     Public Sub MalformedCapture_IsReportedAndGivesNoCalls()
         Dim f As String = Cap("bad", Ix.T0, "c1@x")
         Dim b() As Byte = File.ReadAllBytes(f)
