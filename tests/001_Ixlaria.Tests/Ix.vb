@@ -100,12 +100,7 @@ Public Class Ix
 
     ''' <summary>Clicks a grid menu item with the mouse, on the menu that shows it, as a user does.</summary>
     Public Sub MouseClick(ByVal item As String)
-        Form.BeginInvoke(New Action(Sub()
-                                        Dim it As ToolStripItem = CType(Form.GetType().GetProperty(item, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ToolStripItem)
-                                        For Each m In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
-                                            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(it.Owner, {New MouseEventArgs(If(m = "OnMouseMove", MouseButtons.None, MouseButtons.Left), 1, it.Bounds.X + 5, it.Bounds.Y + 5, 0)})
-                                        Next
-                                    End Sub))
+        Form.BeginInvoke(New Action(Sub() App.MouseClick(CType(Form.GetType().GetProperty(item, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form), ToolStripItem))))
     End Sub
 
     ''' <summary>The texts of the window's tabs.</summary>

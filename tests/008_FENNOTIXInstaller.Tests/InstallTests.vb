@@ -91,6 +91,16 @@ Public Class InstallTests
         Return nodes.Cast(Of TreeNode)().SelectMany(Function(n) If(n.Nodes.Count = 0, {n.Parent.Text & "=" & n.Text}, Leaves(n.Nodes)))
     End Function
 
+    ''' <summary>Edits the value of an element of the tree, as a user does.</summary>
+    Private Sub EditValue(ByVal element As String, ByVal text As String)
+        App.OnUi(form, Sub()
+                           Dim n As TreeNode = App.Control(Of TreeView)(form, "TreeView1").Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(x) x.Text = element).Nodes(0)
+                           n.BeginEdit()
+                           n.TreeView.Controls.OfType(Of TextBox)().Single().Text = text
+                           n.EndEdit(False)
+                       End Sub)
+    End Sub
+
     Private Sub Install()
         App.OnUi(form, Sub() App.Control(Of TextBox)(form, "txtPassword").Text = "pw1")
         App.Click(form, "btnInstall")
@@ -175,12 +185,7 @@ Public Class InstallTests
         Assert.DoesNotContain(Tree(), Function(l) l.StartsWith("Bogus"))
         Assert.Contains("DBPartition=weekly", Tree())
 
-        App.OnUi(form, Sub()
-                           Dim n As TreeNode = App.Control(Of TreeView)(form, "TreeView1").Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(x) x.Text = "DaysInRear").Nodes(0)
-                           n.BeginEdit()
-                           n.TreeView.Controls.OfType(Of TextBox)().Single().Text = "abc"
-                           n.EndEdit(False)
-                       End Sub)
+        EditValue("DaysInRear", "abc")
 
         Assert.True(App.WaitUntil(Function() Tree().Contains("DaysInRear=7"), 10000), String.Join(", ", Tree()))
         Dim xml As String = File.ReadAllText(Path.Combine(drv, "LANTEBEX/Config/install.xml"))
@@ -198,12 +203,7 @@ Public Class InstallTests
         Dim loaded As String() = Tree()
         Assert.Contains("DBPartition=daily", loaded)
 
-        App.OnUi(form, Sub()
-                           Dim n As TreeNode = App.Control(Of TreeView)(form, "TreeView1").Nodes(0).Nodes.Cast(Of TreeNode)().Single(Function(x) x.Text = "RemoteWebAccessEnabled").Nodes(0)
-                           n.BeginEdit()
-                           n.TreeView.Controls.OfType(Of TextBox)().Single().Text = "No"
-                           n.EndEdit(False)
-                       End Sub)
+        EditValue("RemoteWebAccessEnabled", "No")
 
         Assert.True(App.WaitUntil(Function() Tree().Contains("RemoteWebAccessEnabled=No"), 10000), String.Join(", ", Tree()))
         Assert.Equal(loaded.Select(Function(l) l.Replace("RemoteWebAccessEnabled=Yes", "RemoteWebAccessEnabled=No")), Tree())

@@ -190,6 +190,13 @@ Public Class App
         OnUi(f, Sub() CType(f.Controls.Find(name, True)(0), Button).PerformClick())
     End Sub
 
+    ''' <summary>Clicks a menu item with the mouse on the strip that shows it, as a user does (on the UI thread).</summary>
+    Public Shared Sub MouseClick(ByVal item As ToolStripItem)
+        For Each m In {"OnMouseMove", "OnMouseDown", "OnMouseUp"}
+            GetType(Control).GetMethod(m, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(item.Owner, {New MouseEventArgs(If(m = "OnMouseMove", MouseButtons.None, MouseButtons.Left), 1, item.Bounds.X + 5, item.Bounds.Y + 5, 0)})
+        Next
+    End Sub
+
     Public Shared Function Control(Of T As Control)(ByVal f As Form, ByVal name As String) As T
         Return CType(f.Controls.Find(name, True)(0), T)
     End Function
