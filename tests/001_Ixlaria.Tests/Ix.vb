@@ -129,14 +129,7 @@ Public Class Ix
     Public Function Log() As String
         Dim f As String = Path.Combine(Data, "Ixlaria.log")
         App.WaitUntil(Function() File.Exists(f), 5000)
-        Return If(File.Exists(f), Read(f), "")
-    End Function
-
-    ''' <summary>A file the program may be writing: under Mono a plain read makes the program's own write of it fail.</summary>
-    Public Shared Function Read(ByVal f As String) As String
-        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
-            Return r.ReadToEnd()
-        End Using
+        Return App.ReadShared(f)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

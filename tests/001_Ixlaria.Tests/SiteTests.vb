@@ -113,7 +113,7 @@ Public Class SiteTests
             ix.Mouse("Options", 1, row("Options", "FilesEachCycle"), MouseButtons.Right)
             ix.Click("mnuEditData")
             Dim config As String = Path.Combine(ix.Data, "Site1", "config.ini")
-            Assert.True(App.WaitUntil(Function() Ix.Read(config).Contains("FilesEachCycle=7" & vbLf), 10000), Ix.Read(config))
+            Assert.True(App.WaitUntil(Function() App.ReadShared(config).Contains("FilesEachCycle=7" & vbLf), 10000), App.ReadShared(config))
 
             ' The site's own options dialog, opened from its Site Status row, shows and keeps the file's values.
             ix.Mouse("Site Status", 0, 0, MouseButtons.Left)

@@ -58,11 +58,7 @@ Public Class Agent
 
     Public ReadOnly Property Log As String
         Get
-            Dim f As String = Path.Combine(Box.Root, "TMFileAgentService.log")
-            If Not File.Exists(f) Then Return ""
-            Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s)
-                Return r.ReadToEnd()
-            End Using
+            Return App.ReadShared(Path.Combine(Box.Root, "TMFileAgentService.log"))
         End Get
     End Property
 

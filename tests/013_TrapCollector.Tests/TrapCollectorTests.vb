@@ -79,10 +79,7 @@ Public Class TrapCollectorTests
 
     ''' <summary>A file that the program may hold open; "" while it is missing.</summary>
     Private Shared Function ReadShared(ByVal f As String) As String
-        If Not File.Exists(f) Then Return ""
-        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s, Encoding.GetEncoding(28591))
-            Return r.ReadToEnd()
-        End Using
+        Return App.ReadShared(f, Encoding.GetEncoding(28591))
     End Function
 
     ''' <summary>traps.csv as rows of column name and value.</summary>

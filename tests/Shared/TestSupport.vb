@@ -211,6 +211,14 @@ Public Class App
         WaitUntil(Function() f.IsDisposed OrElse Not f.Visible, 30000)
     End Sub
 
+    ''' <summary>A file that the program may be writing, "" while it is missing: under Mono a plain read in the program's process makes its write fail.</summary>
+    Public Shared Function ReadShared(ByVal f As String, Optional ByVal enc As Text.Encoding = Nothing) As String
+        If Not File.Exists(f) Then Return ""
+        Using s As New FileStream(f, FileMode.Open, FileAccess.Read, FileShare.ReadWrite Or FileShare.Delete), r As New StreamReader(s, If(enc, Text.Encoding.UTF8))
+            Return r.ReadToEnd()
+        End Using
+    End Function
+
     Public Shared Function WaitUntil(ByVal cond As Func(Of Boolean), ByVal timeoutMs As Integer) As Boolean
         Dim sw As Stopwatch = Stopwatch.StartNew()
         Do Until cond()
