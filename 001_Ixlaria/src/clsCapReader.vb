@@ -396,7 +396,7 @@ Public Class clsCAPReader
       Dim StatusDisplay As clsStatusDisplay = New clsStatusDisplay(SearchFiles.Length)
 
       ' The first file's extension decides for all of them. Names ending cap or cap.gz are
-      ' searched themselves; anything else falls back to the application's _MSG.CAP.
+      ' searched themselves; anything else falls back to the application's _Msg.cap.
       If SearchFiles.Length > 0 Then   'May or Maynot have files to search cap, sum, msg
         Dim Ext As String = SearchFiles(0).ToLower
         If Ext.EndsWith("cap") Or Ext.EndsWith("cap.gz") Then
@@ -404,8 +404,8 @@ Public Class clsCAPReader
             CapCount += CAPL.ReadandMakeCAP(SF, CallIDs)
             StatusDisplay.Intermediate("Processing file=" & SF)
           Next
-        Else  'search the application's _MSG.Cap File
-          Dim fn As String = AppPath & "/" & AppName & "_MSG.CAP"
+        Else  'search the application's _Msg.cap File
+          Dim fn As String = AppPath & "/" & AppName & "_Msg.cap"
           If IO.File.Exists(fn) Then
             CapCount += CAPL.ReadandMakeCAP(fn, CallIDs)
           End If

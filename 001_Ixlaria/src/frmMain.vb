@@ -565,7 +565,8 @@ Public Class frmMain
         If FNs.Length = 0 Then FNs = GetFiles(IDs)
         lg.logAr("WireShark Files", FNs)
         lg.logAr("WireShark IDs", IDs.ToArray)
-
+        Dim CapFile As String = AppPath & "WireShark.cap"
+        If New clsCAPReader().MakeCapfromIDsDNs(IDs.ToArray, FNs, CapFile) Then ViewFileinWireShark(CapFile, "")
 
     End Sub
     Private Sub DoCopy(sender As Object, e As EventArgs) Handles mnuCopy.Click

@@ -289,12 +289,12 @@ Public Module Inputs
         End Using
     End Sub
 
-    ''' <summary>A binary RTT trace of one SIP call as OP_RTT records (SIP_In 7 / SIP_Out 8), a record a second from t.</summary>
-    Public Sub Rtt(ByVal file As String, ByVal t As Date, ByVal callId As String)
+    ''' <summary>A binary RTT trace of SIP calls, one after another, as OP_RTT records (SIP_In 7 / SIP_Out 8), a record a second from t.</summary>
+    Public Sub Rtt(ByVal file As String, ByVal t As Date, ByVal ParamArray callIds() As String)
         Using w As New BinaryWriter(IO.File.Create(file))
             w.Write(Encoding.ASCII.GetBytes("RttLx" & New String(ChrW(0), 3) & "a" & New String(ChrW(0), 23)))
             Dim seq As Integer = 1
-            For Each m In Sip(callId, "10.3.3.3", "8.0.0.0")
+            For Each m In callIds.SelectMany(Function(id) Sip(id, "10.3.3.3", "8.0.0.0"))
                 Dim user() As Byte = B(&HC4, &H13, 0, 0, 10, 3, 3, 3).Concat(Encoding.ASCII.GetBytes(m.Item2)).ToArray()
                 Dim rec(((100 + user.Length + 3) \ 4) * 4 - 1) As Byte
                 BitConverter.GetBytes(100 + user.Length).CopyTo(rec, 0)

@@ -146,4 +146,22 @@ Public Class ManualTests
         Dim sip = Function() If(File.Exists(dump), File.ReadAllLines(dump).Count(Function(l) l.Contains(",OP_RTT,SIP_") AndAlso l.Contains("Call-ID: r1@x | CSeq")), 0)
         Assert.True(App.WaitUntil(Function() sip() = 7, 20000), ix.Log())
     End Sub
+
+    <Fact>
+    Public Sub MakeWireshark_OfOneCallsRow_CapturesThatCallOnly()
+        Dim f As String = Path.Combine(caps, "oprtt_trace.raw." & Format(Ix.T0, "yyyyMMddHHmmss") & ".000.log")
+        Inputs.Rtt(f, Ix.T0, "r1@x", "r2@x")
+        Dialogs.Files(f)
+        ix.Click("mnuOpenRTT")
+        Assert.True(App.WaitUntil(Function() ix.Log().Contains("Manually processed 1 files"), 30000), ix.Log())
+        Dim row As Integer = App.OnUi(form, Function() ix.Grid("CallID").Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells("CallID").Value.ToString = "r2@x").Index)
+        ix.Mouse("CallID", App.OnUi(form, Function() ix.Grid("CallID").Columns("CallID").Index), row, MouseButtons.Right)
+        ix.MouseClick("mnuMakeWireShark")
+        Dim cap As String = Path.Combine(ix.Data, "WireShark.cap")
+        Assert.True(App.WaitUntil(Function() ix.Calls.Contains("wireshark " & cap), 20000), ix.Log())
+        Dim records As String = Text.Encoding.ASCII.GetString(File.ReadAllBytes(cap))
+        Assert.Equal(7, Times(cap).Count)
+        Assert.Equal(7, Text.RegularExpressions.Regex.Matches(records, "Call-ID: r2@x").Count)
+        Assert.DoesNotContain("r1@x", records)
+    End Sub
 End Class
