@@ -150,7 +150,7 @@ Public Class clsLogger
     Public Sub log(ByVal s As String)
         ' Time has four fractional-second digits. The text must not start with "-", or Flush keeps
         ' it off the screen.
-        c_data.AppendLine(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s)
+        c_data.Append(Format(Now, "MM-dd HH:mm:ss-ffff") & " -- " & s & vbCrLf)
     End Sub
     ''' <summary>
     ''' If there is a change to a string then it will be logged in this format TabName has diffs at 3 12 19 end Old="The quick brown dog last night"  New="The quick brown fox at night"
@@ -215,7 +215,7 @@ Public Class clsLogger
     Public Sub LogFileOnly(ByVal s As String)
         ' The leading "-" is the marker Flush uses to keep these lines off the list box, so it
         ' must stay the first character.
-        c_data.AppendLine(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s)
+        c_data.Append(Format(Now, "-MM-dd HH:mm:ss-ffff") & " -- " & s & vbCrLf)
     End Sub
 
     ''' <summary>

@@ -1161,6 +1161,35 @@ Public Class frmMain
         Sites.GetSite(mnuRightClickSiteLog.Tag).Logger.Analyse()
     End Sub
 
+    Private Sub lstlog_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles lstlog.MouseDown
+        If e.Button = Windows.Forms.MouseButtons.Right Then mnuRightClickLog.Show(lstlog, e.X, e.Y)
+    End Sub
+
+    Private Sub mnuLstLogCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuLstLogCopy.Click
+        lg.Copy()
+    End Sub
+
+    Private Sub mnuViewMainLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuViewMainLog.Click
+        lg.View()
+    End Sub
+
+    Private Sub mnuViewVisibleLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuViewVisibleLog.Click
+        lg.ViewVisible()
+    End Sub
+
+    Private Sub mnuLstLogAnalyzeLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuLstLogAnalyzeLog.Click
+        Dim FN As String
+        FN = AppPath & "log-snap.txt"
+
+        ListBoxtoFile(lstlog, FN)
+        Dim LogAnalysis As New clsLogAnalysis(FN)
+        Log("The displayed log has " & LogAnalysis.Exceptions & " Exceptions and " & LogAnalysis.Errors & " Errors")
+        FN = AppPath & "log-gaps" & AppName & "-display.txt"
+        LogAnalysis.AnalyzeLog(FN, True, 5)
+        modMono.Shell("notepad """ & FN & """", AppWinStyle.NormalFocus, False, -1)
+        LogAnalysis = Nothing
+    End Sub
+
     Public Sub myDGV_CellToolTipTextNeeded(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellToolTipTextNeededEventArgs)
         Dim DGV As DataGridView = sender
         ' Strict greater-than skips row 0 and column 0 as well as the header cells at -1.

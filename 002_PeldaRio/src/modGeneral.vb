@@ -674,7 +674,7 @@ Partial Public Module modGeneral
     Public Sub ListBoxtoFile(ByVal lst As ListBox, ByVal FileName As String)
         Dim sb As New Text.StringBuilder
         For Each Item As Object In lst.Items
-            sb.AppendLine(Item.ToString)
+            sb.Append(Item.ToString & vbCrLf)
         Next
         File.WriteAllText(FileName, sb.ToString)
     End Sub
