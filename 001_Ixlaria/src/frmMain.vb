@@ -986,16 +986,7 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuLstLogAnalyzeLog_Click(sender As System.Object, e As System.EventArgs) Handles mnuLstLogAnalyzeLog.Click
-        Dim FN As String
-        FN = AppPath & "log-snap.txt"
-
-        ListBoxtoFile(lstlog, FN)
-        Dim LogAnalysis As New clsLogAnalysis(FN)
-        Log("The displayed log has " & LogAnalysis.Exceptions & " Exceptions and " & LogAnalysis.Errors & " Errors")
-        FN = AppPath & "log-gaps" & AppName & "-display.txt"
-        LogAnalysis.AnalyzeLog(FN, True, 5)
-        modMono.Shell("notepad """ & FN & """", AppWinStyle.NormalFocus, False, -1)
-        LogAnalysis = Nothing
+        AnalyzeListBoxLog(lstlog)
     End Sub
 
     Private Sub mnuDeleteTodaysData_Click(sender As System.Object, e As System.EventArgs) Handles mnuDeleteTodaysData.Click

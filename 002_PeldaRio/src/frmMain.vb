@@ -1178,16 +1178,7 @@ Public Class frmMain
     End Sub
 
     Private Sub mnuLstLogAnalyzeLog_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuLstLogAnalyzeLog.Click
-        Dim FN As String
-        FN = AppPath & "log-snap.txt"
-
-        ListBoxtoFile(lstlog, FN)
-        Dim LogAnalysis As New clsLogAnalysis(FN)
-        Log("The displayed log has " & LogAnalysis.Exceptions & " Exceptions and " & LogAnalysis.Errors & " Errors")
-        FN = AppPath & "log-gaps" & AppName & "-display.txt"
-        LogAnalysis.AnalyzeLog(FN, True, 5)
-        modMono.Shell("notepad """ & FN & """", AppWinStyle.NormalFocus, False, -1)
-        LogAnalysis = Nothing
+        AnalyzeListBoxLog(lstlog)
     End Sub
 
     Public Sub myDGV_CellToolTipTextNeeded(ByVal sender As Object, ByVal e As System.Windows.Forms.DataGridViewCellToolTipTextNeededEventArgs)

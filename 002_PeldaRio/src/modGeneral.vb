@@ -678,6 +678,22 @@ Partial Public Module modGeneral
         Next
         File.WriteAllText(FileName, sb.ToString)
     End Sub
+
+    ''' <summary>
+    ''' The displayed log, as the list shows it: its errors and exceptions counted into the log, and
+    ''' its errors and gaps over 5 seconds opened in NotePad.
+    ''' </summary>
+    Public Sub AnalyzeListBoxLog(ByVal lst As ListBox)
+        Dim FN As String
+        FN = AppPath & "log-snap.txt"
+
+        ListBoxtoFile(lst, FN)
+        Dim LogAnalysis As New clsLogAnalysis(FN)
+        Log("The displayed log has " & LogAnalysis.Exceptions & " Exceptions and " & LogAnalysis.Errors & " Errors")
+        FN = AppPath & "log-gaps" & AppName & "-display.txt"
+        LogAnalysis.AnalyzeLog(FN, True, 5)
+        modMono.Shell("notepad """ & FN & """", AppWinStyle.NormalFocus, False, -1)
+    End Sub
 #End Region
 
 End Module

@@ -86,16 +86,7 @@ Partial Public Class PeldaRioTests
                            modData.Tabs.SelectTab("Events")
                            events.FirstDisplayedScrollingColumnIndex = events.Columns("UserData").Index
                        End Sub)
-
-        Dim x As Integer = App.OnUi(form, Function() events.GetColumnDisplayRectangle(events.Columns("UserData").Index, False).X + 5)
-        Dim y As Integer = App.OnUi(form, Function() events.ColumnHeadersHeight \ 2)
-        WithDialog(Sub() form.DGV_MouseDown(events, New MouseEventArgs(MouseButtons.Right, 1, x, y, 0)), "frmFilterList",
-                   Sub(d)
-                       Dim values As DataGridView = CType(d.Controls.Find("dgv_filter", True)(0), DataGridView)
-                       values.ClearSelection()
-                       values.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(0).Value.ToString = "[com.uc.Call]").Cells(0).Selected = True
-                       ClickOK(d)
-                   End Sub)
+        HeaderFilter(events, "UserData", "[com.uc.Call]")
         Assert.Contains("[com.uc.Call]", Tabs())
         Assert.Equal(4, Column(Grid("[com.uc.Call]"), "UserData").Count(Function(u) u = "[com.uc.Call]"))
     End Sub

@@ -139,6 +139,19 @@ Public Class PeldaRioTests
         b.PerformClick()
     End Sub
 
+    ''' <summary>A right click on a column's header, and one of its values picked in the filter dialog.</summary>
+    Private Sub HeaderFilter(ByVal g As DataGridView, ByVal column As String, ByVal value As String)
+        Dim x As Integer = App.OnUi(form, Function() g.GetColumnDisplayRectangle(g.Columns(column).Index, False).X + 5)
+        Dim y As Integer = App.OnUi(form, Function() g.ColumnHeadersHeight \ 2)
+        WithDialog(Sub() form.DGV_MouseDown(g, New MouseEventArgs(MouseButtons.Right, 1, x, y, 0)), "frmFilterList",
+                   Sub(d)
+                       Dim values As DataGridView = CType(d.Controls.Find("dgv_filter", True)(0), DataGridView)
+                       values.ClearSelection()
+                       values.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(0).Value.ToString = value).Cells(0).Selected = True
+                       ClickOK(d)
+                   End Sub)
+    End Sub
+
     Private Function Calls() As String
         Dim f As String = Path.Combine(sb.Root, "calls.txt")
         Return If(File.Exists(f), File.ReadAllText(f), "")
@@ -226,15 +239,7 @@ Public Class PeldaRioTests
         Dim events As DataGridView = Grid("Events")
         App.OnUi(form, Sub() modData.Tabs.SelectTab("Events"))
 
-        Dim x As Integer = App.OnUi(form, Function() events.GetColumnDisplayRectangle(events.Columns("FileType").Index, False).X + 5)
-        Dim y As Integer = App.OnUi(form, Function() events.ColumnHeadersHeight \ 2)
-        WithDialog(Sub() form.DGV_MouseDown(events, New MouseEventArgs(MouseButtons.Right, 1, x, y, 0)), "frmFilterList",
-                   Sub(d)
-                       Dim values As DataGridView = CType(d.Controls.Find("dgv_filter", True)(0), DataGridView)
-                       values.ClearSelection()
-                       values.Rows.Cast(Of DataGridViewRow)().First(Function(r) r.Cells(0).Value.ToString = "IXLARIA").Cells(0).Selected = True
-                       ClickOK(d)
-                   End Sub)
+        HeaderFilter(events, "FileType", "IXLARIA")
         Assert.Equal({"IXLARIA", "IXLARIA"}, Column(Grid("IXLARIA"), "FileType"))
 
         App.OnUi(form, Sub()

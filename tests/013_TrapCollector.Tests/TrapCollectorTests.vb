@@ -60,6 +60,17 @@ Public Class TrapCollectorTests
         form.BeginInvoke(New Action(AddressOf item.PerformClick))
     End Sub
 
+    ''' <summary>Options in the menu, and its dialog once shown.</summary>
+    Private Function OpenOptions() As Form
+        Menu("mnuOptions")
+        Dim opts As Form = Nothing
+        Assert.True(App.WaitUntil(Function()
+                                      opts = App.FindForm("Form")
+                                      Return opts IsNot Nothing AndAlso opts.Visible
+                                  End Function, 10000))
+        Return opts
+    End Function
+
     ''' <summary>Answers the open file dialog (Mono's) with a file: its name typed in, then Open.</summary>
     Private Sub ChooseFile(ByVal file As String)
         Dim dlg As Form = Nothing
@@ -331,12 +342,7 @@ Public Class TrapCollectorTests
         ' Without config.ini the program runs on its Default profile.
         sb.Reg(settings & "Batch", "Default-AuxPhoneDirectory", phones)
         Start()
-        Menu("mnuOptions")
-        Dim opts As Form = Nothing
-        Assert.True(App.WaitUntil(Function()
-                                      opts = App.FindForm("Form")
-                                      Return opts IsNot Nothing AndAlso opts.Visible
-                                  End Function, 10000))
+        Dim opts As Form = OpenOptions()
         App.OnUi(opts, Sub()
                            Assert.Equal("Trap Dump Options", opts.Text)
                            opts.Controls.OfType(Of TextBox)().Single(Function(t) CStr(t.Tag) = "TrapPort").Text = "7006"
@@ -353,12 +359,7 @@ Public Class TrapCollectorTests
     Public Sub Options_NewProfileIsTheOneSaved()
         Config()
         Start()
-        Menu("mnuOptions")
-        Dim opts As Form = Nothing
-        Assert.True(App.WaitUntil(Function()
-                                      opts = App.FindForm("Form")
-                                      Return opts IsNot Nothing AndAlso opts.Visible
-                                  End Function, 10000))
+        Dim opts As Form = OpenOptions()
         ' New Profile asks for the name in an input box.
         App.OnUi(opts, Sub() opts.BeginInvoke(New Action(AddressOf opts.Controls.OfType(Of Button)().Single(Function(b) b.Text = "New Profile").PerformClick)))
         Dim ask As Form = Nothing
