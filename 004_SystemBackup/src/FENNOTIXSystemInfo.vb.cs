@@ -25,7 +25,7 @@ namespace SystemBackup
                 {
                     Microsoft.VisualBasic.CompilerServices.ProjectData.SetProjectError(ex);
                     Exception ex2 = ex;
-                    System.IO.File.Delete(logfilepath);
+                    try { System.IO.File.Delete(logfilepath); } catch (Exception) { }
                     Microsoft.VisualBasic.CompilerServices.ProjectData.ClearProjectError();
                 }
                 System.Threading.Thread.Sleep(4000);
