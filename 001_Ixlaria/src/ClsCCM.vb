@@ -69,11 +69,12 @@ Public Class clsCCM
                         Log("Could not find Start String in MGCP Message msg=" & BytetoStr(.c_ar, .c_UserStart, .c_UserLength).Replace(vbCrLf, "|") & DumpBatch(c_Batch))
                         Exit Sub
                     End If
-                    Loc = FindByte(.c_ar, Loc, .c_UserLength - (Loc - .c_UserStart), 10) + 1
+                    Loc = FindByte(.c_ar, Loc, .c_UserLength - (Loc - .c_UserStart), 10)
                     If Loc < 0 Then
                         Log("Could not find LineFeed in MGCP Message msg=" & BytetoStr(.c_ar, .c_UserStart, .c_UserLength).Replace(vbCrLf, "|") & DumpBatch(c_Batch))
                         Exit Sub
                     End If
+                    Loc += 1
                     ' The length is whatever user data remains after the line feed.
                     MsgLen = .c_UserLength - (Loc - .c_UserStart)
                     c_MGCP.Add(.c_ar, Loc, MsgLen, .c_NumSec, .c_uSec, .c_FileNumber, MessageDirection.Recv, False, .c_IP)
