@@ -215,6 +215,7 @@ Public Class clsCDR
         Try
             ' Skips the first eight lines and the last two, which hold no records.
             For I As Integer = 8 To As1.Length - 3
+                Try
                 Dim s1() As String = As1(I).Split(",")
                 ' The record type is the second field. Only origination and termination records
                 ' are kept.
@@ -258,6 +259,9 @@ Public Class clsCDR
                     ' Counts every matching record, whether or not its row was added.
                     Cnt += 1
                 End If
+                Catch ex As Exception
+                    Log("ReadCDR", ex, "")
+                End Try
             Next
             RowCnt = Cnt
         Catch ex As Exception
