@@ -47,8 +47,8 @@ Friend Class clsCodes
         End If
     End Sub
     ''' <summary>
-    ''' Codes above 127 show as "." plus the first three characters of the type name, which
-    ''' therefore needs at least three. Unknown codes show as "?".
+    ''' Codes above 127 show as "." plus the first three characters of the type name, or all of a
+    ''' shorter one. Unknown codes show as "?".
     ''' </summary>
     Private Function CodetoPrintableShort(ByVal Code As Char) As String
         For Each mt As MsgType In MsgTypes
@@ -56,7 +56,7 @@ Friend Class clsCodes
             ' match without case.
             If String.Equals(mt.Code, Code, StringComparison.Ordinal) Then
                 If Asc(Code) > 127 Then
-                    Return "." & mt.Type.Substring(0, 3)
+                    Return "." & Left(mt.Type, 3)
                 Else
                     Return Code
                 End If
@@ -68,7 +68,7 @@ Friend Class clsCodes
         For Each mt As MsgType In MsgTypes
             If String.Equals(mt.Code, Code, StringComparison.Ordinal) Then
                 If Asc(Code) > 127 Then
-                    Return "." & mt.Type.Substring(0, 3)
+                    Return "." & Left(mt.Type, 3)
                 Else
                     Return mt.Type
                 End If
@@ -120,6 +120,8 @@ Friend Class clsCodes
                 val = ORgdt.Rows(ix)(3).ToString
                 If val <> 0 Then
                     ORgdt.Rows(ix)(3) = CInt(dr(3).ToString) + val
+                Else
+                    ORgdt.Rows(ix)(3) = CInt(dr(3).ToString)
                 End If
             End If
         Next
@@ -193,7 +195,7 @@ Friend Class clsCodes
             mt.Count += 1
         End If
         mt.Type = Type
-        If IsNumeric(Type.Substring(0, 3)) Then
+        If Type.Length >= 3 AndAlso IsNumeric(Type.Substring(0, 3)) Then
         End If
 
         ' Example: after "Z" (90) the next code is "a" (97); after "z" (122) LastCode becomes 127
