@@ -68,7 +68,7 @@ Public Class clsFixCallIDDups
 
     Public Shared Function InitCallIDIdx(ByVal Type As dbTable) As Boolean
         If Type = dbTable.AuxCallIDIdx Then
-            DataTables.Add(TN(dbTable.AuxCallIDIdx), "Idx,A|CallID,S,128|Start,D|Updated,D", "Idx|Start|Updated|CallID", "Updated", Agging.Normal, True)
+            Return DataTables.Add(TN(dbTable.AuxCallIDIdx), "Idx,A|CallID,S,128|Start,D|Updated,D", "Idx|Start|Updated|CallID", "Updated", Agging.Normal, True)
         End If
 
         If Type = dbTable.CallIDIdx Then
@@ -144,6 +144,7 @@ Public Class clsFixCallIDDups
     ByVal LastNumSec As Integer, ByVal DeviceName As String) As Boolean
         Dim CurData As CidData
         Dim dup As DupData
+        Dim ix As Integer
         CurData = c_ht(CallID)
         If CurData Is Nothing Then
             'New data add CallID to cid hashtable
@@ -163,6 +164,16 @@ Public Class clsFixCallIDDups
                 'If it is options ping Drop packet
                 Return False
             Else
+                ix = GetIX(CurData.Idx)
+                If ix >= 0 Then
+                    ' A CallID already queued in this batch is merged into its queued entry.
+                    dup = c_Dups(ix)
+                    dup.Signature += Signature
+                    dup.Messages += "," + Messages
+                    dup.FileIDs = RemoveLast(dup.FileIDs) + "," + FileIDs
+                    dup.LastNumSec = Math.Max(dup.LastNumSec, LastNumSec)
+                    Return False
+                End If
                 dup = New DupData
                 With dup
                     .HashedCallId = CallID.GetHashCode()
@@ -175,7 +186,7 @@ Public Class clsFixCallIDDups
                     .cid = CallID
                 End With
                 ' Both queues grow together. The index list drives the batched select in
-                ' PostBatchFixCallIDDups and may hold the same index more than once.
+                ' PostBatchFixCallIDDups and holds each index once.
                 c_DuplicateIndexes.Add(CurData.Idx)
                 c_Dups.Add(dup)
                 Return False
@@ -216,6 +227,7 @@ Public Class clsFixCallIDDups
         Dim t2 As DateTime
         Dim dbtime As Double
         Dim orgidx As Integer
+        Dim done As List(Of Integer) = New List(Of Integer)
 
         Dim cid As String
         Dim ix As Integer
@@ -310,6 +322,9 @@ Public Class clsFixCallIDDups
                 DB.BeginTransaction()
                 res = DB.DTtoDB(dt)
                 DB.EndTransaction()
+                For Each dr In dt.Rows
+                    done.Add(CInt(dr(0)))
+                Next
                 dbtime = (Now - t2).TotalSeconds
                 Log("PostBatchFixCallIDDups for " & Batch.bt_Name & " with " & CStr(Cnt) & " of " & CStr(c_Dups.Count) & " records" & _
                     " processing time=" & CStr((Now - st).TotalSeconds - dbtime) & " dbtime=" & CStr(dbtime) & _
@@ -318,14 +333,16 @@ Public Class clsFixCallIDDups
                 ' nothing. A zero res stops the loop when the write saved no rows.
                 If Cnt = 0 Or res = 0 Or Total < 2500 Then Exit Do
             Loop
-            ' The queues are cleared only on success. After an exception they stay and are posted
-            ' again on the next call.
+            ' The queues are cleared only on success. After an exception the entries of committed
+            ' passes are dropped; the rest stay and are posted again on the next call.
             c_Dups.Clear()
             c_DuplicateIndexes.Clear()
             pt.Finished("Hashed " & CStr(c_ht.Count) & " CallID's for " & Batch.bt_Name)
             Return Cnt
         Catch ex As Exception
             Log("FixCallIDDups", ex, "")
+            c_Dups.RemoveAll(Function(d) done.Contains(d.Idx))
+            c_DuplicateIndexes.RemoveAll(Function(x) done.Contains(x))
             Return -1
         End Try
     End Function
@@ -534,7 +551,7 @@ Public Class clsGetFileBackGround
                     Delay(10)
                 ElseIf ex.Message.Contains("Unable to Allocate Memory") And i > 5 Then
                     'Force a Shut Down and Restart.
-                    File.Create(AppPath + "shutdown-" + AppName + ".txt")
+                    File.Create(AppPath + "shutdown-" + AppName + ".txt").Close()
                 Else
                     Log("Warning -- clsGetFileBackGround.ReadFileDecompress Thread Failed file=" & c_FileName & " len=" & CStr(c_Length) & _
                         " msg=" & ex.Message & " stack=" & ex.StackTrace & " ex=" & ex.ToString & " i=" & CStr(i))
