@@ -210,7 +210,7 @@ Public Class clsAnalyseRTP
         LastByte = 0
 
         ' A stream is created for either first byte, even when the packet is then not counted.
-        If Ar(Start) = &H80 Or Ar(Start) = &H81 Then
+        If Length > 0 AndAlso (Ar(Start) = &H80 Or Ar(Start) = &H81) Then
             Dim Stream As clsRTPStream
             If c_Streams.ContainsKey(Hash) Then
                 Stream = c_Streams(Hash)
@@ -371,18 +371,21 @@ Public Class clsAnalyseRTP
             End If
 
             ' The record number is the frame index within the current file.
-            Return c_Parent.c_MessageCount.ToString & "," & Time1 & "," & RelativeTime() & "," & c_IPA & "," & c_IPB
+            Return c_Parent.c_MessageCount.ToString & "," & Time1 & "," & If(Last, RelativeTime(ToDate(c_LastNumSec, c_LastUSec)), RelativeTime()) & "," & c_IPA & "," & c_IPB
 
         End Function
 
         Public Function RelativeTime() As String
+            Return RelativeTime(ToDate(c_Parent.c_NumSec, c_Parent.c_Usec))
+        End Function
 
-            Dim D As Date = ToDate(c_Parent.c_NumSec, c_Parent.c_Usec)
+        Private Function RelativeTime(ByVal D As Date) As String
+
             Dim Second As Double = (D - c_StartDate).TotalSeconds
             Dim MS As Long = ((D - c_StartDate).Milliseconds Mod 1000)
 
             ' Time since the stream's first packet: 3725.25 s gives "01:02:05-250".
-            Return String.Format("{0:00}:{1:00}:{2:00}", Second \ 3600, (CLng(Second) Mod 3600) \ 60, CLng(Second) Mod 60) & "-" & Format(MS, "000")
+            Return String.Format("{0:00}:{1:00}:{2:00}", Fix(Second) \ 3600, (CLng(Fix(Second)) Mod 3600) \ 60, CLng(Fix(Second)) Mod 60) & "-" & Format(MS, "000")
 
         End Function
 
