@@ -192,6 +192,7 @@ Public Class clsBatch
                 .DisplayHides = InitArray("")
                 .DisplaySortColumn = ""
                 .DisplaySortDirection = ""
+                .RowHideColumn = ""
             End If
         End With
         Return True
@@ -356,6 +357,7 @@ Public Class clsBatch
             If bt_RTT IsNot Nothing Then bt_OpRTTMessages = New clsRTTTask(bt_RTT, Me)
             ' Must follow the creation of every task above, since the list takes the objects as
             ' they are now. Tasks left as Nothing are skipped by every loop over the list.
+            c_BatchTasks.Clear()
             AddBatchTasks() ' List of all the Tasks that need to run.
 
             ' Clear out the Previous run
@@ -432,7 +434,7 @@ Public Class clsBatch
                 If ModBatchTasks Is Nothing Then Continue For
                 ModBatchTasks.Close()
             Next
-            bt_Site.DeferredDBUpdate.StartDeferredDBUpDates(Me, D)
+            If bt_Site.DeferredDBUpdate IsNot Nothing Then bt_Site.DeferredDBUpdate.StartDeferredDBUpDates(Me, D)
             Return ReturnValue
         Catch ex As Exception
             ' ModBatchTasks is the loop variable, so it names the last task a loop reached, not
@@ -683,7 +685,7 @@ Public Class clsBatch
                     Case DevType.OSB
                         Return bt_Options.OptDir("OBDirectory") & DirSep
                     Case DevType.OSS
-                        Return bt_Options.OptDir("OBDirectory") & DirSep
+                        Return bt_Options.OptDir("OSSDirectory") & DirSep
                     Case DevType.PH
                         Return bt_Options.OptDir("AuxPhoneDirectory") & DirSep
                     Case DevType.RG
@@ -1049,6 +1051,7 @@ Public Class clsBatch
         Public Function AllOpts() As String
             Dim all As String = ""
             For Each k As String In c_dct.Keys
+                If k = "password" Then Continue For
                 all &= k & "=" & c_dct(k).ToString & ", "
             Next
             Return all
