@@ -180,18 +180,37 @@ Public Class clsBranchInterval
             End If
             c_Branches = DataTables.InitDT(dbTable.Branch_Data)
             CSVtoDT(AppPath & "branches.csv", c_Branches)
+            Dim dr As DataRow, binfo As Branch
+            For Each dr In c_Branches.Rows
+                Dim IP As String = dr.Item(ColData.IP).ToString
+                Dim Type As String = dr.Item(ColData.Type).ToString.ToLower
+                If (Type.Equals("branch") Or Type.Equals("gw")) AndAlso Not c_BranchIP.ContainsKey(IP) Then
+                    binfo = New Branch
+                    binfo.IP = IP
+                    binfo.BranchIndex = dr(ColData.Idx)
+                    binfo.DT = MakeNewBranchDT(binfo.BranchIndex, IP)
+                    c_BranchIP.Add(IP, binfo)
+                End If
+                If Type.Equals("gw") AndAlso c_GWIP.Contains(IP) = False Then
+                    c_GWIP.Add(IP)
+                End If
+            Next
+            c_GWIP.Sort()
         End If
 
         ' This also runs on the first call, while c_StartDay still holds its default value. It
-        ' replaces every branch table with 96 blank rows and forgets calls still waiting for a
-        ' disposition.
+        ' replaces every branch table with 96 blank rows, except complete tables just loaded from
+        ' the database on the first call, and forgets calls still waiting for a disposition.
         If MyDay <> c_StartDay Then
+            Dim FirstDay As Boolean = (c_StartDay = Nothing)
             c_StartDay = MyDay
             c_StartNumSeconds = NumSeconds(c_StartDay)
             Dim Obj As Object, binfo As Branch
             For Each Obj In c_BranchIP.Keys
                 binfo = c_BranchIP.Item(Obj)
-                binfo.DT = MakeNewBranchDT(binfo.BranchIndex, binfo.IP)
+                If Not FirstDay OrElse db Is Nothing OrElse binfo.DT Is Nothing OrElse binfo.DT.Rows.Count <> 96 Then
+                    binfo.DT = MakeNewBranchDT(binfo.BranchIndex, binfo.IP)
+                End If
             Next
             c_CallIDs.Clear()
 
@@ -230,6 +249,9 @@ Public Class clsBranchInterval
                                 )
                     If db IsNot Nothing Then
                         binfo.DT = db.DBtoDT(SQL, dbTable.Branch_Interval.ToString)
+                        If binfo.DT.Rows.Count <> 96 Then
+                            binfo.DT = MakeNewBranchDT(binfo.BranchIndex, IP)
+                        End If
                     Else
                         binfo.DT = MakeNewBranchDT(binfo.BranchIndex, IP)
                     End If
