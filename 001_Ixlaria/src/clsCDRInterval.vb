@@ -137,7 +137,9 @@ Public Class clsCDRInterval
                 EgressEP = row(c_EgressEP_Col).ToString
                 Dim EpOut_IDX As Integer = c_FQDNs.IndexOf(EgressEP)
                 If EpOut_IDX >= 0 Then
-                    EPKeys.AddRange(c_EPCrossRef(EpOut_IDX))
+                    For Each key As Integer In c_EPCrossRef(EpOut_IDX)
+                        If Not EPKeys.Contains(key) Then EPKeys.Add(key)
+                    Next
                 End If
                 UpdateInterval(dt, row, EPKeys)
 
@@ -176,6 +178,7 @@ Public Class clsCDRInterval
             Dim J As Integer = 0
             Dim K As Integer = 0
             Dim Max As Integer = 0
+            c_Calls = 0
             If dt.Rows.Count < c_MaxLen Then
                 Log("SaveCDRsInterval_JR found dt with rows=" & dt.Rows.Count)
                 Exit Sub
@@ -190,8 +193,8 @@ Public Class clsCDRInterval
                         Exit While
                     End If
                     J = J + 1
-                    ' c_Calls is a field and is not reset here, so its value carries into the next
-                    ' call of this method.
+                    ' c_Calls is a field; it is reset before the sweep, so its value does not carry
+                    ' into the next call of this method.
                     c_Calls += 1
                 End While
                 While K < RDT.Count
@@ -270,7 +273,7 @@ Public Class clsCDRInterval
                     ' The upper bound keeps K inside the block that begins at J; counting stops at
                     ' the first slot later than the release.
                     For K As Integer = sidx + J To c_MaxLen + J - 1
-                        If K > dt.Rows.Count Then
+                        If K >= dt.Rows.Count Then
                             Log("Error -- Update Interval row=" & K & " not in range")
                         Else
                             With dt.Rows(K)
