@@ -20,8 +20,9 @@ Public Class clsCSTATask
     ''' raw message whatever the parse result, but only when the SIP task has a logger.
     ''' </summary>
     Private Sub AddMSG(ByVal Msg As String, ByVal Transaction As String, ByVal ipa As Net.IPEndPoint, ByVal ipb As Net.IPEndPoint)
-        c_Parser.Parse(Msg, Transaction, c_Batch)
-        c_Calls.AddCSTAMsg(c_Parser)
+        If c_Parser.Parse(Msg, Transaction, c_Batch) <> "BadXMLMessage" Then
+            c_Calls.AddCSTAMsg(c_Parser)
+        End If
         c_Transaction = Transaction
         c_Msg = Msg
         With c_Parser
