@@ -152,6 +152,10 @@ Public Class clsCSVLogger
             lg.log("Can not write csv file=" & c_FileName & " will attempt to reopen the file")
             ' On a write failure the file is reopened in append mode, so lines already written are
             ' kept, and the line is retried once. A second failure is not caught here.
+            Try
+                c_Stream.Close()
+            Catch
+            End Try
             c_Stream = New StreamWriter(c_FileName, True)
             c_Stream.WriteLine(s)
         End Try
