@@ -362,11 +362,11 @@ Public Class clsCSeq
                             '----------------
                             .Item("AvgFirstResp") = Math.Round(Time.SumFirstTime / d, 4)
                             .Item("MaxFirstResp") = Math.Round(Time.MaxFirst / 1000000, 4)
-                            .Item("MinFirstResp") = Math.Round(Time.MinFirst / 1000000, 4)
+                            .Item("MinFirstResp") = IIf(Time.MinFirst = 500000000, 0, Math.Round(Time.MinFirst / 1000000, 4))
 
                             .Item("AvgTotalResp") = Math.Round(Time.SumTotalTime / d, 4)
                             .Item("MaxTotalResp") = Math.Round(Time.MaxTotal / 1000000, 4)
-                            .Item("MinTotalResp") = Math.Round(Time.MinTotal / 1000000, 4)
+                            .Item("MinTotalResp") = IIf(Time.MinTotal = 500000000, 0, Math.Round(Time.MinTotal / 1000000, 4))
                         End With
                     End If
                 Next
