@@ -62,7 +62,11 @@ Public Class clsCallAssociations
                             ' A pair is written only if neither side was recorded before, even
                             ' when the other side was met first as its own event.
                             If Not (IdAlreadyInTable Or ROtherAlreadyInTable) Then
-                                dt.Rows.Add(0, ToDate(Ev.NumSec), Ev.ID, ROtherID, "AB", TruncateStr(Ev.DN_From, 32), TruncateStr(Ev.DN_To, 32))
+                                If HasDevice Then
+                                    dt.Rows.Add(0, ToDate(Ev.NumSec), Ev.ID, ROtherID, "AB", TruncateStr(Ev.DN_From, 32), TruncateStr(Ev.DN_To, 32), Ev.DeviceName)
+                                Else
+                                    dt.Rows.Add(0, ToDate(Ev.NumSec), Ev.ID, ROtherID, "AB", TruncateStr(Ev.DN_From, 32), TruncateStr(Ev.DN_To, 32))
+                                End If
                                 If Not IdAlreadyInTable Then c_Batch.bt_CallAssociationCallIDs.Add(Ev.ID.GetHashCode)
                                 If Not ROtherAlreadyInTable Then c_Batch.bt_CallAssociationCallIDs.Add(ROtherID.GetHashCode)
                             End If
