@@ -198,7 +198,7 @@ Public Class clsCallTiming
                     ' The stored Idx is kept so the adapter updates the existing row instead of
                     ' inserting one.
                     RX.Item(tbl.Index) = (R.Item(tbl.Index))
-                    If TL.Trying <> -1 Then
+                    If TL.Trying <> -1 AndAlso TL.Invite <> -1 Then
                         Dim f As Double = CDbl(TL.Trying - TL.Invite) / CDbl(SecondConv)
                         RX.Item(tbl.FristRespTime) = f
                     End If
