@@ -327,8 +327,7 @@ Public Class clsCAPReader
       End If
       ' With a callback set, every TCP or UDP frame goes to it and nothing is decoded here.
       If c_CallBack IsNot Nothing Then
-        dix = (Ar(EthStart + 32) \ 16) * 4 - 20
-        c_CallBack.Invoke(Ar, Start + dix, Length - dix, c_NumSec, c_Usec, IPA, IPB)
+        c_CallBack.Invoke(Ar, Start, Length, c_NumSec, c_Usec, IPA, IPB)
         Exit Sub
       End If
 
@@ -514,7 +513,7 @@ Public Class clsCAPReader
             End If
           ElseIf cl > 10 And ar.Length > EthStart + b_CRCX.Length Then
             If ArMatch(ar, EthStart, b_CRCX) Then
-              Return SetIP(ar, Layer4Offset + 16 + 16, "Src")
+              Return SetIP(ar, IPOfset, "Src")
             End If
           End If
         End If
