@@ -104,7 +104,7 @@ Class clsCleanSiteData
                 ' under 1 GB and the file is over 2 GB.
                 If ComputerInfo.AvailablePhysicalMemory / 1073741824.0 < 1 And dbinfo.Length / 1073741824.0 > 2 Then
                     Log("Vacuum -- Not enough available memory for vacuum of db " & Db.DBName & ". Continueing...")
-                ElseIf WDriveInfo.AvailableFreeSpace + 10000000000L < dbinfo.Length Then
+                ElseIf WDriveInfo.AvailableFreeSpace < dbinfo.Length + 10000000000L Then
                     Log("Vacuum -- Not enough available disk space for vacuum of db " & Db.DBName & ". Continueing...")
                 Else
                     StartedAt = Now
@@ -159,6 +159,7 @@ Class clsCleanSiteData
             DeleteTableUsingLimit(Db, "Delete from trap where rtp_beg_time " & DeleteClause, Nothing, DeleteClause)
         End If
 
+        If Today Then CleanDate = Date.Today
         With c_SiteOptions
             ' Cap and Events are always cleaned. In Today mode, only files dated today are
             ' removed.
@@ -346,7 +347,7 @@ Class clsCleanSiteData
 
                 If fdate = New DateTime Then
                     Log("Bad Date in File " & file)
-                ElseIf DeleteToday And fdate = DeleteDate Or
+                ElseIf DeleteToday And fdate.Date = DeleteDate Or
                          ((Not DeleteToday) And fdate < DeleteDate) Then
                     Try
                         Kill(file)
