@@ -112,6 +112,10 @@ Public Class clsConvertTCPtoCSTA
                     If MesLen = Length Then
                         c_Len = 0
                     ElseIf MesLen + 9 > Length Then
+                        If MesLen < Length Then
+                            Start += MesLen
+                            Length -= MesLen
+                        End If
                         If Length < c_Buff.Length Then
                             Array.Copy(A, Start, c_Buff, 0, Length)
                             c_Len = Length
@@ -187,6 +191,7 @@ Public Class clsConvertTCPtoCSTA
     ''' </summary>
     Public Shared Sub Convert3KtoCap(fn_in As String, fn_out As String)
         Dim capWR As New clsCAPLogger(fn_out, False)
+        Try
         Dim CompleteMessage As New Text.StringBuilder
         Dim Direction As String
         Dim IPSRC As IPEndPoint
@@ -203,6 +208,10 @@ Public Class clsConvertTCPtoCSTA
             Direction = Ar(5).Trim
             If Not (Direction = "Incoming" Or Direction = "Outgoing") Then
                 Continue For
+            End If
+            If Not Ar(4).Trim = "CONTINUATION" AndAlso CompleteMessage.Length >= 5 Then
+                ' The first four bytes of the assembled message are skipped.
+                capWR.WriteTPKTCapElement(StrToByte(CompleteMessage.ToString), 4, CompleteMessage.Length - 4, CapTime, 0, IPSRC, IPDST)
             End If
             ' The fixed endpoints only mark direction, and Outgoing swaps them.
             IPSRC = New IPEndPoint(IPAddress.Parse("3.0.0.0"), 0)
@@ -221,11 +230,14 @@ Public Class clsConvertTCPtoCSTA
             If CompleteMessage.Length >= 5 Then
                 ' Only the time of day from field 1 is kept, placed on 1/1/1980.
                 CapTime = NumSeconds(CType("1/1/1980 " & Ar(1).Trim, DateTime))
-                ' The first four bytes of the assembled message are skipped.
-                capWR.WriteTPKTCapElement(StrToByte(CompleteMessage.ToString), 4, CompleteMessage.Length - 4, CapTime, 0, IPSRC, IPDST)
             End If
         Next
+        If CompleteMessage.Length >= 5 Then
+            capWR.WriteTPKTCapElement(StrToByte(CompleteMessage.ToString), 4, CompleteMessage.Length - 4, CapTime, 0, IPSRC, IPDST)
+        End If
+        Finally
         capWR.Close()
+        End Try
 
     End Sub
 End Class
