@@ -88,12 +88,12 @@ Public Class clsDataBaseSQLite
                 ConnSL.Close()
             End If
 
-            ' The template copy and file check run only when no connection object exists yet. A
-            ' reopen on the same instance reuses the object with the new path and never copies a
-            ' template.
+            ' The connection object is made only when none exists yet. A reopen on the same
+            ' instance reuses the object with the new path; the file check runs on every open.
             If ConnSL Is Nothing Then
                 ConnSL = New SQLiteConnection
                 ConnSL.ConnectionString = ConN
+            End If
 
                 ' The files database is never created empty. Without the template this returns
                 ' False and leaves the file absent.
@@ -128,7 +128,6 @@ Public Class clsDataBaseSQLite
                     End If
 
                 End If
-            End If
             ConnSL.ConnectionString = ConN
             ConnSL.Open()
             c_isDataBaseOpen = True
@@ -236,6 +235,7 @@ Public Class clsDataBaseSQLite
             If ConnSL Is Nothing Then
                 ConnSL = New SQLiteConnection
                 ConnSL.ConnectionString = ConN
+            End If
 
                 If System.IO.File.Exists(DBPath) = False Then
                     Dim inst_path As String = Nothing
@@ -265,7 +265,6 @@ Public Class clsDataBaseSQLite
                     ' created empty.
                     Call DataTables.CheckDB(DBName, c_Options, True, False, False, Device, D)
                 End If
-            End If
             ConnSL.ConnectionString = ConN
             ConnSL.Open()
             c_isDataBaseOpen = True
@@ -326,7 +325,9 @@ Public Class clsDataBaseSQLite
 
         Try
             cmd = New SQLiteCommand(SQL, ConnSL)
-            Rv = cmd.ExecuteNonQuery()
+            Using cmd
+                Rv = cmd.ExecuteNonQuery()
+            End Using
             Return Rv
         Catch ex As Exception
             If IgnoreError = True Then
@@ -346,7 +347,9 @@ Public Class clsDataBaseSQLite
 
         Try
             cmd = New SQLiteCommand(SQL, ConnSL)
-            Rv = cmd.ExecuteScalar()
+            Using cmd
+                Rv = cmd.ExecuteScalar()
+            End Using
             Return Rv
         Catch ex As Exception
 
