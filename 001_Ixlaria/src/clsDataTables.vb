@@ -114,6 +114,11 @@ Public Class clsDataTables
     Public Sub CheckDB(Name As String, Options As clsBatch.clsBatchOptions, CreateIfNotPresent As Boolean, EraseDB As Boolean, AsktoDelete As Boolean, Device As DevType, D As Date)
         Dim db As DataBase = GetDB(Name, Options, Device)
         Dim dbname As String = GetDBName(Name, Options, Device, D)
+        ' Outside automatic mode the user confirms before anything is erased or dropped.
+        If Not CreateIfNotPresent Then
+            Dim Tst As String = "Are you sure that you want to Delete and Create a new verison of the DataBase for " & Options.Opt("DBName") & " DBType=" & Options.Opt("DBType")
+            If MsgBox(Tst, MsgBoxStyle.OkCancel, "Create New Data Base") = MsgBoxResult.Cancel Then Exit Sub
+        End If
         ' Only a SQLite file is deleted, and this happens before opening so the open recreates an
         ' empty file. Other database types are not erased here.
         If EraseDB And db.DBType = DB_Type.SQLite Then
@@ -126,24 +131,19 @@ Public Class clsDataTables
                 Exit Sub
             End If
         End If
-        DataTables.InitDataBaseTables(db, CreateIfNotPresent, Options, Device, AsktoDelete)
-        UpdateDatabaseSchemas(db)
-        db.Close()
+        Try
+            DataTables.InitDataBaseTables(db, CreateIfNotPresent, Options, Device, AsktoDelete)
+            UpdateDatabaseSchemas(db)
+        Finally
+            db.Close()
+        End Try
     End Sub
     Friend Function InitDataBaseTables(DB As DataBase, CreateifNotPresent As Boolean, Options As clsBatch.clsBatchOptions, Device As DevType, AsktoDelete As Boolean) As Boolean
-        Dim No As Boolean = True
         Try
             If CreateifNotPresent Then
                 Log("Automtic Mode: Will Create DB " & DB.DBName & " if it is not present")
             Else
-                ' No is always True, so outside automatic mode the confirmation dialog always
-                ' appears, and Cancel abandons the whole initialisation.
-                If (AsktoDelete) Or No Then
-                    Dim Tst As String = "Are you sure that you want to Delete and Create a new verison of the DataBase for " & Options.Opt("DBName") & " DBType=" & Options.Opt("DBType")
-                    If MsgBox(Tst, MsgBoxStyle.OkCancel, "Create New Data Base") = MsgBoxResult.Cancel Then
-                        Return False
-                    End If
-                End If
+                ' CheckDB has already had the user confirm.
                 Log("Will Drop and Create Database -> " & Options.Opt("DBName") & " with DBType=" & Options.Opt("DBType"))
             End If
             If Not DB.isDataBaseOpen Then
