@@ -39,7 +39,8 @@ Public Class clsDeferedDBUpdate
         If Not Running64bitMode Then Return False ' Only support this on 64 bit mode or Even when DB is operating in 32 bit build the UI is always 64 bit
         If c_Batch.bt_Mode = ProgramMode.UserMode Then Return False
         ' The list is not changed while the worker iterates it.
-        If c_Thread IsNot Nothing AndAlso c_Thread.IsAlive Then
+        Dim t As Threading.Thread = c_Thread
+        If t IsNot Nothing AndAlso t.IsAlive Then
             Log("Error -- Deferred Update Running while trying to add new tables name=" & dt.TableName & DumpBatch(c_Batch))
             Return False
         End If
@@ -58,7 +59,8 @@ Public Class clsDeferedDBUpdate
         c_BatchDate = D
         If Batch.bt_CurrentDeviceType <> DevType.H8K Then Exit Sub
         If c_Updates.Count = 0 Then Exit Sub
-        If c_Thread IsNot Nothing AndAlso c_Thread.IsAlive Then
+        Dim t As Threading.Thread = c_Thread
+        If t IsNot Nothing AndAlso t.IsAlive Then
             Log("Error -- Deferred Update Running while trying to start Defered updates" & DumpBatch(c_Batch))
             WaitUntilComplete()
         End If
@@ -69,9 +71,10 @@ Public Class clsDeferedDBUpdate
         Dim Start As Date = Now
         Dim Last As Double = 0
         Dim Expect As Double = 60 'One minute
-        If c_Thread Is Nothing Then Exit Sub
+        Dim t As Threading.Thread = c_Thread
+        If t Is Nothing Then Exit Sub
         Try
-            While c_Thread.IsAlive
+            While t.IsAlive
                 ' Pumps UI messages so the window stays responsive while waiting.
                 My.Application.DoEvents()
                 Last = (Now - Start).TotalSeconds
@@ -99,13 +102,25 @@ Public Class clsDeferedDBUpdate
         ' All queued tables are written in one transaction.
         db.BeginTransaction()
         Dim pt As clsProgramTimer
-        For Each def As DeferredUpdate In c_Updates
-            If def.Complete Then Continue For
-            pt = New clsProgramTimer("Deferred UPdate of Table " & def.TableName & " with " & def.DT.Rows.Count & " rows")
-            db.DTtoDB(def.DT)
-            def.Complete = True
-            pt.Finished()
-        Next
+        Try
+            For Each def As DeferredUpdate In c_Updates
+                If def.Complete Then Continue For
+                pt = New clsProgramTimer("Deferred UPdate of Table " & def.TableName & " with " & def.DT.Rows.Count & " rows")
+                db.DTtoDB(def.DT)
+                def.Complete = True
+                pt.Finished()
+            Next
+        Catch ex As Exception
+            Log("Error -- Deferred Update failed" & DumpBatch(c_Batch))
+            Log(ex.ToString)
+            Try
+                db.EndTransaction()
+                db.Close()
+            Catch ex2 As Exception
+                Log(ex2.ToString)
+            End Try
+            Exit Sub
+        End Try
         db.EndTransaction()
         db.Close()
         c_Updates.Clear()
