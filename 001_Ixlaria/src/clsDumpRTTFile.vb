@@ -121,7 +121,7 @@ Public Class clsDumpRTTFile
                 ' Types above 257, and records shorter than the expected header, are written whole
                 ' as hex with process "Ignore" and not decoded further.
                 If c_MsgType > 257 Or .c_UserLength < UserLen Then
-                    Dump = CleanCSV(DumpAr(.c_ar, .c_UserStart, .c_Length, True), False, False)
+                    Dump = CleanCSV(DumpAr(.c_ar, .c_UserStart, .c_UserLength, True), False, False)
                     c_CSV.WriteValues(Format(ToDate(.c_NumSec), "MM-dd HH:mm:ss"), .c_uSec.ToString, .c_Task.TaskName, CType(c_MsgType, HandleCode).ToString, "Ignore", "", Dump)
                     Return
                 End If
