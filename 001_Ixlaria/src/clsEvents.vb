@@ -285,6 +285,7 @@ Public Class clsEvents
         Dim e As EventData
 
         Try
+            callIdIndices = New Dictionary(Of String, List(Of Integer))
             For i = 0 To c_AllEvents.Count - 1
                 ' Maps each call ID to its event positions. The positions are added in ascending
                 ' order, so a later lookup does not rescan the whole list.
