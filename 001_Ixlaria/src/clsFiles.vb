@@ -85,9 +85,8 @@ Public Class clsFiles
         Next
     End Sub
     Public Function GetFileNames() As String()
-        ' The VB bound makes the array one slot longer than the list, and the last slot stays
-        ' Nothing.
-        Dim Files(c_Files.Count) As String
+        ' The VB bound is the last index, so the array has one slot per file.
+        Dim Files(c_Files.Count - 1) As String
         For i As Integer = 0 To c_Files.Count - 1
             Files(i) = c_Files(i).ExtFileName
         Next
