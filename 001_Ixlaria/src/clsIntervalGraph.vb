@@ -218,6 +218,7 @@ Public Class clsIntervalGraph
 
             zgc.GraphPane.XAxis.ResetAutoScale(zgc.GraphPane, g)
             zgc.GraphPane.YAxis.ResetAutoScale(zgc.GraphPane, g)
+            g.Dispose()
 
             ' The title date comes from the Date column of the first row. With AllData the date is
             ' replaced by fixed text.
@@ -300,6 +301,7 @@ Public Class clsIntervalGraph
             ip.Orig_Addr = IP8
             ip.In_Clause = FormSQLINStr(SubnettoLikeStrs(IP8))
             c_IPs.Add(ip)
+            Cur_IP = IP8
 
             DT = DB.DBtoDT("IPAddress")
             If DT Is Nothing Then
@@ -330,6 +332,7 @@ Public Class clsIntervalGraph
         End Sub
 
         Public Sub Home()
+            c_IP_Index = 0
             Cur_IP = c_IPs(0).Addr
         End Sub
 
@@ -382,7 +385,8 @@ Public Class clsIntervalGraph
                 If likestr = "" Then
                     ret.Add(UinttoIP(a))
                 Else
-                    ret.Add(Replace(UinttoIP(a), likestr, ".%", , , CompareMethod.Text))
+                    Dim ipstr As String = UinttoIP(a)
+                    ret.Add(ipstr.Substring(0, ipstr.Length - likestr.Length) & ".%")
                 End If
             Next
             Return ret
@@ -413,6 +417,7 @@ Public Class clsIntervalGraph
 
         Public Sub Home()
             Cur_Date = HighDay
+            c_Index = c_Dates.Count - 1
         End Sub
 
         Public Sub GetNextDay(ByVal Delta As Integer)
