@@ -119,7 +119,7 @@ Public Class clsLogger
         ' nothing.
         If s_old = s_new Then Exit Sub
         Dim a As String = ""
-        For i As Integer = 1 To CInt(IIf(s_old.Length < s_new.Length, s_old.Length, s_new.Length)) - 1
+        For i As Integer = 1 To CInt(IIf(s_old.Length < s_new.Length, s_old.Length, s_new.Length))
             If Not Mid(s_old, i, 1) = Mid(s_new, i, 1) Then
                 ' Positions are 1-based, as Mid counts them.
                 a += Format(i, " ###")
@@ -290,10 +290,12 @@ Public Class clsLogger
                     End Try
                 End If
                 Try    ' save old file
-                    ' Copy and delete fail independently. If the copy fails, the delete still
-                    ' runs.
+                    ' Copy and delete fail independently. If the copy fails, the delete is
+                    ' skipped and the log is kept.
                     File.Copy(FileName, NewShortName)
-                Catch
+                Catch exCopy As Exception
+                    log("Error -- Could not save log " & FileName & " to " & NewShortName & ": " & exCopy.Message)
+                    Return
                 End Try
                 Try
                     Kill(FileName)

@@ -285,6 +285,7 @@ Public Class clsLogger
                 Exit Function
             End If
             Dim BasDir As String = ParmStr("txtCaptureDirectory", LogOpts, LogPath)
+            If Directory.Exists(BasDir) = False Then BasDir = LogPath
             Dim fi() As String = Directory.GetFiles(BasDir, m_BaseName & "*.*")
             Dim delcnt As Integer = 0
             Dim Op As String = CStr(IIf(Move, "Move", "Copy"))
