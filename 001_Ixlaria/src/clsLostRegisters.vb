@@ -72,11 +72,11 @@ Class clsLostRegisters
                 Dim A As String = DA.Value
                 Dim B As String = DB.Value
 
-                If A = B Then 'the register either exist in both files or none of the files
+                If Not DA.Done And Not DB.Done And A = B Then 'the register either exist in both files or none of the files
                     DA.Increment()
                     DB.Increment()
                 Else
-                    If A < B Then 'in A but not in B
+                    If DB.Done Or (Not DA.Done And A < B) Then 'in A but not in B
                         dt.Rows.Add(0, "Loss", A)
 
                         DA.Increment()
@@ -125,12 +125,13 @@ Class clsLostRegisters
                 c_Value = ""
             End If
             c_Cnt += 1
-            ' Clamped so that Value keeps reading the last row once the end is reached.
-            If c_Cnt >= c_dt.Rows.Count Then c_Cnt = c_dt.Rows.Count - 1
+            ' Clamped one past the last row, where Done is true.
+            If c_Cnt > c_dt.Rows.Count Then c_Cnt = c_dt.Rows.Count
             c_Last = c_Value
         End Sub
 
         Function Value() As String
+            If Done() Then Return ""
             c_Value = c_dt.Rows(c_Cnt).Item(0).ToString & "," & c_dt.Rows(c_Cnt).Item(1).ToString    'get the next value
             Return c_Value
         End Function
@@ -142,8 +143,8 @@ Class clsLostRegisters
         End Sub
 
         Function Done() As Boolean 'is the current delta at the end
-            ' True on the last row, not past it.
-            Return c_Cnt >= c_dt.Rows.Count - 1
+            ' True once past the last row.
+            Return c_Cnt >= c_dt.Rows.Count
         End Function
     End Class
 
