@@ -223,12 +223,12 @@ Public Class clsMGCP
                 Dim ZLine As Integer = FindStrIgnoreCase(Ar, Start, Length, b_ZLine, False)
                 If ZLine > 0 Then
                     Dim EndOfZline As Integer = FindByte(Ar, ZLine, Length - (ZLine - Start), 10)
-                    Tx.EndPoint = (BytetoStr(Ar, ZLine + 2, EndOfZline - ZLine - 2)).Trim
-                    AddToTransactions = UpdateMGCPEndPoint(Tx.EndPoint, Tx.Trans)
                     If hdr(0) <> "200" Then
                         Log("Warning -- Invalid MGCP Message Z line " & DumpBatch(c_Batch) & " msg=" & BytetoStr(Ar, Start, Length).Replace(vbCrLf, "|"))
                         Return "Unknown"
                     End If
+                    Tx.EndPoint = (BytetoStr(Ar, ZLine + 2, EndOfZline - ZLine - 2)).Trim
+                    AddToTransactions = UpdateMGCPEndPoint(Tx.EndPoint, Tx.Trans)
                 End If
 
                 ' A header endpoint with "@" is used unless it has "$", the MGCP any-of wildcard.
@@ -354,9 +354,9 @@ Public Class clsMGCP
                 ' A row starts at the first transaction and again after each one ending in 250.
                 ' Transactions between are merged into the current row.
                 Dim DoFirstPass As Boolean = True
-                ' A cut-off of 0 (one transaction, or 250 only on the first) leaves the endpoint
-                ' untouched.
-                If FirstPass > 0 Then
+                ' A cut-off of -1 (no transactions, or no 250 yet in Automatic mode) leaves the
+                ' endpoint untouched.
+                If FirstPass >= 0 Then
                     For T As Integer = 0 To FirstPass
                         Dim Trans As Integer = Transactions.Item(T)
                         Dim Tx As New c_MGCPCall
@@ -387,6 +387,7 @@ Public Class clsMGCP
                     Else
                         Dim EndPt2 As c_MGCPEndpoint = c_MGCPEndPoints.Item(Point)
                         EndPt2.Transaction = SecondPass
+                        EndPt2.Count = SecondPass.Count
                         c_MGCPEndPoints.Item(Point) = EndPt2
                     End If
                 End If
