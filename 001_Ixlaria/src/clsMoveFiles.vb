@@ -38,7 +38,7 @@ Public Class clsMoveFiles
 
         Try
             For Each f In files
-                If (".gz,.cap").Contains(Path.GetExtension(f).ToLower) Then
+                If Path.GetExtension(f).ToLower = ".gz" OrElse Path.GetExtension(f).ToLower = ".cap" Then
 
                     Time = GetTimefromFN(f)
                     If Time = #1/1/1980# Then
