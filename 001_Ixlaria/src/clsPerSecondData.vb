@@ -75,7 +75,7 @@ Public Class clsPerSecondData
                         c_LastDate = c_LastDate.AddSeconds(c_IntervalPeriodSeconds)
                         Gaps.Add(c_LastDate)
                     Next
-                    c_GapCount += Gaps.Count
+                    c_GapCount += CInt(diff - 1)
                     c_LastDate = c_LastDate.AddSeconds(c_IntervalPeriodSeconds)
                 Else
                     Dim testspan As TimeSpan
@@ -278,6 +278,10 @@ Public Class clsPerSecondData
 
         i = Array.IndexOf(c_StartTimes, t, 0, c_Count)
         If i < 0 Then
+            If c_Count > UBound(c_StartTimes) Then
+                ReDim Preserve c_StartTimes(c_Count * 2)
+                ReDim Preserve c_TimeData(c_Count * 2)
+            End If
             c_TimeData(c_Count) = New clsSecondData
             c_StartTimes(c_Count) = t
             i = c_Count
