@@ -522,6 +522,7 @@ Public Class clsPerformance
                             .LastValue = Value
                         Else
                             .Sum += Math.Abs(.LastValue - Value)
+                            .LastValue = Value
                             If c_NumSec - .StartSec >= Threshold Then
                                 ' Sum per elapsed minute, so a Sum of 30 after 120 seconds gives
                                 ' 15.
