@@ -53,6 +53,9 @@ Public Class clsPhoneTrace
         Dim tmpMsg2 As String = ""
         Try
             Dim fileContent() As String = System.IO.File.ReadAllLines(TraceFN)
+            ' A closing header line is appended so that the last message is handled too.
+            ReDim Preserve fileContent(fileContent.Length)
+            fileContent(fileContent.Length - 1) = "___TRACE:__"
             For Each s As String In fileContent
 
                 If s.Contains("___TRACE:__") = True Then 'Mar 27 19:04:27.545 UTC: ___TRACE:__117879924__ip=10.194.27.44__Ver=7.5.2__Hdr=23.1.14.1__INV sip:NUMBER@10.194.27.40:48164 SIP/2.0
