@@ -173,11 +173,12 @@ Public Class clsQ931
                 c_CallRef = NtoHs(ar, i + 2) And &H7FFF
                 i = i + 4
             ElseIf ar(i + 1) = 1 Then
-                c_CallRef = ar(i + 2) And &H7FFF
+                c_CallRef = ar(i + 2) And &H7F
                 i = i + 3
             Else
                 Log("Call Reference Does not have a length of 1 or 2 msg=" & DumpAr(ar, i, 20, True))
                 c_CallRef = 0
+                i = i + 2 + ar(i + 1)
             End If
             c_MsgType = CInt(ar(i))
             i = i + 1
@@ -396,7 +397,7 @@ Public Class clsQ931
         If d_CallInfo.FileIDs Is Nothing Then
             d_CallInfo.FileIDs = c_FileID & ","
         Else
-            If (InStr(d_CallInfo.FileIDs, c_FileID) <= 0) AndAlso (d_CallInfo.FileIDs.Length < 64) Then
+            If (InStr("," & d_CallInfo.FileIDs, "," & c_FileID & ",") <= 0) AndAlso (d_CallInfo.FileIDs.Length < 64) Then
                 d_CallInfo.FileIDs = d_CallInfo.FileIDs & c_FileID & ","
             End If
         End If
@@ -487,7 +488,7 @@ Public Class clsQ931
                     c_CallRefHT.Remove(RemoveCRef)
                 End If
                 DT.Rows.Add(New Object() {0, CallRef & "-" & CStr(Ci.PriNumber) & "." & Format(Ci.Channel, "00"), Start, Duration, Files, Disposition,
-                            Ci.Cause, Signature, Messages, Channel, Ci.DN_A, Ci.DN_B, Ci.IPA.ToString, Ci.IPB.ToString, 0, 0, Ci.Device})
+                            Ci.Cause, Signature, Messages, Channel, Ci.DN_A, Ci.DN_B, Ci.IPA.Address.ToString, Ci.IPB.Address.ToString, 0, 0, Ci.Device})
                 i = i + 1
             End If
         Next
@@ -809,12 +810,14 @@ Public Class clsQ931
             Dim DT As DataTable
             sql = FormSQL("Select * from %t% where %cDisposition = 'Unknown' and %eStart", New Object() {Table, CurrentDay})
             DT = DB.DBtoDT(sql, Table)
+            Dim NumDeletes As Integer = c_Deletes.Count
             FixDupsinDT(DT)
             DB.DTtoDB(DT)
             If c_Deletes.Count <> 0 Then
                 sql = FormSQL("Delete from %t% Where %cIndex %v", New Object() {Table, FormSQLINStr(c_Deletes)})
                 Dim num = DB.Execute(sql, False)
             End If
+            Return c_Deletes.Count - NumDeletes
         End Function
         Public Sub FixDupsinDT(ByVal dt As DataTable)
             Dim NumJoined As Integer = 0
@@ -827,14 +830,16 @@ Public Class clsQ931
                 ' Sorting by CallRef then Start puts the pieces of one call next to each other,
                 ' earliest first.
                 dt.DefaultView.Sort = "CallRef,Start"
+                Dim row1 As DataRowView = dt.DefaultView(0)
                 For ix = 0 To dt.Rows.Count - 2
-                    Dim row1 As DataRowView = dt.DefaultView(ix)
 
                     Dim row2 As DataRowView = dt.DefaultView(ix + 1)
                     If row1.Item("CallRef").ToString() = row2.Item("CallRef").ToString() Then
                         Q931JoinRows(row1, row2)
                         c_Deletes.Add(CType(row2("Index"), Integer))
                         NumJoined = NumJoined + 1
+                    Else
+                        row1 = row2
                     End If
                 Next
             Catch ex As Exception
