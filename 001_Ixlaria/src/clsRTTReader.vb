@@ -15,7 +15,7 @@ Public Class clsRTTReader
 
     Dim c_Batch As clsBatch
     Dim c_Fast As Boolean = False
-    Dim c_4SPc() As Byte = StrToByte("  ")
+    Dim c_4SPc() As Byte = StrToByte("    ")
     Dim c_Files As clsFiles
     Dim c_CurrentFile As clsFiles.clsFile
     Dim c_FileName As String
@@ -124,7 +124,9 @@ Public Class clsRTTReader
                 If c_Batch.bt_Events.Count > 100000 Then
                     c_Batch.bt_Files.AbortRemainingFiles()
                     Log("Too many events for " & c_Batch.bt_Name & " -- will force batch to complete early, count=" & c_Batch.bt_Events.Count)
-                    Sites.GetSite(c_Batch.bt_Site.SiteName).c_WaitCount = -1
+                    If c_Batch.bt_Site IsNot Nothing Then
+                        Sites.GetSite(c_Batch.bt_Site.SiteName).c_WaitCount = -1
+                    End If
                     Exit Do
                 End If
             End If
