@@ -229,7 +229,7 @@ Public Class clsRTTTask
                         " msg=" & Clean(Msg))
                     Exit Sub
                 End If
-                Dim SIPType As EventType = c_Batch.bt_HandleMessage.GetSIPMsgHandleType(c_Direction, Code, .c_Msg, c_SIP.CSeq.Contains("REGISTER"))
+                Dim SIPType As EventType = c_Batch.bt_HandleMessage.GetSIPMsgHandleType(MsgDir, Code, .c_Msg, c_SIP.CSeq.Contains("REGISTER"))
                 ' Only messages classified as SIP are forwarded; others are ignored.
                 If SIPType <> EventType.SIP Then Exit Sub
                 ' The reader's "SIP" task is deactivated only on the first SIP message accepted
@@ -258,7 +258,7 @@ Public Class clsRTTTask
         With c_RTT
             ' If the destination field does not start with text, no further decoding of the header
             ' is done.
-            If isText(.c_ar, .c_UserStart + 16, 3) = False Then Exit Sub
+            If isText(.c_ar, .c_UserStart + 16, 3) = False Then c_MSGLen = 0 : Exit Sub
             c_Dest = BytetoNullStr(.c_ar, .c_UserStart + 16, 16)
             Dim DestPrt As Integer = 0
             ' DestPrt stays 0 for any other ComType, and 0 marks the record as undecodable.
