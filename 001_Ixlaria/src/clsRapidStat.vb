@@ -76,9 +76,12 @@ Public Class clsRapidStat
             P_ProgStatus = New clsRapidStat_ProgStatus(c_Control, c_Tabc)
         End If
         'update tables
-        Update(c_DoDataBase)
-        Log("Rapid Stat Complete")
-        c_Active = False
+        Try
+            Update(c_DoDataBase)
+            Log("Rapid Stat Complete")
+        Finally
+            c_Active = False
+        End Try
     End Sub
     Public Sub Clear()
 
@@ -240,9 +243,9 @@ Class clsRapidStat_Status
                                 Case RowType.DB_Name
                                     s = DB.DBName
                                 Case RowType.DB_Date_High
-                                    If OK Then s = Format(GetHighDate(DB, DvT), "MM-dd HH:mm:ss")
+                                    If OK Then s = Format(GetHighDate(DB, DvT), "MM-dd HH:mm:ss") Else s = ""
                                 Case RowType.DB_Date_Low
-                                    If OK Then s = Format(GetLowDate(DB, DvT), "MM-dd HH:mm:ss")
+                                    If OK Then s = Format(GetLowDate(DB, DvT), "MM-dd HH:mm:ss") Else s = ""
                                 Case Else
                                     Upd = False
                             End Select
@@ -427,7 +430,10 @@ Class clsRapidStat_DBTables
 
                             ' A negative count ends the update for this instance.
                             Dim VAL As Integer = DB.Count(T)
-                            If VAL < 0 Then Exit Sub
+                            If VAL < 0 Then
+                                DB.Close()
+                                Exit Sub
+                            End If
                             SyncLock DB
                                 UpDateDT(c_dt, T, c_Inst.Name & "_" & DT.ToString, VAL)
                             End SyncLock
