@@ -25,6 +25,10 @@ Public Class clsRegisters
     ''' </summary>
     Dim c_LastDay As Date = #1/1/1980#
     Dim c_NewDay As Boolean = False
+    ''' <summary>
+    ''' The previous day's DNs, kept until toDT has written them after a day change.
+    ''' </summary>
+    Dim c_PrevDNs As Dictionary(Of String, DNTable) = Nothing
 
     Public Sub ClearInternal()
         C_DNs.Clear()
@@ -92,7 +96,11 @@ Public Class clsRegisters
         ' All per-DN state is per day and is reset on a day change; c_NewDay is set only when an
         ' earlier day existed, so the very first message does not force a write.
         If NewDay <> c_LastDay Then
-            ClearInternal()
+            ' The previous day's DNs are kept for the forced write, and late-register rows stay in
+            ' c_dt until toDT exports them.
+            If c_LastDay <> #1/1/1980# Then c_PrevDNs = New Dictionary(Of String, DNTable)(C_DNs)
+            C_DNs.Clear()
+            c_CallID.Clear()
 
             If c_LastDay <> #1/1/1980# Then c_NewDay = True 'something was cleared so force a write
             c_LastDay = NewDay
@@ -224,7 +232,7 @@ Public Class clsRegisters
     ''' <summary>
     ''' DN is ByRef and returns the key to use. The result is True when a record for this IP already
     ''' exists and False when a new record was made, which the caller must store. The NextContact
-    ''' chain is followed for at most 10 links.
+    ''' chain is followed to its end.
     ''' </summary>
     Function GetDNInfo(ByRef DN As String, ByVal IP As Net.IPEndPoint, ByRef DNInfo As DNTable) As Boolean
         'get the information on a DN or create new information
@@ -232,7 +240,7 @@ Public Class clsRegisters
         'Some registrations contain _, because they are residential gateways. For these, we will record a different DN for each registration cycle
 
         Try
-            For i As Integer = 0 To 9
+            Do
                 If C_DNs.TryGetValue(DN, DNInfo) Then
                     If DNInfo.IP.Equals(IP) Then
                         Return True
@@ -243,7 +251,7 @@ Public Class clsRegisters
                         If DNInfo.NextContact = "" Then 'found a DN but it is not for the IP we are looking for.  start making new contexts
                             If DN.Contains("_") Then
                                 Dim s() As String = DN.Split(CChar("_"))
-                                If s.Length = 2 And IsNumeric(s(0)) Then
+                                If s.Length = 2 And IsNumeric(s(1)) Then
                                     ' "00" pads the suffix, so "_01" becomes "_02" and "_09"
                                     ' becomes "_10".
                                     DN = s(0) & "_" & Format(CInt(s(1)) + 1, "00")
@@ -266,7 +274,7 @@ Public Class clsRegisters
                     DNInfo.IP = IP
                     Return False
                 End If
-            Next
+            Loop
 
         Catch ex As Exception
             Log("clsRegister.CetDNInfo", ex, "dn=" & DN & " ip=" & DumpBatch(c_Batch))
@@ -296,8 +304,13 @@ Public Class clsRegisters
         If c_Batch.bt_Mode = ProgramMode.UserMode Or c_NewDay Then
             c_NewDay = False
             Dim FoundFailures As Boolean = False 'turned on when there has been a failure during the day.  Output only endpoints with failures
-            For Each Key As String In C_DNs.Keys
-                Dim D As DNTable = C_DNs(Key)
+            Dim DNs As Dictionary(Of String, DNTable) = C_DNs
+            If c_PrevDNs IsNot Nothing Then
+                DNs = c_PrevDNs
+                c_PrevDNs = Nothing
+            End If
+            For Each Key As String In DNs.Keys
+                Dim D As DNTable = DNs(Key)
                 If D.FailedRegisters > 0 Then FoundFailures = True
                 If FoundFailures Then
                     If D.LastStatus Is Nothing Then D.LastStatus = "NA"
