@@ -224,8 +224,8 @@ Public Class clsSIPCalls
 				Info.FileIds = FileID & ","
 			Else
 				' FileIds is a comma-terminated list such as "3,7,". An ID already contained in
-				' the text is not added again.
-				If Not (InStr(Info.FileIds, FileID) > 0) Then Info.FileIds &= FileID & ","
+				' the list is not added again.
+				If Not (InStr("," & Info.FileIds, "," & FileID & ",") > 0) Then Info.FileIds &= FileID & ","
 			End If
 			l_CallIds.Item(l_CallId) = Info
 
@@ -256,7 +256,7 @@ Public Class clsSIPCalls
 		If Info.FileIds Is Nothing Then
 			Info.FileIds = FileID & ","
 		Else
-			If Not (InStr(Info.FileIds, FileID) > 0) Then Info.FileIds &= FileID & ","
+			If Not (InStr("," & Info.FileIds, "," & FileID & ",") > 0) Then Info.FileIds &= FileID & ","
 		End If
 		Info = Nothing
 	End Function

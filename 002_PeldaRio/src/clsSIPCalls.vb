@@ -235,7 +235,7 @@ Public Class clsSIPCalls
         If NewInfo.Usec = 0 Then NewInfo.Usec = USec
         If NewInfo.FileIds Is Nothing Then
             NewInfo.FileIds = FileID & ","
-        ElseIf InStr(NewInfo.FileIds, FileID, CompareMethod.Text) <= 0 Then
+        ElseIf InStr("," & NewInfo.FileIds, "," & FileID & ",", CompareMethod.Text) <= 0 Then
             NewInfo.FileIds &= FileID & ","
         End If
         NewInfo = Nothing
