@@ -103,7 +103,7 @@ Public Class clsSIPParse
                 f = Array.IndexOf(Ar, CByte(Asc(vbCr)), b, l)
             End If
             If f < 0 Then 'End of Message Not Found
-                Log("Warning -- Parse --> Invalid SIP Message " & Clean(BytetoStr(Ar, b, Math.Min(40, Ar.Length)).Replace(vbNewLine, "|")))
+                Log("Warning -- Parse --> Invalid SIP Message " & Clean(BytetoStr(Ar, b, Math.Min(40, Ar.Length - b)).Replace(vbNewLine, "|")))
                 Return SIPMethod.Unknown
             End If
             Dim SDPStart As Boolean = False
@@ -281,7 +281,7 @@ Public Class clsSIPParse
         l = s.IndexOf("@"c)
         If l < 0 Then
             l = s.ToLower.IndexOf("sip:")
-            If l > 0 Then
+            If l >= 0 Then
                 s = s.Substring(l + 4)
                 l = -1
             End If
