@@ -103,7 +103,7 @@ Public Class clsSIPProperties
     ''' value replaces it.
     ''' </summary>
     Public Class clsAvgMinMax
-        Dim c_Sum As Integer
+        Dim c_Sum As Long
         Dim c_Cnt As Integer
         Dim c_Max As Integer
         Dim c_Min As Integer
