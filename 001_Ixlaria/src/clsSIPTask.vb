@@ -272,7 +272,7 @@ Public Class clsSIPTask
                 Me.HandleSIPMessage(c_SIP, .c_NumSec, .c_uSec, .c_FileNumber, c_isSend, ip_a, ip_b)
                 If c_Batch.bt_Opt_Make_Cap_Event_Files Then SipCapLogger.WriteUDPCapElement(.c_ar, c_SipStart, c_SipLength, .c_NumSec, .c_uSec, ip_a, ip_b)
             Else
-                If c_SIP.Parse(c_ParseResult, 0, c_ParseResult.Length) = modData.SIPMethod.Unknown Then Exit Sub
+                If c_SIP.Parse(c_ParseResult, 0, parselen) = modData.SIPMethod.Unknown Then Exit Sub
                 Me.HandleSIPMessage(c_SIP, .c_NumSec, .c_uSec, .c_FileNumber, c_isSend, ip_a, ip_b)
                 If c_Batch.bt_Opt_Make_Cap_Event_Files Then SipCapLogger.WriteUDPCapElement(c_ParseResult, 0, parselen, .c_NumSec, .c_uSec, ip_a, ip_b)
             End If

@@ -54,7 +54,7 @@ Public Class clsSIPTask
 
     ''' <summary>
     ''' Endpoints arrive as "address:port", possibly in brackets, and a missing B side falls back to
-    ''' A. An endpoint without a port throws on x(1), and the message is then logged and dropped.
+    ''' A. An endpoint without a port throws, and the message is then logged and dropped.
     ''' </summary>
     Public Sub AddSIPMessage(message As String, d As Date, str_ipa As String, str_ipb As String, MesssageDIr As MessageDirection, f As clsFile_UC)
         Try
