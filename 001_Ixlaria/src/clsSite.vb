@@ -307,6 +307,7 @@ Public Class clsSite
         Dim StartTime As DateTime = Now
         Dim Cnt As Integer = 0
         Dim DeviceCount As Integer = 0
+        Dim TotalCount As Integer = 0
         ' Static locals keep their values between runs of this instance. AllDays is True on the
         ' first run and again once more than 8 hours have passed, and it is cleared after each
         ' run. Archive folders are therefore added only on those runs.
@@ -442,6 +443,7 @@ Public Class clsSite
             Next
 
 done:
+            TotalCount += DeviceCount
 
             If legacyMode Then
                 FileBroker.deleteMoveDate()
@@ -456,9 +458,9 @@ done:
             c_WaitCount = 3
         End If
         DoDailyTask()
-        ' DeviceCount covers only the last device in DeviceList. It becomes c_LastRunCount, which
+        ' TotalCount covers every device in DeviceList. It becomes c_LastRunCount, which
         ' Timer uses to decide on an immediate restart.
-        SiteComplete(DeviceCount, (Now - StartTime).TotalSeconds)
+        SiteComplete(TotalCount, (Now - StartTime).TotalSeconds)
 
         c_CheckDataBase = False
     End Sub
@@ -733,8 +735,8 @@ done:
                         Log("Info: Using existing options for site=" & SiteName)
                     End If
                 Catch ex As Exception
-
-
+                    Log("Error: Missing mandatory options for site=" & SiteName)
+                    Return False
                 End Try
             End If
             Return True
