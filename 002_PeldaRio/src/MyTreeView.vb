@@ -15,7 +15,9 @@ Public Class MyTreeView
         ' Nodes tagged NoCheckBox, in any letter case, get the 16 pixels left of their text
         ' painted over, hiding the checkbox.
         If If(e.Node.Tag, "").ToString() = "NoCheckBox" Then
-            e.Graphics.FillRectangle(New SolidBrush(MyBase.BackColor), e.Bounds.Left - 16, e.Bounds.Top, 16, e.Bounds.Height)
+            Using brush As New SolidBrush(MyBase.BackColor)
+                e.Graphics.FillRectangle(brush, e.Bounds.Left - 16, e.Bounds.Top, 16, e.Bounds.Height)
+            End Using
         End If
     End Sub
 End Class
