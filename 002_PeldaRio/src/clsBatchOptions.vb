@@ -147,7 +147,7 @@ Friend Class clsBatchOptions
                 End If
             Next
 			If RAMDriveUsage Then
-				c_dct.Add("RAMDriveUsage".ToLower, RAMDriveUsage.ToString)
+				c_dct("RAMDriveUsage".ToLower) = RAMDriveUsage.ToString
 			End If
 			Opt_Save_Sub_Notify = BoolOpt("SubNotifytoDB", True)
 		Catch ex As Exception
