@@ -63,6 +63,10 @@ Public Class clsCAPLogger
         End If
         Ar = StrToByte(Data)
         res = FormCapElement(Ar, 0, Ar.Length, Numsec, USec, PktType.UDP, EP_A, EP_B)
+        If res Is Nothing Then
+            '//FormCapElement has already logged the error
+            Exit Sub
+        End If
         c_LastPostionWritten = c_BinStream.Position
         c_BinStream.Write(res, 0, res.Length)
         c_Cnt = c_Cnt + 1
@@ -104,6 +108,10 @@ Public Class clsCAPLogger
 
         Try
             tpktAr = FormCapElement(ar, Start, Length, Numsec, USec, PktType.TPKT, a_ep, b_ep)
+            If tpktAr Is Nothing Then
+                '//FormCapElement has already logged the error
+                Exit Sub
+            End If
             c_LastPostionWritten = c_BinStream.Position
             c_BinStream.Write(tpktAr, 0, tpktAr.Length)
             c_Cnt = c_Cnt + 1
@@ -170,7 +178,8 @@ Public Class clsCAPLogger
 
             BuildAr(res, 16, "0001 307b ea00 0015 c500 c0a1 0800")
             If ipv6 Then
-                BuildAr(res, fltOffset + IpOffset, "60 00 00 00 I S 10 V V", TotPktlen, TptOffset, srcEP, destEP)
+                BuildAr(res, fltOffset + 12, "86dd")
+                BuildAr(res, fltOffset + IpOffset, "60 00 00 00 I S 10 V V", TotPktlen - IpLen, TptOffset, srcEP, destEP)
             Else
                 ' Fields: version/IHL 45, total length, ID, DF flag, TTL 0x80, protocol, checksum
                 ' 0000. The checksum must be zero while the header is summed.
@@ -221,7 +230,7 @@ Public Class clsCAPLogger
             Log("FormCapElementAr", ex, "")
             Dim DummyAr(15) As Byte
             BuildAr(DummyAr, 0, "G G G G", 0, 0, 0, 0)
-            Return ar
+            Return Nothing
         End Try
 
 
@@ -258,6 +267,7 @@ Public Class clsCAPLogger
             ' would leave stale bytes of the old record, so that case is skipped.
             If ar.Length < previousLen Then
                 Log("AppendMoretoLastSIPMessage Previous Len=" & CStr(previousLen) & " last len=" & ar.Length)
+                c_BinStream.Position = c_LastPostionWritten + previousLen
                 Exit Sub
             End If
             c_BinStream.Read(ar, 0, previousLen)
@@ -565,6 +575,7 @@ Public Class clsCAPLogger
                                 Dim s As String
                                 If (ar(i_nextPos) = 0 And ar(i_nextPos + 1) = 0) Then
                                     '//Must be Retransmit
+                                    i_nextPos = i_filePos + 16 + i_ipLen
                                     Continue Do
                                 Else
                                     s = GetSIPElement(ar, i_nextPos, writeLen, b_callid, False)
