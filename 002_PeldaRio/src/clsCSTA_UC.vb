@@ -202,7 +202,7 @@ Public Class clsCSTA_UC
             ' A message without a call ID borrows it from the matched request row. If there is no
             ' such row, or the row has no ID either, the message is not added to any call.
             If c.CSTAID.Equals("") Then
-                If RowPointer > 0 Then
+                If RowPointer >= 0 Then
                     Dim r As DataRow = c_All_CSTA_Events_DT.Rows(RowPointer)
                     Dim CSTAID As String = r(CSTACol.CSTAID).ToString
                     lg.LogDebug("With Previous " & c.Type & " ptype=" & r(CSTACol.Type).ToString & " id=" & CSTAID)
@@ -413,8 +413,10 @@ Public Class clsCSTA_UC
                         c_CSTA_Master.c_All_CSTA_Events_DT.Rows(TransAction.RowPointer)(CSTACol.Cause) = "IncompleteTransaction"
                         c_TransActions.Remove(c.Transaction) ' mark as we cannot do this by calling a monit
                         bfnd = False
+                        RowPointer = -1
                     End If
 
+                    If bfnd Then
                     If c.Type.Equals("CSTAErrorCode") Then
                         Dim mt As MonitorTransaction = Nothing
                         If c_Monitor_Faults.TryGetValue(TransAction.DN, mt) Then
@@ -464,6 +466,7 @@ Public Class clsCSTA_UC
 
                     c_TransActions.Remove(c.Transaction)
                     Return flg
+                    End If
                 End If
 
                 flg = True
