@@ -134,6 +134,10 @@ Public Class clsCSVLogger
             c_Stream.WriteLine(s)
         Catch ex As Exception
             lg.log("Can not write csv file=" & c_FileName & " will attempt to reopen the file")
+            Try
+                c_Stream.Close()
+            Catch
+            End Try
             ' Reopens in append mode so rows already written are kept; a second failure is not
             ' caught.
             c_Stream = New IO.StreamWriter(c_FileName, True)
