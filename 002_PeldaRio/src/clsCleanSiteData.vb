@@ -93,9 +93,9 @@ Class clsCleanSiteData
 				If (ComputerInfo.AvailablePhysicalMemory / Math.Pow(1024, 3)) < 1 And (cdb.Length() / Math.Pow(1024, 3)) > 2 Then
 					Log("Vacuum -- Not enough available memory for vacuum of db " + Db.DBName() + ". Continueing...")
 				Else
-					' Vacuum proceeds unless the file is more than 10,000,000,000 bytes larger
-					' than free space on the TEMP drive.
-					If (di.AvailableFreeSpace + 10000000000) < cdb.Length() Then
+					' Vacuum proceeds only when free space on the TEMP drive exceeds the file
+					' size by at least 10,000,000,000 bytes.
+					If di.AvailableFreeSpace < (cdb.Length() + 10000000000) Then
 						Log("Vacuum -- Not enough available disk space for vacuum of db " + Db.DBName() + ". Continueing...")
 					Else
 						Dim VacuumStart As Date = Now
@@ -121,6 +121,7 @@ Class clsCleanSiteData
 				' Today mode removes rows dated today or later; otherwise only rows before the
 				' cutoff are removed.
 				If Today Then
+					DeleteDate = CurrentDate
 					DateClause = " >= '" + Format(Now, "yyyy-MM-dd") + "'"
 				Else
 					If Tbl.Agging = Agging.Normal Then
