@@ -230,6 +230,7 @@ Public Class clsDataBaseSQLite
             If ConnSL Is Nothing Then
                 ConnSL = New SQLiteConnection
                 ConnSL.ConnectionString = ConnStr
+            End If
 
                 If Not File.Exists(FullPath) Then
 
@@ -259,7 +260,6 @@ Public Class clsDataBaseSQLite
                 End If
 
 
-            End If
             ConnSL.ConnectionString = ConnStr
             ConnSL.Open()
             ' An exception from DisplayDBParms reaches the catch, so OpenDB returns False even
@@ -317,7 +317,9 @@ Public Class clsDataBaseSQLite
             Dim cmd As SQLiteCommand
             Dim Numrows As Integer
             cmd = New SQLiteCommand(SQL, ConnSL)
-            Numrows = cmd.ExecuteNonQuery()
+            Using cmd
+                Numrows = cmd.ExecuteNonQuery()
+            End Using
             Return Numrows
         Catch ex As Exception
 
@@ -342,7 +344,9 @@ Public Class clsDataBaseSQLite
             Dim cmd As SQLiteCommand
             Dim scalar As Object
             cmd = New SQLiteCommand(SQL, ConnSL)
-            scalar = cmd.ExecuteScalar
+            Using cmd
+                scalar = cmd.ExecuteScalar
+            End Using
 
             Return scalar
         Catch ex As Exception
@@ -587,7 +591,7 @@ Public Class clsDataBaseSQLite
         Dim Type As String
         For Each ctl As String In line
             sub1 = ctl.Split(",")
-            If Not msg.Contains(sub1(0)) Then
+            If Not ("," + msg).Contains("," + sub1(0) + ",") Then
                 If sub1(1) = "D" Or sub1(1) = "S" Then
                     NewFields += "'',"
                 Else
@@ -660,9 +664,10 @@ Public Class clsDataBaseSQLite
                                         "wal_autocheckpoint", _
                                         "wal_checkpoint"}
         For Each ps As String In PragmaString
-            Dim cmd As SQLiteCommand = New SQLiteCommand("PRAGMA " + ps + ";", ConnSL)
-            Dim result As String = cmd.ExecuteScalar.ToString
-            Log("For DB=" + c_DBName + " Value=" + ps + " Result=" + result)
+            Using cmd As SQLiteCommand = New SQLiteCommand("PRAGMA " + ps + ";", ConnSL)
+                Dim result As String = cmd.ExecuteScalar.ToString
+                Log("For DB=" + c_DBName + " Value=" + ps + " Result=" + result)
+            End Using
 
         Next
         DiplayedDBs.Add(c_DBName)
