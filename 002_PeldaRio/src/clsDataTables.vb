@@ -313,6 +313,7 @@ Public Class clsDataTables
         Next
       End If
       For Each H As String In .DisplayHides
+        If H.Equals("") Then Continue For
         If Not DGV.Columns.Contains(H) Then
           Dim s As String = ""
           For Each C As DataGridViewColumn In DGV.Columns
