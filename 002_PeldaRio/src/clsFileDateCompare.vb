@@ -27,7 +27,7 @@ Class clsFileDateCompare
     Function GetSortString(s As String) As String
         Dim n As Integer
         n = s.LastIndexOf("_"c)
-        n = s.LastIndexOf("_"c, n - 1, n - 1)
+        n = If(n > 0, s.LastIndexOf("_"c, n - 1, n), -1)
         Return s.Substring(n + 1)
     End Function
 
