@@ -477,7 +477,7 @@ Option Compare Text
             If StartDate = #1/1/1980# Then GetStartEndDates()
             ' Only Symphonia files are renamed. For .gz, ".log" goes before the extension so the
             ' name ends ".log.gz"; otherwise the extension becomes ".log".
-            FileName = "OSCUC" & Format(StartDate, "_yyyy.MM.dd_hh.mm.ss_") & "vmlinux212-symphonia"
+            FileName = "OSCUC" & Format(StartDate, "_yyyy.MM.dd_HH.mm.ss_") & "vmlinux212-symphonia"
             If FileExt = ".gz" Then
                 FileName = FileName & ".log"
             Else
