@@ -299,7 +299,7 @@ Public Class clsFiles_UC
                     no_file_info.Add(f.FileNameWithExt)
                     Continue For
                 End If
-                If keys.BinarySearch(f.FileNameWithExt) < 0 Then
+                If keys.BinarySearch(f.FileNameWithExt.ToLower) < 0 Then
 
                     f.GetStartEndDates()
                     ' The loop stops once FilesEachCycle files are chosen, and files after that
