@@ -134,8 +134,18 @@ Public Class clsFixCallIDDups
                 .FileIDs = FileIDs
                 .Idx = cid.Idx
             End With
-            ' A CallID repeated twice in one batch lists its Idx twice. GetIX returns only the
-            ' first DupData for that index.
+            ' A CallID repeated again in one batch is folded into the DupData already waiting
+            ' for its Idx, so each Idx is listed once and GetIX finds the merged data.
+            Dim prev As Integer = GetIX(cid.Idx)
+            If prev >= 0 Then
+                With c_Dups(prev)
+                    .Signature &= Signature
+                    .Messages &= "," & Messages
+                    .FileIDs &= FileIDs
+                    If LastNumSec > .LastNumSec Then .LastNumSec = LastNumSec
+                End With
+                Return False
+            End If
             c_DuplicateIndexes.Add(cid.Idx)
             c_Dups.Add(Dup)
             Return False
