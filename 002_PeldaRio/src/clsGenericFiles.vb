@@ -77,7 +77,7 @@ Public Class clsGenericFiles
         Dim h As New List(Of EventCondition)
 
         For Each il In c_EventConditions
-            If il.FileMask.IsMatch(file.FileName) Then
+            If il.FileMask IsNot Nothing AndAlso il.FileMask.IsMatch(file.FileName) Then
                 h.Add(il)
             End If
         Next
@@ -162,10 +162,6 @@ Public Class clsGenericFiles
                     End If
                 End If
                 SplitStr(s.Substring(DateCol), EventType, UserType, UserData)
-                ' Every MakeCall line is first recorded with an empty event type. Its three split
-                ' fields fill the slots that the conditions below use for user type, user data and
-                ' information.
-                c_Batch.bt_Events.AddEvent(LastGoodDate, "", 1, EventType, UserType, UserData, File)
                 For Each h As EventCondition In hl ' Exceptions 
 
                     If Not s.Contains(h.QuickContains) Then
@@ -185,10 +181,8 @@ Public Class clsGenericFiles
                             End If
                         End If
                     End If
-                    ' This count is taken per condition. If nothing handled the line, it is
-                    ' counted again after the loop.
+                    ' A line outside the processed days is counted as ignored once, after the loop.
                     If Not c_Batch.ProcessDay(LastGoodDate) Then
-                        File.IgnoreedLines += 1
                         Continue For
                     End If
                     DateCol = GetDateCol(s)
@@ -202,6 +196,7 @@ Public Class clsGenericFiles
                         EventType = h.DefaultEvent
                         SplitStr(s.Substring(DateCol), UserType, UserData, Information)
                         c_Batch.bt_Events.AddEvent(LastGoodDate, EventType, 1, UserType, UserData, Information, File)
+                        handled = True
                     Else
                         ' When no Look matches, the line adds no event for this condition.
                         If Not GenericMatch(h, s.Substring(DateCol), EventType, UserType, UserData, Information) Then
@@ -288,11 +283,11 @@ Public Class clsGenericFiles
 
         If n < 0 Then Return 0
 
-        If IsNumeric(s.Substring(n + 1, 1)) Then
+        If n + 1 < s.Length AndAlso IsNumeric(s.Substring(n + 1, 1)) Then
             n = s.IndexOf(" "c, n + 1)
             If n < 0 Then Return 0
         End If
-        While s.Substring(n + 1, 1).Equals(" ")
+        While n + 1 < s.Length AndAlso s.Substring(n + 1, 1).Equals(" ")
             n += 1
         End While
 
@@ -306,14 +301,15 @@ Public Class clsGenericFiles
     Public Sub SplitStr(s As String, ByRef a1 As String, ByRef a2 As String, ByRef a3 As String)
         Dim n1, n2 As Integer
 
+        s = s.TrimStart()
         n1 = s.IndexOf(" "c)
-        While s.Substring(n1 + 1, 1).Equals(" ")
+        If n1 < 0 Then Exit Sub
+        While n1 + 1 < s.Length AndAlso s.Substring(n1 + 1, 1).Equals(" ")
             n1 += 1
         End While
-        If n1 < 0 Then Exit Sub
         n2 = s.IndexOf(" "c, n1 + 1)
         If n2 < 0 Then Exit Sub
-        While s.Substring(n2 + 1, 1).Equals(" ")
+        While n2 + 1 < s.Length AndAlso s.Substring(n2 + 1, 1).Equals(" ")
             n2 += 1
         End While
 
@@ -329,6 +325,7 @@ Public Class clsGenericFiles
     Public Function SkipHex(s As String, col As Integer) As Integer
         Dim ch As String
         For n = col To col + 3
+            If n >= s.Length Then Return col
             ch = s.Substring(n, 1).ToLower
             If (ch >= "0"c And ch <= "9"c) Or (ch >= "a"c And ch <= "f"c) Then
                 Continue For
@@ -336,7 +333,7 @@ Public Class clsGenericFiles
             Return col
         Next
 
-        While s.Substring(col + 4, 1).Equals(" ")
+        While col + 4 < s.Length AndAlso s.Substring(col + 4, 1).Equals(" ")
             col += 1
         End While
 
