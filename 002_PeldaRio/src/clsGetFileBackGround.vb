@@ -64,6 +64,7 @@ Public Class clsGetFileBackGround
             c_Res = System.IO.File.ReadAllBytes(c_FileName)
             c_Length = c_Res.Length
         Catch ex As Exception
+            c_Res = New Byte() {}
             Log("clsGetFileBackGround.ReadFileThread Failed file=" & c_FileName & " len=" & CStr(c_Length))
         End Try
     End Sub
