@@ -20,7 +20,7 @@ Public Class clsIXLARIA
 
         ProcessedCount = 0
         Count = 0
-        d = IO.Directory.GetDirectories(File.FileName, "log*.txt", IO.SearchOption.AllDirectories)
+        d = IO.Directory.GetDirectories(File.FileName, "*", IO.SearchOption.AllDirectories)
         s = ""
         For Each ipa In d
             Dim h As String
