@@ -164,9 +164,9 @@ Public Class clsLogger
         ' in case log nothing.
         If s_old = s_new Then Exit Sub
         Dim s_msg As String = ""
-        ' Compares positions 1 to the shorter length minus one. With lengths 10 and 14, positions
-        ' 1-9 are checked and the extra characters add no position.
-        For i = 1 To CInt(IIf(s_old.Length < s_new.Length, s_old.Length, s_new.Length)) - 1
+        ' Compares positions 1 to the shorter length. With lengths 10 and 14, positions
+        ' 1-10 are checked and the extra characters add no position.
+        For i = 1 To CInt(IIf(s_old.Length < s_new.Length, s_old.Length, s_new.Length))
             If Mid(s_old, i, 1) <> Mid(s_new, i, 1) Then s_msg &= Format(i, " ###")
         Next
         lg.log(s.Trim & " diffs at " & s_msg & " Old=" & Dump16(s_old) & vbCrLf & "New=" & Dump16(s_new))
@@ -302,7 +302,7 @@ Public Class clsLogger
             End If
             sm &= so & ", "
         Next so
-        lg.log(sm)
+        log(sm)
     End Sub
 
     ''' <summary>
