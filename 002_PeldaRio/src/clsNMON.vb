@@ -64,10 +64,9 @@ Public Class clsNMON
                         ' The limit of 5 keeps commas inside the command. "UARG,T1,123,java,-cp
                         ' a,b" gives t(3)="java" and t(4)="-cp a,b".
                         Dim t As String() = Split(line, ",", 5)  'radice does not have the TopSumProcess toggled so the name of the process is the last parameter  SunOS
-                        ' A repeated PID makes Add throw, which stops processing the rest of the
-                        ' file.
-                        c_Process_Type.Add(ProcessNumber, t(3))
-                        c_Process_Detail.Add(ProcessNumber, t(4))
+                        ' A repeated PID replaces the type and command recorded earlier for it.
+                        c_Process_Type(ProcessNumber) = t(3)
+                        c_Process_Detail(ProcessNumber) = t(4)
                         Log("Info -- Process=" & CStr(ProcessNumber) & " info=" & t(3) & " detail=" & t(4))
                     End If
                 ElseIf Ar(0).Equals("TOP") Then  'radice has the TopSumProcess toggled on so the name of the process 2 lines before in here
@@ -76,9 +75,9 @@ Public Class clsNMON
                         ' A TOP line for a PID with no earlier UARG is recorded under "Unknown".
                         If Not c_Process_Type.TryGetValue(ProcessNumber, ProcessName) Then ProcessName = "Unknown"
                         ' The PID is zero-padded, so 1234 becomes "0001234". CPU is formatted so
-                        ' that 5.5 becomes "005.50"; CSng parses with the current culture.
+                        ' that 5.5 becomes "005.50"; the value is parsed with the invariant culture.
                         c_Batch.bt_Events.AddEvent(BeginDate, ProcessName, 1, Format(ProcessNumber, "0000000"), "mem", Ar(6), File)
-                        c_Batch.bt_Events.AddEvent(BeginDate, ProcessName, 1, Format(ProcessNumber, "0000000"), "cpu", Format(CSng(Ar(3)), "000.00"), File)
+                        c_Batch.bt_Events.AddEvent(BeginDate, ProcessName, 1, Format(ProcessNumber, "0000000"), "cpu", Format(Single.Parse(Ar(3), Globalization.CultureInfo.InvariantCulture), "000.00"), File)
                     End If
                 End If
             Next
