@@ -266,9 +266,9 @@ Public Class clsOptions
         s = t.Text
 
         If File.Exists(s) Then
-            FileBrowzer.InitialDirectory = IO.Path.GetFullPath(s)
+            FileBrowzer.InitialDirectory = IO.Path.GetDirectoryName(IO.Path.GetFullPath(s))
         Else
-            FileBrowzer.InitialDirectory = Environment.SpecialFolder.MyComputer.ToString
+            FileBrowzer.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.MyComputer)
         End If
         If FileBrowzer.ShowDialog <> Windows.Forms.DialogResult.OK Then Exit Sub
         If File.Exists(FileBrowzer.FileName) Then
