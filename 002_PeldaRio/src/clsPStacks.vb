@@ -63,7 +63,7 @@ Public Class clsPStacks
               ' Fewer than five lines after the marker keeps the frames collected so far.
               If l2 >= Sa.Length Then GoTo TOO_FEW
               Sp = Split(Sa(l2), " ", 4)
-              PStack += Sp(3) & " <|> "
+              If Sp.Length > 3 Then PStack += Sp(3) & " <|> "
             Next
             Exit For
           End If
@@ -82,7 +82,7 @@ TOO_FEW:
           ' RemoveLast drops the trailing " <|> " (5 characters) before capping at 240.
           Dim St2 As String = TruncateStr(RemoveLast(PStack, 5), 240, "..")
           If St2 = "" Then St2 = "--- Empty --- "
-          c_Batch.bt_Events.AddEvent(PMapModified, File.FileName.Split(".")(0), 1, "PStack", PidName(1), St2 & " PID=" & Pid, File)
+          c_Batch.bt_Events.AddEvent(PMapModified, File.FileName.Split(".")(0), 1, "PStack", If(PidName.Length > 1, PidName(1), ""), St2 & " PID=" & Pid, File)
           File.UpdateDate(PMapModified)
 
         Else
