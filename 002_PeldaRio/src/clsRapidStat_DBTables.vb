@@ -72,7 +72,7 @@ Friend Class clsRapidStat_DBTables
               ' Only configured tables that exist in this database get a count.
               If Not Tbls.Contains(N.ToLower) Then Continue For
               Ct = Db.Count(N)
-              If Ct < 0 Then Exit Sub
+              If Ct < 0 Then Db.Close() : Exit Sub
 
               SyncLock Db : UpDateDT(c_dt, N, c_Inst.Name & "_" & dev.ToString, Ct)
               End SyncLock
