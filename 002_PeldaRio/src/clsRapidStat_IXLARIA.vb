@@ -33,6 +33,7 @@ Public Class clsRapidStat_IXLARIA
 
     c_DoDataBase = DODataBase
     c_Active = True
+    Try
     Log("Start Rapid Stat Function DoDataBase=" & c_DoDataBase.ToString())
 
     c_Sites.Clear()
@@ -76,7 +77,9 @@ Public Class clsRapidStat_IXLARIA
     Update(c_DoDataBase)
 
     Log("Rapid Stat Complete")
+    Finally
     c_Active = False
+    End Try
 
   End Sub
   ''' <summary>
