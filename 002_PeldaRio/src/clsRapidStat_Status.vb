@@ -79,6 +79,7 @@ Friend Class clsRapidStat_Status
 
             For Each r In [Enum].GetValues(GetType(RowType))
               Dim rv As Boolean = True
+              val = ""
               Select Case r
 
 
