@@ -163,7 +163,7 @@ Public Class clsSIPCalls
                 If NumSec < NewInfo.StartNumSec Then
                     If NewInfo.Negative Is Nothing Then
                         NewInfo.Negative = New NegCallIDInfo
-                        c_CallIds(PrevCID) = NewInfo
+                        HT_CallIds(PrevCID) = NewInfo
                     End If
                     ' SetNegative never assigns its result, so it returns False. An
                     ' out-of-order message never reports a new call.
@@ -192,7 +192,7 @@ Public Class clsSIPCalls
                 ' appended only when InStr does not already find it in the list.
                 If NewInfo.FileIds Is Nothing Then
                     NewInfo.FileIds = FileID & ","
-                ElseIf InStr(NewInfo.FileIds, FileID, CompareMethod.Text) <= 0 Then
+                ElseIf InStr("," & NewInfo.FileIds, "," & FileID & ",", CompareMethod.Text) <= 0 Then
                     NewInfo.FileIds &= FileID & ","
                 End If
                 ' Writes the changed copy back. Without this the new message is lost, because
@@ -339,7 +339,7 @@ Public Class clsSIPCalls
         Dim i As Integer = 1
         Dim V As String
         For Each CC In c_CallCases
-            V = IIf(InStr(c_ValidCasesString, "," & CC.Coded & ",", CompareMethod.Text) > 0, "V", "NV")
+            V = IIf(InStr("," & c_ValidCasesString, "," & CC.Coded & ",", CompareMethod.Text) > 0, "V", "NV")
             dt.Rows.Add(i, c_Codes.CodestoPrintableShort(CC.Coded), CC.Value, CC.Count, V, GetDisposition(CC.Coded))
             i += 1
         Next
