@@ -93,7 +93,7 @@ Public Class clsSIPParse
             End If
 
             If iLine < 0 Then
-                Log("Warning -- Parse --> Invalid SIP Message " & Clean(BytetoStr(Ar, Inx, Math.Min(40, Ar.Length)).Replace(vbCrLf, "|")))
+                Log("Warning -- Parse --> Invalid SIP Message " & Clean(BytetoStr(Ar, Inx, Math.Min(40, Ar.Length - Inx)).Replace(vbCrLf, "|")))
                 Return PeldaRio.SIPMethod.Unknown
             End If
 
@@ -260,8 +260,8 @@ Public Class clsSIPParse
         Dim tpos As Integer = s.IndexOf("@"c)
         If tpos < 0 Then
             tpos = s.ToLower.IndexOf("sip:")
-            ' A "sip:" at index 0 is not skipped.
-            If tpos > 0 Then
+            ' A "sip:" at any position, including index 0, is skipped.
+            If tpos >= 0 Then
                 s = s.Substring(tpos + 4)
                 tpos = -1
             End If
