@@ -63,9 +63,9 @@ Public Class clsSIPTask
             str_ipb = str_ipb.Replace("[", "") : str_ipb = str_ipb.Replace("]", "")
             If Not str_ipa.Contains(":") Then Nop()
             If Not str_ipb.Contains(":") Then Nop()
-            Dim x() As String = str_ipa.Split(":"c)
+            Dim x() As String = New String() {str_ipa.Substring(0, str_ipa.LastIndexOf(":"c)), str_ipa.Substring(str_ipa.LastIndexOf(":"c) + 1)}
             Dim ipa As New Net.IPEndPoint(Net.IPAddress.Parse(x(0)), CType(x(1), Integer))
-            x = str_ipb.Split(":"c)
+            x = New String() {str_ipb.Substring(0, str_ipb.LastIndexOf(":"c)), str_ipb.Substring(str_ipb.LastIndexOf(":"c) + 1)}
             Dim ipb As New Net.IPEndPoint(Net.IPAddress.Parse(x(0)), CType(x(1), Integer))
 
             HandleSIPMessage(StrToByte(message), NumSeconds(d), d.Millisecond, f.FileNumber.ToString, MessageDirection.Unknown, ipa, ipb)
