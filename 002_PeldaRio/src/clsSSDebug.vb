@@ -66,9 +66,10 @@ Public Class clsSSDebug
 				End If
 				' We have line of data (Vals.Length = 5)
 
-				If FirstSec = 0 Then
+				If FirstTime Then
 					' The first data line's counter is the baseline for all event offsets.
 					FirstSec = CInt(Vals(0))
+					FirstTime = False
 				End If
 
 				Sec = CInt(Vals(0)) - FirstSec
