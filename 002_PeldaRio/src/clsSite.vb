@@ -170,7 +170,7 @@ Public Class clsSite
         End If
 
         SyncLock Sites
-            StatusLine(ind) = [Date]
+            If ind <> St.Site Then StatusLine(ind) = [Date]
             Dim s As String = DeviceType.ToString + " " + CStr(FileCount) + " of " + CStr(TotalFiles)
             StatusLine(St.Status) = s
             StatusLine(St.Sec_File) = Format(c_RunningAvg.Average(CSng(Seconds)), "#0.00")
@@ -379,7 +379,7 @@ Public Class clsSite
 
         ' Outside legacy mode the folder scan always runs. In legacy mode it only runs on an
         ' all-days pass.
-        If ProcessAllDays Or Not LegacyMode Then
+        If (ProcessAllDays Or Not LegacyMode) And IO.Directory.Exists(MasterDataDir) Then
             Dim DataDirs() As String = IO.Directory.GetDirectories(MasterDataDir, "20*")
             ' If the listing is in name order, reversing it puts the newest day first.
             Array.Reverse(DataDirs)
@@ -416,10 +416,9 @@ Public Class clsSite
         End If
 
         ' Options are reloaded every pass so config edits take effect. A missing config or a stop
-        ' request ends the pass with 0 events.
+        ' request ends this device with 0 events.
         If Not RefreshSiteOptions(c_isRAMDrive) Or c_StopSite Then
-            SiteComplete(0, 0)
-            Exit Function
+            Return (0)
         End If
 
         Dim Result As Integer = 0
@@ -623,6 +622,7 @@ Public Class clsSite
 
 
         Catch ex As Exception
+            Log("clsSite.getDatesFromDB", ex, "Name=" + Siteoptions.Opt("DBName"))
             FileDates.Clear()
             Return (FileDates)
         End Try
@@ -703,13 +703,16 @@ Public Class clsSite
         End If
         Dim CountText As New StringBuilder
         CountText.AppendLine("Table,Count")
-        For Each t As String In db.GetTables()
-            CountText.AppendLine(t + "," + CStr(db.Count(t)))
-            DTtoCSV(db.DBtoDT(QuoteColumnName(t)), SiteDirectory + "tbl-" + t + ".csv")
+        Try
+            For Each t As String In db.GetTables()
+                CountText.AppendLine(t + "," + CStr(db.Count(t)))
+                DTtoCSV(db.DBtoDT(QuoteColumnName(t)), SiteDirectory + "tbl-" + t + ".csv")
 
-        Next
-        IO.File.WriteAllText(AppPath + "db-Tables.csv", CountText.ToString)
-        db.Close()
+            Next
+            IO.File.WriteAllText(AppPath + "db-Tables.csv", CountText.ToString)
+        Finally
+            db.Close()
+        End Try
     End Sub
 
 End Class
