@@ -49,12 +49,13 @@ Public Class clsSkunk
 					My.Application.DoEvents()
 				End If
 
-				FileDate = GetSymphoniaLogDate(Time, File.FileDate) ' Get Date-Time of log.
+				Dim LineDate As Date = GetSymphoniaLogDate(Time, File.FileDate) ' Get Date-Time of log.
 
-				If FileDate = #1/1/1980# Then
+				If LineDate = #1/1/1980# Then
 					File.IgnoreedLines += 1
 					Continue For
 				End If
+				FileDate = LineDate
 
 				If FirstTime Then
 					File.StartDate = FileDate
