@@ -292,9 +292,9 @@ Public Class clsSymphonia
                                             LastIP = GetSubstr(T, "to ", "/")
                                             LastDirection = MessageDirection.Send
                                             Continue While
-                                        ElseIf T.Contains("<<<") Then
-                                            LastIP = GetSubstr(T, "to ", "/")
-                                            LastDirection = MessageDirection.Send
+                                        ElseIf T.Contains(">>>") Then
+                                            LastIP = GetSubstr(T, "from ", "/")
+                                            LastDirection = MessageDirection.Recv
                                             Continue While
                                         ElseIf T.Contains("<<<") Then
                                             Log("Error -- Invalid Short SIP message date=" & d & " data=" & T)
@@ -396,11 +396,11 @@ Public Class clsSymphonia
                                 If LastDir = MessageDirection.Unknown Then
                                     If lastline2.Contains(">>>") Then
                                         LastDir = MessageDirection.Recv
-                                        ToS = GetSubstr(T, "from ", "/")
+                                        ToS = GetSubstr(lastline2, "from ", "/")
                                     End If
                                     If lastline2.Contains("<<<") Then
                                         LastDir = MessageDirection.Send
-                                        ToS = GetSubstr(T, "to ", "/")
+                                        ToS = GetSubstr(lastline2, "to ", "/")
                                     End If
                                 End If
 
@@ -416,7 +416,7 @@ Public Class clsSymphonia
                                     Continue While
                                 End If
 
-                                c_batch.bt_SIP.AddSIPMessage(T, d, ToS, Ip, MessageDirection.Recv, File)
+                                c_batch.bt_SIP.AddSIPMessage(T, d, ToS, Ip, LastDir, File)
                                 PIN = "SIP." & GetSubstr(T, "SIP.", "]")
                             End If
                             If T.Contains("sid.") Then
