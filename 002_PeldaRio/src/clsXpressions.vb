@@ -35,14 +35,15 @@ Public Class clsXpressions
                         Dim PoundLoc As Integer = -1
                         Dim PoundLast As Integer = -1
                         PoundLoc = S.IndexOf("[")
-                        PoundLast = S.IndexOf("]")
+                        PoundLast = S.IndexOf("]", PoundLoc + 1)
                         Dim dType As String
-                        If PoundLoc > -1 Then
+                        If PoundLoc > -1 AndAlso PoundLast > -1 Then
                             ' Removes the bracketed part plus one following character so the
                             ' fields line up. For example, "[ab]" followed by a space drops 5
                             ' characters.
-                            S = S.Remove(PoundLoc, PoundLast - PoundLoc + 2)
+                            S = S.Remove(PoundLoc, Math.Min(PoundLast - PoundLoc + 2, S.Length - PoundLoc))
                         End If
+                        If S.Length < 50 Then Continue For
                         dType = S.Substring(40, 9)
                         Dim CallId As String = S.Substring(25, 14).Trim
                         ' "D SIPMSG:" starts a message and stamps its time. "1 SIPMSG:" lines add
