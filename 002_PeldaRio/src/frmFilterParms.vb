@@ -51,7 +51,7 @@ Public Class frmFilterParms
         AddSeconds = (PickerEnd.Value - DataStart).TotalSeconds * (slidervalue / AdjustStart.Maximum)
         PickerStart.Value = DataStart.AddSeconds(AddSeconds)
         ' Round down to a 5 minute period, e.g. 10:37 becomes 10:35.
-        PickerStart.Value = PickerStart.Value.AddMinutes(0 - (PickerStart.Value.Minute Mod 5))
+        PickerStart.Value = PickerStart.Value.AddMinutes(0 - (PickerStart.Value.Minute Mod 5)).AddTicks(0 - (PickerStart.Value.Ticks Mod TimeSpan.TicksPerMinute))
         lblDuration.Text = "Duration: " & Duration((PickerEnd.Value - PickerStart.Value).TotalSeconds)
     End Sub
 
@@ -62,7 +62,7 @@ Public Class frmFilterParms
         AddSeconds = (DataEnd - PickerStart.Value).TotalSeconds * ((AdjustEnd.Maximum - slidervalue) / AdjustEnd.Maximum)
         PickerEnd.Value = DataEnd.AddSeconds(0 - AddSeconds)
         ' Round it down to a 5 minute period:
-        PickerEnd.Value = PickerEnd.Value.AddMinutes(0 - (PickerEnd.Value.Minute Mod 5))
+        PickerEnd.Value = PickerEnd.Value.AddMinutes(0 - (PickerEnd.Value.Minute Mod 5)).AddTicks(0 - (PickerEnd.Value.Ticks Mod TimeSpan.TicksPerMinute))
         lblDuration.Text = "Duration: " & Duration((PickerEnd.Value - PickerStart.Value).TotalSeconds)
 
     End Sub
