@@ -130,15 +130,14 @@ Public Class frmView
             lblLinetop.Text = "Refreshing the data"
             Me.Refresh()
 
-            ' A "*" anywhere shows every non-blank line. An empty search adds only toggle hits,
-            ' because IndexOf returns 0 for it.
+            ' A "*" anywhere shows every non-blank line. An empty search adds only toggle hits.
             Dim ShowEverthing As Boolean = Search.Contains("*")
 
             For Each s As String In c_ar
                 If HasToggle Then
                     For Each t As Toggle In c_Toggles
                         If t.Active Then
-                            If s.IndexOf(t.SearchString, StringComparison.OrdinalIgnoreCase) > 0 Then
+                            If s.IndexOf(t.SearchString, StringComparison.OrdinalIgnoreCase) >= 0 Then
                                 ' Both prefixes are two characters, so TimeDiff reads the time at
                                 ' the same offset for toggle and text hits.
                                 .Items.Add("* " & s)
@@ -155,7 +154,7 @@ Public Class frmView
                     If ShowEverthing Then
                         .Items.Add("  " & s)
                     Else
-                        If s.IndexOf(Search, StringComparison.OrdinalIgnoreCase) > 0 Then
+                        If Search <> "" AndAlso s.IndexOf(Search, StringComparison.OrdinalIgnoreCase) >= 0 Then
                             .Items.Add("  " & s)
                         End If
                     End If
