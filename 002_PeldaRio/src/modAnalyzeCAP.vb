@@ -190,7 +190,7 @@ Partial Module modAnalyzeCAP
     Public Function BytetoLng(ByVal b() As Byte, ByVal Start As Integer, ByVal Len As Integer) As Long
         Dim ret As Long = 0
         Dim i As Integer
-        For i = Start To Start + Len
+        For i = Start To Start + Len - 1
             ' Only ASCII digits count and the first other byte ends the number, so "12a" gives 12
             ' and a leading non-digit gives 0.
             If b(i) >= 48 And b(i) < 58 Then
