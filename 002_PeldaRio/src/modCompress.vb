@@ -14,8 +14,8 @@ Module modCompress
     ''' and every retry starts again from the beginning of the file.
     ''' </summary>
     Public Function DeCompressgz(ByVal FileName As String, ByRef Length As Long) As Byte()
-        Dim s As FileStream
-        Dim comp As GZipStream
+        Dim s As FileStream = Nothing
+        Dim comp As GZipStream = Nothing
         Dim Tries As Integer = 0
         Dim b() As Byte = {}
         Dim i As Integer = 0
@@ -58,11 +58,13 @@ Module modCompress
                     comp.Close()
                     Return b
                 End If
+                comp.Close()
+                s.Close()
                 'Try again with a biggger buffer
                 num = num + 25000000
                 ' Without Preserve the old contents are discarded; the next pass rereads the file
                 ' from the start.
-                ReDim b(num)
+                If i < 5 Then ReDim b(num)
                 GC.Collect()
                 lg.LogOnce("Warning -- Needed to Increase the size of the buffer for decompression i=" & i & _
                     " size=" & num & " file=" & FileName, "DeCompressgz i=" & i)
@@ -75,6 +77,8 @@ Module modCompress
                 End If
             Next
         Catch ex
+            If comp IsNot Nothing Then comp.Close()
+            If s IsNot Nothing Then s.Close()
             ' Only the message text is kept; the original exception type is lost.
             If ex.Message.Contains("cannot access") Then Throw New Exception("Can not Access File")
             Throw (New Exception("Error Reading -> " & ex.Message))
@@ -132,12 +136,15 @@ Module modCompress
             t.ThreadCompressFile()
             Exit Sub
         End If
+        Dim s1 As System.IO.FileStream = Nothing
+        Dim s3 As System.IO.FileStream = Nothing
+        Dim g As GZipStream = Nothing
         Try
-            Dim s1 As System.IO.FileStream = System.IO.File.Open(InputFilePath, IO.FileMode.Open, _
+            s1 = System.IO.File.Open(InputFilePath, IO.FileMode.Open, _
                                    IO.FileAccess.Read, IO.FileShare.Read)
             ' FileMode.Create overwrites an existing output file.
-            Dim s3 As System.IO.FileStream = System.IO.File.Open(OutputFilePath, IO.FileMode.Create)
-            Dim g As GZipStream = New GZipStream(s3, CompressionMode.Compress)
+            s3 = System.IO.File.Open(OutputFilePath, IO.FileMode.Create)
+            g = New GZipStream(s3, CompressionMode.Compress)
             Dim i As Integer = 0
             Dim bytes(4096) As Byte
             Do
@@ -152,6 +159,13 @@ Module modCompress
             Log("Warning -- CompressFile can not access file InFile=" & InputFilePath & " OutFile=" & OutputFilePath)
         Catch ex As Exception
             Log("CompressFile", ex, "InFile=" & InputFilePath & " OutFile=" & OutputFilePath)
+        Finally
+            If s1 IsNot Nothing Then s1.Close()
+            Try
+                If g IsNot Nothing Then g.Close()
+                If s3 IsNot Nothing Then s3.Close()
+            Catch
+            End Try
         End Try
     End Sub
 End Module
