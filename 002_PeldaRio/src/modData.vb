@@ -341,9 +341,9 @@ Public Module modData
                         If FileInfoIDX <> colIDX Then
                             Dim items As String = DataDT.Rows(RowIdx).ItemArray(colIDX).ToString
                             ' Dates are formatted as MM-dd-yy HH:mm:ss before matching, so the
-                            ' filter must match that text, not the stored value. CDate on an empty
-                            ' cell throws, which ends the search with the rows found so far.
-                            If DateIDX = colIDX Then
+                            ' filter must match that text, not the stored value. A cell that is not
+                            ' a valid date is matched as its plain text.
+                            If DateIDX = colIDX AndAlso IsDate(items) Then
                                 items = Format(CDate(items), "MM-dd-yy HH:mm:ss")
                             End If
                             If FilterRegEx.Match(items).Success Then Found = True
@@ -412,14 +412,20 @@ Public Module modData
                 Dim [CChar] As Integer = 0
                 Dim sb As New Text.StringBuilder
 Again:
-                ' This loop has no bounds check, so running past the end of either array throws.
-                ' The Catch then logs the error and the function returns False without trying the
-                ' remaining patterns.
-                While (CChararray(DChar) = DChararray([CChar]))
+                ' This loop stops at the end of either array. Reaching the end of both is a match;
+                ' reaching the end of only one moves on to the next pattern.
+                While DChar < CChararray.Length AndAlso [CChar] < DChararray.Length AndAlso (CChararray(DChar) = DChararray([CChar]))
                     sb.Append(DChararray([CChar]))
                     DChar += 1
                     [CChar] += 1
                 End While
+                If DChar >= CChararray.Length OrElse [CChar] >= DChararray.Length Then
+                    If DChar >= CChararray.Length AndAlso [CChar] >= DChararray.Length Then
+                        Data = sb.ToString
+                        Return True
+                    End If
+                    Continue For
+                End If
                 'Data Doesn't Match Control
                 ' CheckforSpecial Control
                 If CChararray(DChar) = "%"c Then
@@ -427,7 +433,7 @@ Again:
                     Do Until CChararray(DChar) = DChararray([CChar])
                         sb.Append(DChararray([CChar]))
                         [CChar] += 1
-                        If [CChar] > DChararray.Length Then
+                        If [CChar] >= DChararray.Length Then
                             Data = sb.ToString
                             Return True
                         End If
@@ -444,7 +450,7 @@ Again:
                     End If
                     Do Until CChararray(DChar) = DChararray([CChar])
                         [CChar] += 1
-                        If ([CChar] > DChararray.Length) Then
+                        If ([CChar] >= DChararray.Length) Then
                             ' reached end of Data SO all Found
                             sb.Append("*")
                             Data = sb.ToString
@@ -561,8 +567,9 @@ Again:
             Log("Error -- Unable to get Directory for Devicetype=" & DevType.ToString & " site=" & Site.SiteName)
             Return ""
         End If
+        Dir = DataDir
         If D <> #1/1/1980# Then
-            Dir = DataDir & DirSep & Format(D, "yyyy_MM_dd")
+            Dir = Dir & DirSep & Format(D, "yyyy_MM_dd")
             If Not Type.Equals("") Then Dir = Dir & DirSep & Type
         End If
 
@@ -572,13 +579,12 @@ Again:
     End Function
 
     ''' <summary>
-    ''' Appends num and a comma unless num already appears anywhere in s. InStr matches substrings,
-    ''' so "1" counts as present in "12,".
+    ''' Appends num and a comma unless num is already one of the comma-separated entries in s.
     ''' </summary>
     Public Function AddFileNum(s As String, num As String) As String
         If s Is Nothing Then
             s = num & ","
-        ElseIf InStr(s, num) <= 0 Then
+        ElseIf InStr("," & s, "," & num & ",") <= 0 Then
             s = s & num & ","
         End If
         Return s
