@@ -244,9 +244,9 @@ Module modDateTime
             Dim itms() As String = s.Split(XprDataChrs)
             If (Not IsNumeric(itms(0)) Or itms.Length < 4) Then Return NullDate
             Dim d As DateTime = New DateTime(FileDate.Year, FileDate.Month, FileDate.Day, itms(0), itms(1), itms(2))
-            ' The fraction is added as milliseconds as written, so "06:43:43.40" adds 40 ms, not
-            ' 400.
-            d = d.AddMilliseconds(CInt(itms(3)))
+            ' The fraction is read as a decimal fraction of a second, so "06:43:43.40" adds 400
+            ' ms.
+            d = d.AddMilliseconds(CInt(itms(3).PadRight(3, "0"c).Substring(0, 3)))
             Return d
         Catch ex As Exception
             Log("Error -- GetSymphoniaLogDate Tried to convert " & s & " to a date and could not")
@@ -293,7 +293,7 @@ Module modDateTime
         ' upward.
         If sDur.Length > 10 Then
             Log("Warning -- Duration is longer than 10 char dur=" + sDur)
-            sDur = Mid(StdSecFormat, 1, 10)
+            sDur = Mid(sDur, 1, 10)
         End If
         Return sDur
     End Function
