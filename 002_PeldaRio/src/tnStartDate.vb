@@ -109,6 +109,7 @@ Public Class tnStartDate
         ' user's own.
         SaveParms()
         Me.ShowAllLines = chkShowAllLines.Checked
+        Me.SearchStr = txtAboveandBeyond.Text
         Me.ShowAllDates = chkShowAllDates.Checked
 
         If Me.ShowAllDates Then
@@ -177,7 +178,7 @@ Public Class tnStartDate
             lg.LogDebug("Update Duration: " & Duration((EndDate - StartDate).TotalSeconds) & " Start=" & StartDate & " End=" & EndDate)
 
             If StartDate > EndDate Then
-                If t.AddMilliseconds(100) > Now Then
+                If t.AddMilliseconds(100) < Now Then
                     MsgBox("Start date can not be greater than end date" & ControlChars.NewLine & _
                             "Please correct and try again", MsgBoxStyle.Critical + MsgBoxStyle.OkOnly, "Error")
                 End If
@@ -288,11 +289,11 @@ Public Class tnStartDate
     ''' Makes the current dates the new slider anchors.
     ''' </summary>
     Private Sub btnApply_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnApply.Click
-        c_StartChange = True
+        c_StartChange = (tbStartDate.Value <> 500)
         tbStartDate.Value = 500
         c_OrigStartDate = StartDate
 
-        c_EndChange = True
+        c_EndChange = (tbEndDate.Value <> 500)
         tbEndDate.Value = 500
         c_OrigEndDate = EndDate
     End Sub
