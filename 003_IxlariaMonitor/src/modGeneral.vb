@@ -295,6 +295,7 @@ Module modGeneral
             p = System.Diagnostics.Process.Start(psi)
             data = p.StandardOutput.ReadToEnd
             p.WaitForExit()
+            p.Dispose()
             'Get a list of ImDisk units
             ReDim arr(-1)
             arr = Split(data, vbCrLf)
@@ -310,6 +311,7 @@ Module modGeneral
                     p = System.Diagnostics.Process.Start(psi)
                     volumeOutput = p.StandardOutput.ReadToEnd
                     p.WaitForExit()
+                    p.Dispose()
                     ReDim volumeList(-1)
                     volumeList = Split(volumeOutput, vbCrLf)
                     For Each v In volumeList
@@ -369,6 +371,7 @@ Module modGeneral
             imDisk = System.Diagnostics.Process.Start(imDiskInfo)
             imDisk.WaitForExit(-1)
             retCode = imDisk.ExitCode
+            imDisk.Dispose()
             If retCode = 0 Then
                 'Move on
             Else
@@ -432,6 +435,7 @@ Module modGeneral
             Try
                 Log("Restoring default IXLARIA contexts")
                 IO.File.Copy(FENNOTIXInstallDir & "\Conf\ixlaria_context.conf.tmpl", configDir & "\ixlaria_context.conf", True)
+                result = True
             Catch ex As Exception
                 Log("Warning: Unable to restore IXLARIA contexts")
                 result = False

@@ -338,7 +338,7 @@ Module modGeneral
         Dim Printable As String = ""
         For i As Integer = 1 To Len(s)
             dec = (dec + Asc(Mid(s, i, 1))) And 255
-            If Mid(s, i, 1) < " " Or Mid(s, i, 1) > Chr(127) Then
+            If s(i - 1) < " "c Or s(i - 1) > Chr(127) Then
                 Printable &= "."
             Else
                 Printable &= Mid(s, i, 1)
@@ -393,7 +393,7 @@ Module modGeneral
     Public Function ToPrintable(ByVal s As String) As String
         Dim ret As String = ""
         For i As Integer = 0 To s.Length - 1
-            If s.Substring(i, 1) >= " " And s.Substring(i, 1) <= "~" Then
+            If s(i) >= " "c And s(i) <= "~"c Then
                 ret &= s.Substring(i, 1)
             Else
                 ret &= "."
@@ -409,7 +409,7 @@ Module modGeneral
     Public Function ToDisplayable(ByVal s As String) As String
         Dim ret As String = ""
         For i As Integer = 0 To s.Length - 1
-            If s.Substring(i, 1) >= " " And s.Substring(i, 1) <= "~" Then ret &= s.Substring(i, 1)
+            If s(i) >= " "c And s(i) <= "~"c Then ret &= s.Substring(i, 1)
             If s.Substring(i, 1) = vbCr Then ret &= vbCr
             If s.Substring(i, 1) = vbLf Then ret &= vbLf
         Next
@@ -746,7 +746,7 @@ Module modGeneral
     Public Function RemoveJunk(ByVal s As String) As String
         Dim sb As New StringBuilder(1024)
         For Each c In s.ToCharArray
-            If c >= " " And c <= "~" Then sb.Append(c)
+            If c >= " "c And c <= "~"c Then sb.Append(c)
         Next
         Return sb.ToString
     End Function
@@ -1431,8 +1431,8 @@ Module modGeneral
             Log("Tried " & Cnt & " times to get memory for Decompress memory=" & Format(GetUsedMemory, StdNumberWithCommaFormat) & " of file=" & FileName)
         End If
         Try
-            Dim originalFileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-            Dim decompressionStream As New IO.Compression.GZipStream(originalFileStream, IO.Compression.CompressionMode.Decompress)
+            Using originalFileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Using decompressionStream As New IO.Compression.GZipStream(originalFileStream, IO.Compression.CompressionMode.Decompress)
             Length = decompressionStream.Read(Ar, 0, Len)
             If Length = Len Then
                 Log("Warning -- Unable to decompress completly a file len=" & Length & "  file=" & FileName)
@@ -1440,6 +1440,8 @@ Module modGeneral
             originalFileStream.Close()
             decompressionStream.Close()
             Return Ar
+            End Using
+            End Using
         Catch ee As Exception
             ' Errors are rewrapped, so callers see only "Can not Access File" or "Error Reading ->
             ' " plus the original message.
