@@ -314,8 +314,8 @@ Module ModGeneral
     '+------------------------- setFADERemoteAccess -------------------------+
     Function setFADERemoteAccess() As Boolean
 
-        ' Set to -1 when either PHP script exits 0, and never reset afterwards. The function
-        ' returns True if at least one script succeeded and the service restart also completed.
+        ' Set to -1 when the first PHP script exits 0, and reset to 0 if the second fails. The
+        ' function returns True only if both scripts succeeded and the service restart also completed.
         Dim returnCode As Integer = 0
         Dim apacheConfDir As String = ""
         Dim phpInstallDir As String = ""
@@ -370,8 +370,8 @@ Module ModGeneral
                 procInfo.Arguments = Chr(34) & InstallPath & "\updateHTTPd.php" & Chr(34) & " " & Chr(34) & apacheConfDir & "conf\httpd.conf" & Chr(34) & " " & Chr(34) & phpInstallDir & "\" & Chr(34) & " " & Chr(34) & fadeInstallDir & Chr(34)
                 p = Process.Start(procInfo)
                 p.WaitForExit()
-                ' The second script's result can only set success, never clear it, so a failed
-                ' httpd.conf edit is hidden when the ssl edit succeeds.
+                ' A failed httpd.conf edit leaves the result unset, and a failed ssl edit
+                ' below clears it, so success needs both edits.
                 If p.HasExited AndAlso p.ExitCode = 0 Then
                     returnCode = -1
                 End If
@@ -379,8 +379,8 @@ Module ModGeneral
                 procInfo.Arguments = Chr(34) & InstallPath & "\updateHTTPssl.php" & Chr(34) & " " & Chr(34) & apacheConfDir & "conf\extra\httpd-ssl.conf" & Chr(34) & " " & Chr(34) & fadeInstallDir & Chr(34)
                 p = Process.Start(procInfo)
                 p.WaitForExit()
-                If p.HasExited AndAlso p.ExitCode = 0 Then
-                    returnCode = -1
+                If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                    returnCode = 0
                 End If
 
             Catch ex As Exception
@@ -406,8 +406,8 @@ Module ModGeneral
                 procInfo.Arguments = Chr(34) & InstallPath & "\updateHTTPssl.php" & Chr(34) & " " & Chr(34) & apacheConfDir & "conf\extra\httpd-ssl.conf" & Chr(34) & " " & Chr(34) & fadeInstallDir & Chr(34) & " 127.0.0.1"
                 p = Process.Start(procInfo)
                 p.WaitForExit()
-                If p.HasExited AndAlso p.ExitCode = 0 Then
-                    returnCode = -1
+                If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                    returnCode = 0
                 End If
 
             Catch ex As Exception
@@ -428,8 +428,8 @@ Module ModGeneral
 
             ' attempt to stop if not already stopped
             sc.Refresh()
-            ' WaitForStatus has no timeout here, so a service that never reaches Stopped or
-            ' Running blocks the UI thread indefinitely.
+            ' The stop wait has no timeout, so a service that never reaches Stopped blocks the UI
+            ' thread indefinitely. The start wait gives up after 30 seconds and throws.
             If Not (sc.Status = ServiceControllerStatus.Stopped Or sc.Status = ServiceControllerStatus.StopPending) Then
                 sc.Stop()
                 sc.WaitForStatus(ServiceControllerStatus.Stopped)
@@ -439,7 +439,7 @@ Module ModGeneral
             sc.Refresh()
             If Not sc.Status = ServiceControllerStatus.Running Then
                 sc.Start()
-                sc.WaitForStatus(ServiceControllerStatus.Running)
+                sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             End If
 
         Catch ex As Exception               ' Error
@@ -510,23 +510,23 @@ Module ModGeneral
                     p = Process.Start(procInfo)
                     p.WaitForExit()
                     If p.HasExited AndAlso p.ExitCode = 0 Then
-                        ' Each script that exits 0 sets True and nothing resets it. True therefore
-                        ' means at least one of the rules changed, not all of them.
+                        ' The first script sets True and any later script that fails resets it.
+                        ' True therefore means all of the rules changed.
                         returnCode = True
                     End If
 
                     procInfo.Arguments = Chr(34) & "FTP CMD IN" & Chr(34) & " " & Chr(34) & enableFlag & Chr(34)
                     p = Process.Start(procInfo)
                     p.WaitForExit()
-                    If p.HasExited AndAlso p.ExitCode = 0 Then
-                        returnCode = True
+                    If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                        returnCode = False
                     End If
 
                     procInfo.Arguments = Chr(34) & "FTP CMD OUT" & Chr(34) & " " & Chr(34) & enableFlag & Chr(34)
                     p = Process.Start(procInfo)
                     p.WaitForExit()
-                    If p.HasExited AndAlso p.ExitCode = 0 Then
-                        returnCode = True
+                    If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                        returnCode = False
                     End If
 
                 Catch ex As Exception
@@ -563,8 +563,8 @@ Module ModGeneral
                     procInfo.Arguments = Chr(34) & "FENNOTIX FADE HTTPS Port" & Chr(34) & " " & Chr(34) & enableFlag & Chr(34)
                     p = Process.Start(procInfo)
                     p.WaitForExit()
-                    If p.HasExited AndAlso p.ExitCode = 0 Then
-                        returnCode = True
+                    If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                        returnCode = False
                     End If
 
                 Catch ex As Exception
@@ -576,8 +576,8 @@ Module ModGeneral
 
                 Try
 
-                    ' Failures while editing or saving the config files are swallowed. The
-                    ' function's result reflects only the firewall scripts.
+                    ' Failures while editing the directives are swallowed. A failure saving
+                    ' the config files below makes the function return False.
                     Dim foundOption As Boolean = False
 
                     ' if the option is already there, just overwrite it
@@ -645,7 +645,7 @@ Module ModGeneral
                     End If
 
                 Catch ex As Exception
-                    ' do nothing
+                    returnCode = False
                 End Try
 
 
@@ -665,8 +665,8 @@ Module ModGeneral
                     procInfo.Arguments = Chr(34) & "FENNOTIX RG8700 Control Ports" & Chr(34) & " " & Chr(34) & enableFlag & Chr(34)
                     p = Process.Start(procInfo)
                     p.WaitForExit()
-                    If p.HasExited AndAlso p.ExitCode = 0 Then
-                        returnCode = True
+                    If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                        returnCode = False
                     End If
 
                 Catch ex As Exception
@@ -687,8 +687,8 @@ Module ModGeneral
                     procInfo.Arguments = Chr(34) & "FENNOTIX Phone Trap Listen Ports" & Chr(34) & " " & Chr(34) & enableFlag & Chr(34)
                     p = Process.Start(procInfo)
                     p.WaitForExit()
-                    If p.HasExited AndAlso p.ExitCode = 0 Then
-                        returnCode = True
+                    If Not (p.HasExited AndAlso p.ExitCode = 0) Then
+                        returnCode = False
                     End If
 
                 Catch ex As Exception
