@@ -248,6 +248,7 @@ Public Class clsLogger
         Public Function Clean(ByVal type As CleanType) As Integer
             'Remove all old logs of the same base name
             Dim Dir As String = ParmStr("txtCaptureDirectory", LogOpts, LogPath)
+            If Directory.Exists(Dir) = False Then Dir = LogPath
             ' Names are base_NNNN_yyMMddHHmmss.ext, so sorting by name orders the files by number,
             ' oldest first.
             Dim fi() As String = Directory.GetFiles(Dir, m_BaseName & "*.*")
