@@ -181,8 +181,9 @@ Public Class clsRGTracer
 
 
             My.Application.DoEvents()
+            Thread.Sleep(1)
             SyncLock (m_Lock)                                            'Wait for loop to shut down
-                If m_HaltProtocol Then cnt = -1
+                If Not m_ListernThread.IsAlive Then cnt = -1
             End SyncLock
             If cnt = -1 Then Exit Do
             ' Gives up after 1000 passes and returns False. ReStartLink still goes on to set
@@ -194,6 +195,7 @@ Public Class clsRGTracer
 
             cnt = cnt + 1
         Loop
+        My.Application.DoEvents()
 
 
         Lg.Log("Link Stopped for RG=" & m_RGName & " cnt=" & CStr(cnt))
@@ -1237,10 +1239,16 @@ Public Class clsRGTracer
 #End Region
 
 #Region "Status Messages"
+    Private Delegate Sub UpdateStatusDelegate(ByVal Status As Status)
     'This is used to update the DataGridView
     Private Sub UpdateStatus(ByVal Status As Status)
         Dim s As String
         m_Status = Status
+
+        If m_Row IsNot Nothing AndAlso m_Row.DataGridView IsNot Nothing AndAlso m_Row.DataGridView.InvokeRequired Then
+            m_Row.DataGridView.BeginInvoke(New UpdateStatusDelegate(AddressOf UpdateStatus), Status)
+            Return
+        End If
 
         If m_Row IsNot Nothing Then             'Incase nothing
 
@@ -1383,7 +1391,7 @@ Public Class clsRGTracer
 
                 ' The merged array is the whole first part, header included, followed by the
                 ' payload of the final part after Start.
-                ar = New Byte(PrevMsg.Length + End2 - Start) {}
+                ar = New Byte(PrevMsg.Length + End2 - Start - 1) {}
 
 
                 Array.Copy(PrevMsg, ar, PrevMsg.Length)
@@ -1416,7 +1424,10 @@ Public Class clsRGTracer
             If hdr.Protocol = Protocol.Version_2 Then Start = Start + 16                'Starting of message
             ' A SIP first part flagged as having more data is held back and nothing is queued.
             ' When the final part arrives, ar comes back ByRef as the merged array.
-            If ContinuationMessage(hdr, ar, Start) Then Exit Sub                        'Deal with any fragmented messages 
+            If ContinuationMessage(hdr, ar, Start) Then                                 'Deal with any fragmented messages 
+                If m_seqNumber = hdr.Seq_Number Mod MaxSeq Then m_seqNumber = (m_seqNumber + 1) Mod MaxSeq
+                Exit Sub
+            End If
 
         End If
 
@@ -1466,9 +1477,8 @@ Public Class clsRGTracer
             hdr = UnPackRTTHeader(ar)
 
             m_MessageQueue.Remove(m_seqNumber)
-            ' The next expected number comes from the raw header sequence of the message just
-            ' processed, not the reduced key.
-            m_seqNumber = hdr.Seq_Number + 1
+            ' The next expected number follows the reduced key of the message just processed.
+            m_seqNumber = (m_seqNumber + 1) Mod MaxSeq
             ProcessTraceMessagefromRG(hdr, ar)              'This is the real work
 
         Loop
