@@ -86,7 +86,9 @@ Public Class clsRGSim
             u_ipEndPointRecv = New IPEndPoint(bestIP, m_RecvPort)
             ' One socket both receives commands and sends all replies and traces, so outgoing
             ' packets leave from m_RecvPort.
+            Dim oldClient As UdpClient = u_ClientRecv
             u_ClientRecv = New UdpClient(u_ipEndPointRecv)
+            If oldClient IsNot Nothing Then oldClient.Close()
 
             u_ClientRecv.DontFragment = True
             Dim s As Socket = u_ClientRecv.Client
@@ -216,8 +218,8 @@ done:
         If Not (u_ClientRecv Is Nothing) Then
             Try
                 u_ClientRecv.Send(message, message.Length, u_ipEndPointSend)
-                m_SendMsgCount += 1
-                m_SendByteCount += message.Length
+                Interlocked.Increment(m_SendMsgCount)
+                Interlocked.Add(m_SendByteCount, message.Length)
                 Return (SendResults.OK)
             Catch ex As System.ObjectDisposedException
                 Lg.Log("Unable to Send UPD Message Object Disposed rg=" & m_RGName & " err=" & ex.Message)
