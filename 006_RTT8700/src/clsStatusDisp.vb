@@ -67,6 +67,7 @@ Public Class clsStatusDisp
                         ' is still 0, so the first SetValue overwrites it.
                         ReDim .Average(5)
                         .Value = Value
+                        .Max = CSng(Value)
                         .Average(0) = CSng(Value)
                 End Select
 
@@ -95,9 +96,11 @@ Public Class clsStatusDisp
                 Select Case ele(x).Kind
                     Case kinds.Normal
                         .Value = Value
-                        ' Only this branch hides a Normal item, and nothing here shows it again.
+                        ' Only this branch hides a Normal item, and it shows it again on a non-empty value.
                         If .Value.Trim = "" Then
                             .Visible = False
+                        Else
+                            .Visible = True
                         End If
 
 
