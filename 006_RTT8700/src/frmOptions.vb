@@ -17,7 +17,7 @@ Public Class frmOptions
 
         If chkNextFileMinutes.Checked Then
             Dim mins As Integer = Val(txtNextFileMinutes.Text)
-            If (mins < 0) Or (mins > 120) Then
+            If (mins <= 0) Or (mins >= 120) Then
                 MsgBox("File Minutes must be greater than 0 but less than 120 Mintutes", MsgBoxStyle.Critical, "Please Correct")
                 Exit Sub
             Else
@@ -62,10 +62,10 @@ Public Class frmOptions
             result = .ShowDialog()
             If result <> Windows.Forms.DialogResult.OK Then Exit Sub
             If System.IO.Directory.Exists(.SelectedPath) Then
+                txtCaptureDirectory.Text = .SelectedPath
                 Try
-                    ' If this delete throws, the folder text is left unchanged.
+                    ' If this delete throws, the chosen folder text is still kept.
                     DeleteSetting(AppName, "Logging_File")
-                    txtCaptureDirectory.Text = .SelectedPath
                 Catch
                 End Try
             Else
