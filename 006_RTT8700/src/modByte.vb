@@ -200,6 +200,7 @@ Public Module modByte
         i3 = ar(Start + 3) * 256 + ar(Start + 2)
         i2 = ar(Start + 1) * 256 + ar(Start + 0)
         l = i3 * 256L * 256L + i2
+        If l > Int32.MaxValue Then l -= 4294967296L
         i1 = CType(l, Int32)
         Return (i1)
 
@@ -236,7 +237,7 @@ Public Module modByte
         CRPos = Array.IndexOf(Ar, CType(13, Byte), Start, Len)
         ' Only the first CR in the range is tested. If no CR is found, CRPos is -1 and both
         ' outcomes return -1.
-        If Ar(CRPos + 1) = 10 Then Return (CRPos)
+        If CRPos >= 0 AndAlso CRPos + 1 < Ar.Length AndAlso Ar(CRPos + 1) = 10 Then Return (CRPos)
 
         Return (-1)
 
@@ -269,7 +270,7 @@ Public Module modByte
             Do
                 i = Start2
                 j = 0
-                If i - Start + Str.Length >= Length Then
+                If i - Start + Str.Length > Length Then
                     If LogErr Then Lg.Log("FindStrIgnoreCase --> Could not Find Str=" & BytetoStr(Str) & " in msg=" & BytetoStr(Ar, Start, Length))
                     Return (-1)
                 End If
@@ -558,7 +559,7 @@ Public Module modByte
             Return ("")
         End If
         sStart = sStart + StrStart.Length
-        sEnd = FindStr(Ar, sStart, Len, StrEnd)
+        sEnd = FindStr(Ar, sStart, Len - (sStart - Start), StrEnd)
         If sEnd = -1 Then
             Return ("")
         End If
@@ -583,7 +584,7 @@ Public Module modByte
         For i = Start To Start + Len - 1
             If b(0) = Ar(i) Then
                 For j = 1 To lastPos
-                    If b(j) <> Ar(i + j) Then Exit For
+                    If i + j >= Start + Len OrElse b(j) <> Ar(i + j) Then Exit For
                 Next
                 ' After a full match j is lastPos + 1. For a one-byte Str the inner loop never
                 ' runs and j = 1, which also counts as a match.
