@@ -123,9 +123,9 @@ Module modCatOn
                 If t = "" Then
                     Continue For
                 End If
-                ' A token passes when it, followed by a comma, occurs in cats, so numbers are
+                ' A token passes when it equals a whole key of an entry in cats, so numbers are
                 ' expected, not names. Option Compare Text makes InStr ignore case.
-                If InStr(cats, t + ",") <= 0 Then
+                If InStr(";" + cats, ";" + t + ",") <= 0 Then
                     Return (False)
                 End If
                 Count += 1
