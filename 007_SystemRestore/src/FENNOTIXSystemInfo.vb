@@ -47,7 +47,10 @@ Module FENNOTIXSystemInfo
                 Try
                     System.IO.File.SetAttributes(logfile, IO.FileAttributes.Normal)
                 Catch ex As Exception
-                    System.IO.File.Delete((logfile))
+                    Try
+                        System.IO.File.Delete((logfile))
+                    Catch
+                    End Try
                 End Try
                 Threading.Thread.Sleep(2000)
             End If
