@@ -19,8 +19,16 @@ Module ServiceFunc
 
             If (s.Status <> ServiceControllerStatus.Running) Then
                 s.Start()
-                ' Has no timeout, so this blocks until the service reports Running.
-                s.WaitForStatus(ServiceControllerStatus.Running)
+                ' Polls until the service leaves StartPending, so a failed start is noticed.
+                s.Refresh()
+                Do While s.Status = ServiceControllerStatus.StartPending
+                    Thread.Sleep(250)
+                    s.Refresh()
+                Loop
+                If s.Status <> ServiceControllerStatus.Running Then
+                    Log("Warning:  Unable to start service " & servicename)
+                    Return False
+                End If
             End If
             ' Refresh status
             s.Refresh()
@@ -67,7 +75,7 @@ Module ServiceFunc
     End Function
 
     ''' <summary>
-    ''' Each stop result is only logged; this always returns True.
+    ''' Returns False if a service that exists is not stopped after the wait.
     ''' </summary>
     Function stopFENNOTIXServices() As Boolean
         
@@ -80,8 +88,22 @@ Module ServiceFunc
     wait(10, "Waiting for services to stop...")
     Application.DoEvents()
 
+    If Not (serviceIsStopped("Ixlaria Monitor") And serviceIsStopped("Ixlaria File Agent")) Then
+        Log("Warning:  Not all FENNOTIX Services stopped.")
+        Return False
+    End If
+
     Log("All FENNOTIX Services stopped.")
         Return True
+    End Function
+
+    Private Function serviceIsStopped(ByVal servicename As String) As Boolean
+        Try
+            Return New ServiceController(servicename).Status = ServiceControllerStatus.Stopped
+        Catch ex As System.InvalidOperationException
+            ' The service does not exist, so it is not running.
+            Return True
+        End Try
     End Function
 
     Function startFENNOTIXServices() As Boolean
