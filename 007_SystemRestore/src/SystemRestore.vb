@@ -67,10 +67,10 @@ Module SystemRestore
                 Console.WriteLine("FENNOTIX Restore process finished successfully")
             Else
 
-                ' Waits for Enter so the message stays visible, then exits with code 0.
+                ' Waits for Enter so the message stays visible, then exits with code 1.
                 Console.WriteLine("Backup file:" + TracedataDir +"\Backup.zip" + " does not exists. Restore process can not continue")
                 Console.ReadLine()
-                Environment.Exit(0)
+                Environment.Exit(1)
 
             End If
 

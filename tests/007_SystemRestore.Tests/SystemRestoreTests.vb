@@ -54,7 +54,7 @@ Public Class SystemRestoreTests
     Public Sub Restore_WithoutBackupZip_StopsBeforeTouchingServices()
         Dim result = Run("SystemRestore.exe")
 
-        Assert.Equal(0, result.Item1)
+        Assert.Equal(1, result.Item1)
         Assert.Contains("Backup.zip does not exists. Restore process can not continue", result.Item2)
         Assert.Equal("Stopped", File.ReadAllText(Path.Combine(services, "Ixlaria File Agent")))
         Assert.Equal("saved cats.txt", File.ReadAllText(Path.Combine(config, "cats.txt")))
