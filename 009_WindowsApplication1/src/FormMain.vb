@@ -1,6 +1,10 @@
 Public Class FormMain
     Dim statusForm As FormStatus
 
+    Private Const MOVEFILE_DELAY_UNTIL_REBOOT As Integer = &H4
+
+    Private Declare Auto Function MoveFileEx Lib "kernel32" (ByVal lpExistingFileName As String, ByVal lpNewFileName As String, ByVal dwFlags As Integer) As Boolean
+
     ''' <summary>
     ''' MouseEnter shows this text at once, while the other boxes use MouseHover and wait for the
     ''' hover delay.
@@ -112,6 +116,8 @@ Public Class FormMain
             Try
                 System.IO.File.Delete(Application.ExecutablePath)
             Catch
+                ' The running executable is locked, so schedule its removal for the next restart.
+                MoveFileEx(Application.ExecutablePath, Nothing, MOVEFILE_DELAY_UNTIL_REBOOT)
             End Try
             Try
                 If IO.Directory.Exists(FENNOTIXInstallDir) Then
