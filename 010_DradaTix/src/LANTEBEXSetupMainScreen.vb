@@ -156,6 +156,7 @@ Public Class LANTEBEXSetupMainScreen
                 End Try
             Loop
         End With
+        TextFileReader.Close()
         ' The product must already have an InstallDrive value. If it is missing, InstallDrive is
         ' Nothing and the Trim below throws. On 64-bit, the 32-bit registry view is read through
         ' Wow6432Node.
@@ -606,6 +607,11 @@ Public Class LANTEBEXSetupMainScreen
                         End If
                     End If
                 Catch ex As Exception
+                    info.Hide()
+                    logEvent("ERROR: Problem installing ImDisk: " & ex.Message)
+                    If Not SilentArg Then
+                        MsgBox("Problem installing ImDisk: " & ex.Message, MsgBoxStyle.Exclamation)
+                    End If
                 End Try
             End If
 
@@ -983,16 +989,14 @@ Public Class LANTEBEXSetupMainScreen
                                     ' installed.
                                     Dim PHPInfo As String = Split(THIRDPARTY_FILE, "-")(1)
                                     If Split(PHPInfo, ".").Length = 3 Then
-                                        ' Each part is compared on its own, and any single part
-                                        ' greater than the installed one ticks the box.
-                                        If Split(PHPInfo, ".")(0) > MajorVer Then
-                                            infoVer = True
-                                        End If
-                                        If Split(PHPInfo, ".")(1) > MinorVer Then
-                                            infoVer = True
-                                        End If
-                                        If Split(PHPInfo, ".")(2) > BuildVer Then
-                                            infoVer = True
+                                        ' Parts are compared in order from major to build, and the
+                                        ' first part that differs decides whether the box is ticked.
+                                        If CInt(Split(PHPInfo, ".")(0)) <> MajorVer Then
+                                            infoVer = CInt(Split(PHPInfo, ".")(0)) > MajorVer
+                                        ElseIf CInt(Split(PHPInfo, ".")(1)) <> MinorVer Then
+                                            infoVer = CInt(Split(PHPInfo, ".")(1)) > MinorVer
+                                        Else
+                                            infoVer = CInt(Split(PHPInfo, ".")(2)) > BuildVer
                                         End If
                                     End If
                                     If infoVer = True Then
@@ -1066,10 +1070,9 @@ Public Class LANTEBEXSetupMainScreen
                                     WiresharkChk.Checked = True
                                 End If
                             Else
-                                ' Versions are compared as culture-aware text, not part by part as
-                                ' numbers. A Nothing wsharkVer sorts before any string, so it
-                                ' counts as older.
-                                If String.Compare(wsharkVer, versionipk) >= 0 Then
+                                ' Versions are compared part by part as numbers. A Nothing
+                                ' wsharkVer counts as older.
+                                If compareVersionText(wsharkVer, versionipk) >= 0 Then
                                     Dim labelText As String
                                     labelText = WiresharkChk.Text
                                     WiresharkChk.Text = labelText & " " & wsharkVer & " (installed)"
@@ -1108,7 +1111,7 @@ Public Class LANTEBEXSetupMainScreen
                                     WinPcapChk.Checked = True
                                 End If
                             Else
-                                If String.Compare(winPcapVer, versionipk) >= 0 Then
+                                If compareVersionText(winPcapVer, versionipk) >= 0 Then
                                     Dim labelText As String
                                     labelText = WinPcapChk.Text
                                     WinPcapChk.Text = labelText & " " & winPcapVer & " (installed)"
@@ -1216,6 +1219,7 @@ Public Class LANTEBEXSetupMainScreen
                 End Try
             Loop
         End With
+        TextFileReader.Close()
         ' Without a ProductName line, the label and caption get the default "FENNOTIX" prefix.
         Label1.Text = ProductName & " " & Label1.Text
         Text = ProductName & " " & Text
@@ -1312,7 +1316,11 @@ Public Class LANTEBEXSetupMainScreen
         Next
         '-----------------------------------------------------
         'run apache 2.2 uninstall exe file
-        apacheRemove = DefaultInstallDir & "\Program Files (x86)\Apache Software Foundation\Apache2.2\unins000.exe"
+        If apacheRemove <> Nothing Then
+            apacheRemove = apacheRemove.Trim(""""c)
+        Else
+            apacheRemove = DefaultInstallDir & "\Program Files (x86)\Apache Software Foundation\Apache2.2\unins000.exe"
+        End If
         '-------------------------------------------
         fennotixRemove = phpRemove & "\unins000.exe"
 
@@ -1323,7 +1331,7 @@ Public Class LANTEBEXSetupMainScreen
         Try 'removed current OSV TM and PHP installs.
             If apacheRemove <> Nothing Then
                 myStartInfo.WindowStyle = ProcessWindowStyle.Normal
-                myStartInfo.FileName = DefaultInstallDir & "\Program Files (x86)\Apache Software Foundation\Apache2.2\bin\httpd.exe"
+                myStartInfo.FileName = apacheRemove.Substring(0, apacheRemove.LastIndexOf("\"c)) & "\bin\httpd.exe"
                 myStartInfo.Arguments = " -k uninstall"
                 myProcess = System.Diagnostics.Process.Start(myStartInfo)
                 myProcess.WaitForExit()
@@ -1340,7 +1348,7 @@ Public Class LANTEBEXSetupMainScreen
                 ' Recursive delete; it throws if the folder is already gone, and then killProcs
                 ' below is skipped. If httpd.exe itself is missing, Process.Start throws first and
                 ' nothing in this block after it runs.
-                System.IO.Directory.Delete(DefaultInstallDir & "\Program Files (x86)\Apache Software Foundation\Apache2.2\", True)
+                System.IO.Directory.Delete(apacheRemove.Substring(0, apacheRemove.LastIndexOf("\"c)) & "\", True)
                 killProcs("ApacheMonitor")
             End If
         Catch ex As Exception
@@ -1371,14 +1379,17 @@ Public Class LANTEBEXSetupMainScreen
             Dim oGroup As DirectoryServices.DirectoryEntry
 
             ' Find the user and group among the children.
-            oUser = localDirectory.Children.Find("tracedata", "user")
+            ' Remove user and group if one exists.
+            Try
+                oUser = localDirectory.Children.Find("tracedata", "user")
+                If oUser.Name <> "" Then
+                    localDirectory.Children.Remove(oUser)
+                End If
+            Catch userEx As Exception
+
+            End Try
             oGroup = localDirectory.Children.Find("FENNOTIX Users", "group")
 
-            ' Remove user and group if one exists.
-
-            If oUser.Name <> "" Then
-                localDirectory.Children.Remove(oUser)
-            End If
             If oGroup.Name <> "" Then
                 localDirectory.Children.Remove(oGroup)
             End If
@@ -1441,5 +1452,18 @@ Public Class LANTEBEXSetupMainScreen
 
         End Try
         Return getRegistryValue
+    End Function
+
+    Private Function compareVersionText(ByVal a As String, ByVal b As String) As Integer
+        Dim aParts() As String = If(a, "").Split("."c)
+        Dim bParts() As String = If(b, "").Split("."c)
+        For i As Integer = 0 To Math.Max(aParts.Length, bParts.Length) - 1
+            Dim aVal As Double = If(i < aParts.Length, Val(aParts(i)), 0)
+            Dim bVal As Double = If(i < bParts.Length, Val(bParts(i)), 0)
+            If aVal <> bVal Then
+                Return aVal.CompareTo(bVal)
+            End If
+        Next
+        Return 0
     End Function
 End Class
