@@ -109,7 +109,7 @@ Public Class clsFiles
         c_Count += 1
     End Sub
     Function GetFileNames() As String()
-        Dim fnames(c_Files.Count) As String
+        Dim fnames(c_Files.Count - 1) As String
         For i As Integer = 0 To c_Files.Count - 1
             fnames(i) = c_Files(i).ExtFileName
         Next
