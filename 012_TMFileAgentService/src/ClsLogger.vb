@@ -15,7 +15,7 @@ Public Class clsLogger
         c_Directory = System.IO.Path.GetDirectoryName(LogFileName)
         If Not File.Exists(LogFileName) Then
             Try
-                File.WriteAllText(LogFileName, "Log file started")
+                File.WriteAllText(LogFileName, "Log file started" & ControlChars.CrLf)
             Catch ex As Exception
                 log("Unable to create File Agent log file")
                 log(ex.ToString)
@@ -124,7 +124,7 @@ Public Class clsLogger
     ''' <summary>
     ''' The parameter FileName hides the field, so this rotates the given file while messages still
     ''' go to the field's log. Above 4000000 bytes the file is copied to AppName_yyyyMMddHHmmss.log
-    ''' and then deleted. A failed copy is ignored, and the file is still deleted.
+    ''' and then deleted. If the copy fails, the file is kept and not deleted.
     ''' </summary>
     Public Sub ArchiveLog(FileName As String)
 
@@ -161,6 +161,7 @@ Public Class clsLogger
             Try
                 System.IO.File.Copy(FileName, NewName)
             Catch
+                Exit Sub
             End Try
 
             'log need to be deleted aftewrward
