@@ -20,10 +20,13 @@ Public Class TMFileAgentService
 
     Protected Overrides Sub OnStop()
         Log("INFO -- Stopping Ixlaria File Agent service...")
-        Sites.StopAllSites()
-        ' Blocks until running site work finishes, so no refresh is cut off mid-run.
-        Sites.WaitforAllComplete()
         running = False
+        Timer1.Stop()
+        If Sites IsNot Nothing Then
+            Sites.StopAllSites()
+            ' Blocks until running site work finishes, so no refresh is cut off mid-run.
+            Sites.WaitforAllComplete()
+        End If
 
         If workerThread IsNot Nothing AndAlso workerThread.IsAlive Then
             workerThread.Join(2000) ' give the thread 2 seconds to stop
@@ -54,6 +57,7 @@ Public Class TMFileAgentService
 
         Catch ex As Exception
             Call Log("Ixlaria File Agent-> Worker exception: " + ex.Message())
+            Me.Stop()
         End Try
     End Sub
 
@@ -61,9 +65,12 @@ Public Class TMFileAgentService
         ' Stopping first keeps ticks from overlapping when a refresh takes longer than the
         ' 30-second interval.
         Timer1.Stop()
-        Sites.RefreshSites()
-        lg.ArchiveLog(AppPath + AppName + ".log")
-        Timer1.Start()
+        Try
+            Sites.RefreshSites()
+            lg.ArchiveLog(AppPath + AppName + ".log")
+        Finally
+            If running Then Timer1.Start()
+        End Try
     End Sub
 
 End Class
