@@ -32,7 +32,7 @@ Public Class clsStatusFiles
     Public Function GetFileNames() As String()
         Dim I As Integer
         Dim files() As String
-        ReDim files(c_Files.Count)
+        ReDim files(c_Files.Count - 1)
 
         For I = 0 To c_Files.Count - 1
             files(I) = c_Files(I).ExtFileName
