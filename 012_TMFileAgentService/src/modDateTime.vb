@@ -137,7 +137,7 @@ Partial Module modDateTime
             ' Pos lands just past the dash, so the 21 characters read below start with the
             ' four-digit year.
             Dim Pos As Integer = FN.IndexOf("-2") + 1
-            If Pos < 0 Or FN.Length <= 21 Then Return NullDate
+            If Pos < 1 Or FN.Length <= 21 Then Return NullDate
 
             ' Layout is yyyyMMdd, T, HHmmss, then a signed three-character hour count at 15 to 17.
             ' Fewer than 21 characters after Pos throws into the catch.
