@@ -148,6 +148,10 @@ Public Class clsCSVLogger
             Log("Can not write csv file=" & c_FileName & " will attempt to reopen the file")
             ' Reopening in append mode keeps the lines already written. If this second write also
             ' fails, the exception reaches the caller.
+            Try
+                c_Stream.Close()
+            Catch
+            End Try
             c_Stream = New IO.StreamWriter(c_FileName, True)
             c_Stream.WriteLine(s)
         End Try
