@@ -229,7 +229,7 @@ Public Class clsDataBaseMySQL
             ' Removes the comma left after the last key.
             line.Remove(line.Length - 1, 1)
             line.Append(")")
-            Execute(line.ToString, False)
+            If Execute(line.ToString, False) < 0 Then Return False
             Log("Created Table -> " & Table)
             Return True
         Catch ex As Exception
@@ -382,6 +382,7 @@ Public Class clsDataBaseMySQL
                     Else
                         If Not (c_st Is Nothing) Then c_st.Intermediate("Start execute for " & TableName & " TotalCnt=" & CStr(TotalCnt))
                         Dim res As Integer = Execute(line.ToString, False)
+                        If res < 0 Then TotalCnt -= cnt
                         If Not (c_st Is Nothing) Then c_st.Intermediate("Complete execute for " & TableName & " TotalCnt=" & CStr(TotalCnt))
                         '=make sure the we did not mis any
                         If cnt <> res Then
@@ -454,9 +455,8 @@ Public Class clsDataBaseMySQL
         For t = 0 To ctlArr.Length - 1
             Dim tmp = ctlArr(t)  '/ calling For Each bombs when you do an add on the fill
             Dim parts() As String = tmp.Split(","c)
-            ' This is a substring test on the comma-joined names, so "Id" counts as present when a
-            ' column "TrapId" exists.
-            If Not tmpStr.Contains(parts(0)) Then  ' Check that the column name exists
+            ' This looks for the whole name, between commas, in the comma-joined names.
+            If Not ("," & tmpStr).Contains("," & parts(0) & ",") Then  ' Check that the column name exists
                 If parts(1) = "D" Or parts(1) = "S" Then
                     NewFields &= "'',"
                 Else
@@ -486,6 +486,8 @@ Public Class clsDataBaseMySQL
                         If TP <> "double" Then AllOK = False
                     Case "I"         ' uint32
                         If TP <> "int(10) unsigned" Then AllOK = False
+                    Case "L"         ' bigint
+                        If Not (TP = "bigint" Or TP Like "bigint(*)") Then AllOK = False
                     Case "S"
                         ' Compares the varchar length as text with the length in the Control
                         ' entry.
@@ -495,7 +497,7 @@ Public Class clsDataBaseMySQL
                         AllOK = False
                 End Select
                 '=Check if Key Changed
-                If Keys.Contains(DBrow.Item("Field").ToString) Xor (DBrow.Item("Key").ToString <> "") Then  ' Xor is T/F or F/T not is F/F or T/T
+                If ("|" & Keys & "|").Contains("|" & DBrow.Item("Field").ToString & "|") Xor (DBrow.Item("Key").ToString <> "") Then  ' Xor is T/F or F/T not is F/F or T/T
                     AllOK = False
                 End If
 
