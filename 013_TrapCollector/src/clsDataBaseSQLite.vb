@@ -126,9 +126,10 @@ Public Class clsDataBaseSQLite
         '   >= 0 no of records done
 
         Try
-            Dim CmdSL As New SQLite.SQLiteCommand(SQL, ConnSL)
-            Dim Cnt As Integer = CmdSL.ExecuteNonQuery 'Execute the command.
-            Return Cnt      ' number of record touched
+            Using CmdSL As New SQLite.SQLiteCommand(SQL, ConnSL)
+                Dim Cnt As Integer = CmdSL.ExecuteNonQuery 'Execute the command.
+                Return Cnt      ' number of record touched
+            End Using
 
         Catch ex As Exception
             If IgnoreError Then
@@ -262,15 +263,16 @@ Public Class clsDataBaseSQLite
             SQLText.Remove(SQLText.Length - 2, 2)    ' remove the last comma
             SQLText.Append(")")  ' end the table create
             Execute(SQLText.ToString)       ' and create the table
+            If Not TablePresent(Table) Then Return False
 
 
             FldKeys = Split(Key, "|")
             ' now deal with any keys
             For Each FldIdxString In FldKeys
                 Dim SQLIndex As String
-                ' For example, Key "Name|Qty" gives indexes Name_idx and Qty_idx on the matching
-                ' columns.
-                SQLIndex = FormSQL("CREATE INDEX IF NOT EXISTS [%v] ON [%v] ([%v]) ", FldIdxString & "_idx", Table, FldIdxString)
+                ' For example, Key "Name|Qty" on table T gives indexes T_Name_idx and T_Qty_idx on
+                ' the matching columns.
+                SQLIndex = FormSQL("CREATE INDEX IF NOT EXISTS [%v] ON [%v] ([%v]) ", Table & "_" & FldIdxString & "_idx", Table, FldIdxString)
                 ' No separate index is made for the A column, because INTEGER PRIMARY KEY is
                 ' already the row key. An empty Key with no A column also skips here, since both
                 ' sides are "".
@@ -354,7 +356,6 @@ Public Class clsDataBaseSQLite
             CB = New SQLite.SQLiteCommandBuilder(DA)    ' create Builder for Command statements
             ' Update only writes rows whose RowState is Added, Modified or Deleted.
             cnt = DA.Update(DT)        ' update the whole table returns a count of recs done 
-            cnt = DT.Rows.Count         ' count how many recs in datatable to be copied
             Return cnt
 
 
@@ -440,7 +441,7 @@ Public Class clsDataBaseSQLite
 
             ' String.Contains is case-sensitive and tests against the comma-joined list built
             ' above.
-            If Not ColNames.Contains(NewName(0)) Then       ' is it there
+            If Not ("," & ColNames).Contains("," & NewName(0) & ",") Then       ' is it there
                 If NewName(1) = "D" Or NewName(1) = "S" Then         ' Date or String are the same values
                     ' A missing column adds a literal in its place. It is '' for D and S, and 0
                     ' for A, I, F and T. This lets NewFields work as a select list that fills new
