@@ -163,9 +163,9 @@ Public Class clsOptions
         SaveSetting(AppName, Section, "LastProfile", "Startup")
         c_ActiveProfile = "Startup"
 
-        ' Updated=True reloads the controls from the profile shown in the combo, which must
+        ' Updated=False reloads the controls from LastProfile, now Startup; the combo must
         ' already exist from the form setup.
-        GetOptions(c_Control, True)
+        GetOptions(c_Control, False)
 
     End Sub
 
@@ -269,7 +269,7 @@ Public Class clsOptions
                 tb.Text = AppPath
             End If
         End If
-        x = Nothing
+        x.Dispose()
     End Sub
     Private Sub btnControl_Click(ByVal Sender As Object, ByVal e As System.EventArgs)
         Dim c, Err As String
@@ -458,6 +458,7 @@ Public Class clsOptions
         Dim c As Control
         Dim xc, cx As String
         c_ActiveProfile = c_Profile.Text
+        c_ActiveProfile = c_Profile.Text
         For Each ctlx As String In Ctl.Split("|")
             Dim x() As String = ctlx.Split(",")
             c = GetControl(x(1))
@@ -515,9 +516,9 @@ Public Class clsOptions
                 Case "Text", "Number", "TextBrowse"  'Direct
                     c.Text = GetSetting(AppName, Section, x(1), "")
                 Case "Combo"
-                    ' On a profile switch the combos, including the profile list, are left as they
-                    ' are; only text boxes and checkboxes are reloaded for the selected profile.
-                    If Updated Then Continue For  'Don't update profiles since might delete one currently
+                    ' On a profile switch the profile list is left as it is; the other controls
+                    ' are reloaded for the selected profile.
+                    If Updated And x(1).Equals("Profile") Then Continue For  'Don't update profiles since might delete one currently
                     If x(1).Equals("Profile") Then
                         c_Profile = c
                         c_Profile.Items.Clear()
@@ -525,6 +526,7 @@ Public Class clsOptions
                             c_Profile.Items.Add(v)
                         Next
                         c_Profile.Text = tProfile
+                        RemoveHandler c_Profile.SelectedIndexChanged, AddressOf ProfileChanged
                         AddHandler c_Profile.SelectedIndexChanged, AddressOf ProfileChanged
 
                     Else
