@@ -71,8 +71,12 @@ Public Class clsPhonesTrace
         Log("Make cap file from Phone Trace for file -> " & FileName)
         Dim cap As clsCAPLogger = New clsCAPLogger(PhoneDataDir & "/Phone.cap", True)
 
-        Dim i As Integer = MakePhoneCap(FileName, cap)
-        cap.Close()
+        Dim i As Integer
+        Try
+            i = MakePhoneCap(FileName, cap)
+        Finally
+            cap.Close()
+        End Try
         Log("Generated " & i & " cap records and put result in file -> " & PhoneDataDir & "/Phone.cap")
     End Sub
 
@@ -282,6 +286,10 @@ Public Class clsPhonesTrace
                 ' On a write failure a new log is opened and the line is written there; that line
                 ' is not flushed here.
                 Log(ex.Message)
+                Try
+                    c_Stream.Close()
+                Catch
+                End Try
                 TraceFile = GetNextFileName(".txt")
                 c_Stream = New StreamWriter(TraceFile, True)
                 Log("Create new tracefile opened" & TraceFile)
