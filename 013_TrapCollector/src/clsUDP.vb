@@ -77,11 +77,10 @@ Public Class clsUDP
     Public Sub ReStartLink()
         Log("Will try to restart the link for " & m_Name)
         Close()
+        UpdateStatus(Status.Waiting)
         Me.SetupforReceiving()
         ' Waiting is shown until the new listener sets Connected itself.
-        If Not m_Thread Is Nothing Then
-            UpdateStatus(Status.Waiting)
-        Else
+        If m_Thread Is Nothing Then
             UpdateStatus(Status.Inactive)
         End If
 
@@ -92,7 +91,7 @@ Public Class clsUDP
         ' No thread, or a thread that already ended, counts as stopped.
         If m_Thread Is Nothing Then Return True
         If Not m_Thread.IsAlive Then Return True
-        ' The listener sees this flag only between batches, so the stop takes up to one batch
+        ' The listener sees this flag between datagrams, so the stop takes up to one datagram
         ' plus 1 ms.
         SyncLock m_Lock
             m_Halt = True
@@ -120,7 +119,7 @@ Public Class clsUDP
             Try
                 m_Client = New UdpClient(m_RecvEP)
             Catch ex As Exception
-                Log("Got error trying to set up Receiver Client for ip=" & m_RecvEP.ToString & " err=" & ex.Message)
+                Log("Got error trying to set up Receiver Client for ip=" & Convert.ToString(m_RecvEP) & " err=" & ex.Message)
                 m_Thread = Nothing
                 Return m_Thread
             End Try
@@ -130,12 +129,17 @@ Public Class clsUDP
                 .ReceiveBufferSize = 512000
                 .SendBufferSize = 512000
             End With
+            ' Clearing m_Halt before the thread starts lets a link restarted after Close run
+            ' instead of stopping at once.
+            SyncLock m_Lock
+                m_Halt = False
+            End SyncLock
             ' Start a thread to read data from the server
             m_Thread = New Thread(AddressOf Me.UDPListener)
             m_Thread.Start()
             Return m_Thread
         Catch ex As Exception
-            Log("Unable to Setup for Receiving ip=" & m_RecvEP.ToString & " err=" & ex.Message)
+            Log("Unable to Setup for Receiving ip=" & Convert.ToString(m_RecvEP) & " err=" & ex.Message)
             m_Thread = Nothing
         End Try
         Return m_Thread
@@ -146,11 +150,6 @@ Public Class clsUDP
         Dim Halt As Boolean
         Dim Recv As Byte()
 
-        ' Clearing m_Halt here lets a link restarted after Close run instead of stopping at
-        ' once.
-        SyncLock m_Lock
-            m_Halt = False
-        End SyncLock
         m_Active = True
 
         Do
@@ -161,7 +160,7 @@ Public Class clsUDP
                 Do
                     ' Available is checked before Receive so the loop never blocks and can see
                     ' m_Halt between batches.
-                    While m_Client.Available > 0
+                    While m_Client.Available > 0 AndAlso Not m_Halt
                         ' Receive, dispatch and counting run under m_Lock, so Close's halt
                         ' request waits for the current datagram to finish.
                         SyncLock m_Lock
@@ -204,9 +203,9 @@ Public Class clsUDP
         Dim LD As New ListDictionary
         With LD
             .Add("Active", m_Active.ToString)
-            .Add("IP", m_RecvEP.Address.ToString)
-            .Add("Recv Port", m_RecvEP.Port.ToString)
-            .Add("Send Port", m_SendEP.Port.ToString)
+            .Add("IP", Convert.ToString(m_Address))
+            .Add("Recv Port", If(m_RecvEP Is Nothing, "", m_RecvEP.Port.ToString))
+            .Add("Send Port", If(m_SendEP Is Nothing, "", m_SendEP.Port.ToString))
             .Add("Recv Count", m_RecvMsgCount.ToString)
             .Add("Send Count", m_SendMsgCount.ToString)
             ' Passing the current status changes nothing; it repaints the cell and returns the
