@@ -17,6 +17,7 @@ Public Class clsUDPs
     End Sub
 
     Public Sub Close()
+        Dim stillOpen As New List(Of clsUDP)
 
 
         ' Asks each attached m_SIPP process to close its main window before the connection closes.
@@ -29,10 +30,11 @@ Public Class clsUDPs
                 End Try
                 My.Application.DoEvents()
             End If
-            u.Close()
+            If Not u.Close() Then stillOpen.Add(u)
         Next
-        ' The list is emptied after closing, so later calls see no connections.
+        ' Closed connections leave the list; any that failed to close stay listed so a later Close can try again.
         UDPs.Clear()
+        UDPs.AddRange(stillOpen)
     End Sub
 
     Public Function GetUDP() As clsUDP
