@@ -36,8 +36,8 @@ Public Class frmMain
                         "Prgram will not start"
                 MessageBox.Show(Msg, "Only One Instance Allowed -- This instance will stop", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Me.Close()
+                Exit Sub
             End If
-            Log("Start Trap Collector Version=" + Version() + " will use directory " + PhoneDataDir + " to save the results Options=" + Command())
 
             Me.Text = "Trap Collector Ver=" + Version() + "   App Name=" + AppName
             RestoreFormParms(Me, "")
@@ -88,6 +88,7 @@ Public Class frmMain
 
             PhoneDataDir = GetLocalDrive(PhoneDataDir)
             MakeAndCheck(PhoneDataDir)
+            Log("Start Trap Collector Version=" + Version() + " will use directory " + PhoneDataDir + " to save the results Options=" + Command())
 
             tslblStatus.Visible = False
 
@@ -329,6 +330,7 @@ Public Class frmMain
     e As EventArgs) Handles mnuTracetoCAP.Click
         Dim cnt As Integer
         Dim Tfn As String = OpenSingleFileDialog("Phone", "log files (*.txt)|*.txt|All files (*.*)|*.*")
+        If Tfn = "" Then Exit Sub
         Dim CAPFn As String = AppPath + "/phone.cap"
 
         ' The old phone.cap is deleted first so the output holds only this conversion.
