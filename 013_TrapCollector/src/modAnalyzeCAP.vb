@@ -93,7 +93,7 @@ Module modAnalyzeCAP
         m1 = ar(Start + 1) * &H100 + ar(Start + 0)
         CC = (ni * &H100L * &H100L + m1)
         If CC > &H7FFFFFFF Then
-            Return CInt(CC - &H7FFFFFFFL)
+            Return CInt(CC - &H100000000L)
 
         End If
         Return CC
@@ -122,7 +122,7 @@ Module modAnalyzeCAP
     End Function
     Public Function BytetoLng(ByVal b() As Byte, ByVal Start As Integer, ByVal Len As Integer) As Long
         Dim l As Long = 0
-        For i As Integer = Start To Start + Len
+        For i As Integer = Start To Start + Len - 1
             If b(i) >= Asc("0") And b(i) < Asc("9") + 1 Then
                 l = l * 10 + (b(i) - Asc("0"))
             Else
@@ -198,7 +198,7 @@ Module modAnalyzeCAP
         If i.Length = 4 Then
             Dim b As Byte
             For Each b In i
-                l += CLng(l * 256 + CLng(b))
+                l = CLng(l * 256 + CLng(b))
             Next
         Else
             Dim b As Byte
