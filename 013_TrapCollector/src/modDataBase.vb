@@ -49,7 +49,7 @@ Module modDataBase
             NumInserted += 1
             If NumInserted >= Count Then Exit For
         Next dr
-        sb.Remove(sb.Length - 1, 1)
+        If NumInserted Then sb.Remove(sb.Length - 1, 1)
         sb.Append(")")
         Return sb.ToString
     End Function
@@ -60,7 +60,7 @@ Module modDataBase
         For Each i In Integers
             sb.Append(i.ToString & ",")
         Next
-        sb.Remove(sb.Length - 1, 1)
+        If Integers.Count Then sb.Remove(sb.Length - 1, 1)
         sb.Append(")")
         Return sb.ToString
     End Function
@@ -71,7 +71,7 @@ Module modDataBase
         For Each s In Strings
             sb.Append("'" & s & "',")
         Next
-        sb.Remove(sb.Length - 1, 1)
+        If Strings.Count Then sb.Remove(sb.Length - 1, 1)
         sb.Append(")")
         Return sb.ToString
 
@@ -229,7 +229,7 @@ Module modDataBase
             Log("Error -- Unable to Delete Table->" & Name)
             Return False
         End If
-        If DB.Execute(FormSQL("RENAME TABLE %tTemp TO %t%", Name)) < -1 Then
+        If DB.Execute(FormSQL("ALTER TABLE %tTemp RENAME TO %t%", Name)) < -1 Then
             Log("Error -- Unable to Rename Temp to " & Name)
             Return False
         End If
@@ -247,7 +247,7 @@ Module modDataBase
             If dc.DataType Is GetType(Date) Then
                 SQL2 &= "'" & Format(Row(dc.ColumnName), DBTimeFormat) & "', "
             Else
-                SQL2 &= "'" & Row(dc.ColumnName).ToString & "', "
+                SQL2 &= "'" & Row(dc.ColumnName).ToString.Replace("'", "''") & "', "
             End If
         Next
         SQL1 = RemoveLast(SQL, 2) & RemoveLast(SQL2, 2) & ")"
