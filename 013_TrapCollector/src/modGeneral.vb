@@ -270,7 +270,7 @@ Module modGeneral
         Dim result As String = ControlChars.NewLine
         If s.Length = 0 Then Return "No Data"
         For i As Integer = 1 To s.Length Step 16
-            If i + 16 < s.Length Then
+            If i + 16 <= s.Length Then
                 result = result & Right("0000" & Hex(i - 1), 4) & ": " & Dump(Mid(s, i, 16)) & ControlChars.NewLine
             Else
                 result = result & Right("0000" & Hex(i - 1), 4) & ": " & Dump(Mid(s, i), True) & ControlChars.NewLine
@@ -383,7 +383,7 @@ Module modGeneral
             If CStr(C) >= "0" And CStr(C) <= "9" Then
                 HextoLong = HextoLong * 16 + Val(C)
             ElseIf CStr(C) >= "A" And CStr(C) <= "F" Then
-                HextoLong = HextoLong * 16 + Asc(C) - Asc("A") + 10
+                HextoLong = HextoLong * 16 + Asc(Char.ToUpperInvariant(C)) - Asc("A") + 10
             ElseIf CStr(C) >= "a" And CStr(C) <= "f" Then
                 HextoLong = HextoLong * 16 + Asc(C) - Asc("a") + 10
             End If
@@ -485,7 +485,7 @@ Module modGeneral
         Dim ht As New Hashtable
         For Each row As DataRow In dt.Rows
             For Each col As DataColumn In dt.Columns
-                ht.Add(row(0), col.ColumnName)
+                ht.Add(col.ColumnName, row(col))
             Next
             Exit For
         Next
@@ -630,6 +630,7 @@ Module modGeneral
         For Each col As DataGridViewColumn In dg.Columns
             k.SetValue(col.Name, col.Width)
         Next
+        k.Close()
     End Sub
 
     Public Sub SetGridParms(ByVal dg As DataGridView)
@@ -638,6 +639,7 @@ Module modGeneral
             ' Columns never saved get 200. CreateSubKey also creates the key on a first read.
             col.Width = CInt(k.GetValue(col.Name, 200))
         Next
+        k.Close()
     End Sub
 
     ''' <summary>
@@ -791,12 +793,12 @@ Module modGeneral
         Dim sb As New Text.StringBuilder
         If AddQuotes Then sb.Append("""")
         For Each C As Char In s.ToCharArray
-            Select Case C
-                Case " " To "~"
+            Select Case AscW(C)
+                Case 32 To 126
                     If C = "," Then C = ";"
                     If C = """" Then C = "'"
                     sb.Append(C)
-                Case vbLf
+                Case 10
                     If Not IncludeLineFeed Then
                         sb.Append(" | ")
                     Else
@@ -1379,8 +1381,8 @@ Module modGeneral
     ''' </summary>
     Public Function DeCompressgz(ByVal FileName As String) As Byte()
         Try
-            Dim originalFileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.Read)
-            Dim decompressionStream As New IO.Compression.GZipStream(originalFileStream, IO.Compression.CompressionMode.Decompress)
+            Using originalFileStream As New FileStream(FileName, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Using decompressionStream As New IO.Compression.GZipStream(originalFileStream, IO.Compression.CompressionMode.Decompress)
             Dim Ms As New MemoryStream(35000000)
             Dim Length As Integer = 0
             Length = ReadAllBytesToStream(decompressionStream, Ms)
@@ -1389,6 +1391,8 @@ Module modGeneral
             decompressionStream.Close()
             Ms.Close()
             Return ar
+            End Using
+            End Using
         Catch e As Exception
             Log("Deflategz", e)
             Return New Byte() {0}
@@ -1527,7 +1531,7 @@ Module modGeneral
     ''' </summary>
     Public Sub SplitFile(ByVal FileName As String, ByVal Maxlines As Integer)
         Log("Split File Name=" & FileName & " into 20 Meg files")
-        File.OpenRead(FileName)
+        File.OpenRead(FileName).Close()
         If Not File.Exists(FileName) Then
             Log("File Not Found -- Exit")
             Exit Sub
@@ -1546,6 +1550,7 @@ Module modGeneral
                 KillFile(FileN)
                 FileNum += 1
                 Log("Read " & Maxlines & " Lines=" & Cnt & " Total Bytes=" & Tot & "File=" & FileN)
+                If sr.EndOfStream Then sa.Add(str)
                 Dim s As String = Join(sa.ToArray, vbCrLf)
                 System.IO.File.WriteAllText(FileN, s)
                 sa.Clear()
@@ -1554,6 +1559,7 @@ Module modGeneral
             End If
             sa.Add(str)
         Loop While Not sr.EndOfStream
+        sr.Close()
     End Sub
 
 
@@ -1613,7 +1619,7 @@ Module modGeneral
     End Function
 
     ''' <summary>
-    ''' Duplicates are found between adjacent rows of the view sorted by the first column. Each
+    ''' Duplicates are found between adjacent rows of the view sorted by that column. Each
     ''' repeated value is added once, and fewer than two rows give an empty list.
     ''' </summary>
     Public Function DuplicatestoList(ByVal dt As DataTable, ByVal Column As Integer) As List(Of String)
@@ -1623,7 +1629,7 @@ Module modGeneral
         Dim le As String = ""
         Dim cell As String
         Dim s As String
-        s = dt.Columns(0).ColumnName
+        s = dt.Columns(Column).ColumnName
         dt.DefaultView.Sort = s & " Asc"
         For i As Integer = 0 To dt.Rows.Count - 1
             cell = dt.DefaultView.Item(i).Item(Column).ToString
@@ -1947,6 +1953,7 @@ Module modGeneral
             Return -1
         Else
             ' Virtual size of the process, not its working set.
+            ProcessInfo.Refresh()
             Return ProcessInfo.VirtualMemorySize64
         End If
     End Function
