@@ -505,8 +505,7 @@ Public Class clsGetFileBackGround
     End Sub
     ''' <summary>
     ''' Blocks until the read thread ends. Requires an earlier StartRead, because c_th is used
-    ''' without a null check. Length is 0 when every attempt failed, while the returned array may
-    ''' still hold an earlier file's bytes.
+    ''' without a null check. When every attempt failed, Length is 0 and the returned array is empty.
     ''' </summary>
     Public Function GetResult(ByRef Length As Integer) As Byte()
         Do
@@ -524,6 +523,7 @@ Public Class clsGetFileBackGround
             c_Res = File.ReadAllBytes(c_FileName)
             c_Length = c_Res.Length
         Catch ex As Exception
+            c_Res = New Byte() {}
             Log("clsGetFileBackGround.ReadFileThread Failed file=" & c_FileName & " len=" & CStr(c_Length))
         End Try
     End Sub
@@ -533,6 +533,7 @@ Public Class clsGetFileBackGround
     ''' file; earlier ones wait like other errors.
     ''' </summary>
     Private Sub ReadFileDecompress()
+        c_Res = New Byte() {}
         For i = 1 To 10
             Try
                 c_Length = 0
