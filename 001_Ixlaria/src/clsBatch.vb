@@ -633,6 +633,7 @@ Public Class clsBatch
                 Next
             End If
             For Each DisabledColumn As String In .DisplayHides
+                If DisabledColumn.Equals("") Then Continue For
                 If Not DG.Columns.Contains(DisabledColumn) Then
                     Dim Str As String = ""
                     For Each col As DataGridViewColumn In DG.Columns
@@ -1169,9 +1170,8 @@ Public Class clsBatch
                     End If
                 Next
                 If RAMDriveUsage Then
-                    ' If the file already set ramdriveusage, Add throws. The outer Catch logs it
-                    ' and the options already read stay in place.
-                    c_dct.Add("RAMDriveUsage".ToLower, RAMDriveUsage.ToString)
+                    ' Overrides a ramdriveusage value read from the file.
+                    c_dct("RAMDriveUsage".ToLower) = RAMDriveUsage.ToString
                 End If
 
             Catch ex As Exception
@@ -1269,13 +1269,12 @@ Public Class clsBatch
 
         End Function
         ''' <summary>
-        ''' The name needs an underscore past its first character, otherwise the backward search
-        ''' gets a negative start or count and throws. With only one underscore the whole string is
-        ''' returned.
+        ''' Returns the text after the second-to-last underscore. With fewer than two underscores
+        ''' the whole string is returned.
         ''' </summary>
         Function GetSortString(s As String) As String
             Dim i As Integer = s.LastIndexOf("_"c)
-            i = s.LastIndexOf("_"c, i - 1, i - 1)
+            i = If(i > 0, s.LastIndexOf("_"c, i - 1, i), -1)
             Return s.Substring(i + 1)
 
         End Function
