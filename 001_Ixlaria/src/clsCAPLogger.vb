@@ -84,6 +84,7 @@ Public Class clsCAPLogger
 
 
         Dim bar() As Byte = FormCapElement(ar, 0, ar.Length, Numsec, USec, Type, EP_A, EP_B, Transaction)
+        If bar Is Nothing Then Exit Sub
         c_LastPostionWritten = c_BinStream.Position
         c_BinStream.Write(bar, 0, bar.Length)
         c_Cnt += 1
@@ -124,6 +125,7 @@ Public Class clsCAPLogger
     Public Sub WriteTPKTCapElement(ByVal ar() As Byte, ByVal Start As Integer, ByVal Length As Integer, ByVal Numsec As Integer, ByVal USec As Integer, ByVal a_ep As Net.IPEndPoint, ByVal b_ep As Net.IPEndPoint)
         Try
             Dim bar() As Byte = FormCapElement(ar, Start, Length, Numsec, USec, PktType.TPKT, a_ep, b_ep)
+            If bar Is Nothing Then Exit Sub
 
             c_LastPostionWritten = c_BinStream.Position
             c_BinStream.Write(bar, 0, bar.Length)
@@ -177,10 +179,11 @@ Public Class clsCAPLogger
             ' the frame size after this 16-byte header. ReadandMakeCAP rejects records where the
             ' two lengths differ.
             BuildAr(res, 0, "G G G G", NumSec, Usec, datalen + 14, datalen + 14) 'header time
-            ' Fixed 14-byte link header, identical for every record.
+            ' Fixed 14-byte link header; only the ethernet type of IPv6 records differs.
             BuildAr(res, 16, "0001 307b ea00 0015 c500 c0a1 0800") 'mac address
             If ipv6 Then
-                BuildAr(res, headerofs + ipofs, "60 00 00 00 I S 10 V V", datalen, ipprotocol, srcEP, destEP)
+                BuildAr(res, headerofs + 12, "86dd")
+                BuildAr(res, headerofs + ipofs, "60 00 00 00 I S 10 V V", datalen - iphdrlen, ipprotocol, srcEP, destEP)
             Else
                 ' The checksum field stays 0000 so the sum over the 20 bytes is right; CheckSumAR
                 ' then writes it at byte 10 of the IP header.
@@ -255,7 +258,7 @@ Public Class clsCAPLogger
             Dim ar2(15) As Byte
             BuildAr(ar2, 0, "G G G G", 0, 0, 0, 0)
 
-            Return ar  'bad error just send something
+            Return Nothing
         End Try
     End Function
 
@@ -284,6 +287,7 @@ Public Class clsCAPLogger
             ' record would remain after it.
             If ar.Length < prevlen Then
                 Log("AppendMoretoLastSIPMessage Previous Len=" & prevlen & " last len=" & ar.Length)
+                c_BinStream.Position = c_LastPostionWritten + prevlen
                 Exit Sub
             End If
             c_BinStream.Read(ar, 0, prevlen)
@@ -603,6 +607,8 @@ Public Class clsCAPLogger
                             Dim l As Integer = FindStr(ar, StartofContents, pktlen, b_sip20)
                             If l > 0 Then 'try and filter sip packets
                                 If ar(StartofContents) = 0 And ar(StartofContents + 1) = 0 Then
+                                    StartofContents = StartLine + 16 + iplen
+                                    If StartofContents >= datalen Then Exit Do
                                     Continue Do
                                 Else
 
