@@ -651,7 +651,7 @@ Public Class clsDataBaseSQLite
 
             ' A missing field gets a placeholder, '' for date and string codes, 0 for all others,
             ' and marks the table invalid.
-            If CurFields.Contains(Field(0)) = False Then
+            If ("," & CurFields).Contains("," & QuoteColumnName(Field(0)) & ",") = False Then
                 If Field(1) = "D" Or Field(1) = "S" Then
                     NewFields = NewFields & "'',"
                 Else
