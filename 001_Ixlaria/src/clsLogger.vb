@@ -227,7 +227,7 @@ Public Class clsLogger
             End If
             l += a + ", "
         Next
-        lg.log(l)
+        log(l)
     End Sub
 
     Sub LogDebug(ByVal s As String)
