@@ -246,11 +246,10 @@ Public Class clsMGCP
             If Tx.StartSec = 0 Then Tx.StartSec = NumSec
             Tx.LastSec = NumSec
             If Tx.Usec = 0 Then Tx.Usec = Usec
-            ' The test is a substring match, so an ID contained in one already listed (e.g. 1
-            ' after 12) is not appended.
+            ' An ID is appended unless the list already holds it as a whole entry between commas.
             If Tx.FileIDs Is Nothing Then
                 Tx.FileIDs = FileID
-            ElseIf InStr(Tx.FileIDs, FileID) <= 0 Then
+            ElseIf InStr("," & Tx.FileIDs & ",", "," & FileID & ",") <= 0 Then
                 Tx.FileIDs = Tx.FileIDs & "," & FileID
             End If
 
