@@ -362,7 +362,7 @@ Public Class clsSIPCalls
 		For Each C As ValidCase In c_CallCases
 			' A case is "V" when its coded form appears in c_ValidCasesString between commas, as
 			' in ",ABC,".
-			IsValid = CStr(IIf(InStr(c_ValidCasesString, "," & C.Coded & ",") > 0, "V", "NV"))
+			IsValid = CStr(IIf(InStr("," & c_ValidCasesString, "," & C.Coded & ",") > 0, "V", "NV"))
 			dt.Rows.Add(Cnt, c_Codes.CodestoPrintableShort(C.Coded), C.Value, C.Count, IsValid, GetDisposition(C.Coded))
 			Cnt = Cnt + 1
 		Next
