@@ -366,9 +366,9 @@ Sub writeQueueFile(batchoptions As clsBatch.clsBatchOptions, fn As String, devic
     ' through Wow6432Node, where a 32-bit process is redirected on its own. A missing value
     ' falls back to C:\LANTEBEX.
     If Environment.GetEnvironmentVariable("PROCESSOR_ARCHITECTURE") = "AMD64" Then
-        filepath = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\FENNOTIX\Settings", "ConfigPath", "C:\LANTEBEX").ToString
+        filepath = If(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Wow6432Node\FENNOTIX\Settings", "ConfigPath", "C:\LANTEBEX"), "C:\LANTEBEX").ToString
     Else
-        filepath = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings", "ConfigPath", "C:\LANTEBEX").ToString
+        filepath = If(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\FENNOTIX\Settings", "ConfigPath", "C:\LANTEBEX"), "C:\LANTEBEX").ToString
     End If
 
     'VqmBatch_vqmpre_all-entries_2015-09-25.vqm
