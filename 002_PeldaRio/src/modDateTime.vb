@@ -110,7 +110,7 @@ Module modDateTime
             ' characters taken are yyyyMMddTHHmmss followed by the signed offset, e.g.
             ' "20060214T153233-0500." gives 15:32:33 and Hr = -5.
             i = FN.IndexOf("-2") + 1
-            If i < 0 Or FN.Length <= 21 Then Return NullDate
+            If i < 1 Or FN.Length <= 21 Then Return NullDate
             s = FN.Substring(i, 21)
             If Not s.Substring(8, 1).ToLower.Equals("t") Then Return NullDate
             Dim d As DateTime = New DateTime(s.Substring(0, 4), s.Substring(4, 2), s.Substring(6, 2), s.Substring(9, 2), s.Substring(11, 2), s.Substring(13, 2))
