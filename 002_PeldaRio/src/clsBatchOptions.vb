@@ -32,6 +32,7 @@ Friend Class clsBatchOptions
 	Public Function AllOpts() As String
 		Dim s As String = ""
 		For Each key As String In c_dct.Keys
+			If key = "password" Then Continue For
 			s += key & "=" & c_dct(key).ToString & ", "
 		Next
 		Return s
