@@ -320,8 +320,8 @@ EndOfRoutine:
 					Log("Bad Date in File " + FileName)
 					Continue For
 				End If
-				' Today mode deletes only files dated exactly on DeleteDate.
-				If (DeleteToday And FileDate = DeleteDate) Or (DeleteToday = False And FileDate < DeleteDate) Then
+				' Today mode deletes only files dated on the day of DeleteDate, at any time.
+				If (DeleteToday And FileDate.Date = DeleteDate) Or (DeleteToday = False And FileDate < DeleteDate) Then
 					Try
 						Kill(FileName)
 						lg.LogDebug("Will delete file " + FileName)
