@@ -50,9 +50,9 @@ Friend Class clsCodes
             ' Both chars are compared as strings with ordinal rules, so the match is exact.
             If String.Equals(MsgType.Code, Code, StringComparison.Ordinal) Then
                 If Asc(Code) > 127 Then
-                    ' Codes above 127 print as "." plus the first three letters of the type, so
-                    ' types need at least three characters.
-                    Return "." & MsgType.Type.Substring(0, 3)
+                    ' Codes above 127 print as "." plus the first three letters of the type, or
+                    ' all of a shorter one.
+                    Return "." & Left(MsgType.Type, 3)
                 Else
                     Return Code
                 End If
@@ -68,7 +68,7 @@ Friend Class clsCodes
         For Each MsgType As MsgType In MsgTypes
             If String.Equals(MsgType.Code, Code, StringComparison.Ordinal) Then
                 If Asc(Code) > 127 Then
-                    Return "." & MsgType.Type.Substring(0, 3)
+                    Return "." & Left(MsgType.Type, 3)
                 Else
                     Return MsgType.Type
                 End If
@@ -194,8 +194,8 @@ Friend Class clsCodes
         End If
         With mt
             .Type = Type
-            ' A type shorter than three characters throws here.
-            IsNumeric(Type.Substring(0, 3))
+            ' Only a type of three or more characters has its first three tested.
+            If Type.Length >= 3 Then IsNumeric(Type.Substring(0, 3))
             ' Sequence is "A".."Z", then "a".."z", then 128 onward. After "Z" (90) the next code
             ' is 97, and after "z" (122) it is 128.
             If LastCode = 122 Then
