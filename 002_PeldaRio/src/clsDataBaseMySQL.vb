@@ -526,7 +526,7 @@ Implements modDataBase.DataBase
             Dim itm() As String
             itm = S.Split(",")
 
-            If ColNames.Contains(itm(0)) = False Then
+            If ("," & ColNames).Contains("," & itm(0) & ",") = False Then
                 If itm(1) = "D" Or itm(1) = "S" Then
                     NewFields = NewFields & "'',"
                 Else
@@ -576,7 +576,7 @@ Implements modDataBase.DataBase
                             GoodTable = False
                     End Select
 
-                    If Keys.Contains(.Item("Field").ToString) Xor (.Item("Key").ToString <> "") Then
+                    If ("|" & Keys & "|").Contains("|" & .Item("Field").ToString & "|") Xor (.Item("Key").ToString <> "") Then
                         GoodTable = False
                     End If
 
