@@ -83,12 +83,12 @@ Public Class clsDataBaseSQLite
             ' The existing connection is closed before its connection string is replaced, because
             ' the string cannot be changed while the connection is open.
             If c_isDataBaseOpen Then ConnSL.Close()
-            ' The connection object is created once and reused. The missing-file seeding below
-            ' runs only on that first creation, so a later reopen on a different missing file
-            ' skips it.
+            ' The connection object is created once and reused. The missing-file check below
+            ' runs on every open.
             If ConnSL Is Nothing Then
                 ConnSL = New SQLiteConnection
                 ConnSL.ConnectionString = ConnStr
+            End If
 
                 If Not File.Exists(FullPath) Then
 
@@ -125,7 +125,6 @@ Public Class clsDataBaseSQLite
                 End If
 
 
-            End If
             ConnSL.ConnectionString = ConnStr
             ConnSL.Open()
             c_isDataBaseOpen = True
