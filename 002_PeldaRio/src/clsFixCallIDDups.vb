@@ -176,6 +176,7 @@ Public Class clsFixCallIDDups
         Dim startPos As Integer = 0
         Dim InStr As String
         Dim t As Double
+        Dim done As New List(Of Integer)
         Try
             If c_DuplicateIndexes.Count = 0 Then Return 0
 
@@ -256,20 +257,25 @@ Public Class clsFixCallIDDups
                 DB.BeginTransaction()
                 NumRows = DB.DTtoDB(dt)
                 DB.EndTransaction()
+                For Each r In dt.Rows
+                    done.Add(CInt(r(0)))
+                Next
                 t = (Now - SaveStart).TotalSeconds
                 Log("PostBatchFixCallIDDups for " & Batch.bt_Name & " with " & CStr(NumTot) & " of " & CStr(c_Dups.Count) & _
                     " records processing time=" & CStr((Now - DBStart).TotalSeconds - t) & " dbtime=" & CStr(t) & _
                     " dt.count=" & CStr(dt.Rows.Count))
                 If NumTot = 0 Or NumRows = 0 Or startPos < 2500 Then Exit Do
             Loop
-            ' The lists are cleared only on success. On an exception -1 is returned and the lists
-            ' are kept.
+            ' The lists are cleared only on success. On an exception -1 is returned, the entries
+            ' of committed passes are dropped and the rest are kept.
             c_Dups.Clear()
             c_DuplicateIndexes.Clear()
             pt.Finished("Hashed " & CStr(c_ht.Count) & " CallID's for " & Batch.bt_Name)
             Return NumTot
         Catch ex As Exception
             Log("FixCallIDDups", ex, "")
+            c_Dups.RemoveAll(Function(d) done.Contains(d.Idx))
+            c_DuplicateIndexes.RemoveAll(Function(x) done.Contains(x))
             Return -1
         End Try
     End Function
