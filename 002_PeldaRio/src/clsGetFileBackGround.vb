@@ -90,7 +90,7 @@ Public Class clsGetFileBackGround
                 ElseIf ex.Message.Contains("Unable to Allocate Memory") And i > 5 Then
                     ' After more than five allocation failures, a shutdown-<AppName>.txt file is
                     ' created in AppPath.
-                    System.IO.File.Create(AppPath & "shutdown-" & AppName & ".txt")
+                    System.IO.File.Create(AppPath & "shutdown-" & AppName & ".txt").Close()
                 Else
                     Log("Warning -- clsGetFileBackGround.ReadFileDecompress Thread Failed file=" & c_FileName & _
                         " len=" & CStr(c_Length) & " msg=" & ex.Message & " stack=" & ex.StackTrace & _
