@@ -355,10 +355,11 @@ Public Class clsLogger
                     End Try
                 End If
                 Try
-                    ' The copy must come first. If it fails, the failure is ignored and the delete
-                    ' still runs.
+                    ' The copy must come first. If it fails, the delete is skipped and the log
+                    ' is kept.
                     IO.File.Copy(FileName, NewName)  'make a copy ready to be aged automatically above.  Note.. this add the 'copy' to the modified time.
                 Catch
+                    Exit Sub
                 End Try
                 Try
                     Kill(FileName)
