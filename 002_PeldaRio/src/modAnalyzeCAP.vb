@@ -154,19 +154,18 @@ Partial Module modAnalyzeCAP
         lng1 = CInt(ar(Start + 1) * 256 + ar(Start + 0))
         lng3 = CLng(Lng2) * 256 * 256 + lng1
         Limit = 2147483647
-        ' Values above Integer.MaxValue are reduced by 2,147,483,647, not wrapped, so
-        ' 2,147,483,649 becomes 2. Bytes FF FF FF FF give 2,147,483,648, which CInt cannot hold,
-        ' so that input throws.
+        ' Values above Integer.MaxValue wrap to negative as a signed 32-bit read, so
+        ' 2,147,483,649 becomes -2,147,483,647 and bytes FF FF FF FF give -1.
         If lng3 > Limit Then
             'return them shifted
-            ArtoHI = CInt(lng3 - Limit)
+            ArtoHI = CInt(lng3 - 4294967296L)
         Else
             ArtoHI = CInt(lng3)
         End If
     End Function
     ''' <summary>
     ''' Same little-endian read as ArtoHl, but returned as UInteger over 0 to 4,294,967,295 without
-    ''' the ArtoHI reduction.
+    ''' the ArtoHI wrap to negative.
     ''' </summary>
     Public Function ArtoHUI(ByVal ar() As Byte, ByVal Start As Integer) As UInteger
         Dim SdpObject As Integer
