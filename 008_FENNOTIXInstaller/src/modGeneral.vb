@@ -401,8 +401,9 @@ Module modGeneral
     End Function
 
     ''' <summary>
-    ''' The start is skipped when the service is already running. WaitForStatus without a timeout
-    ''' blocks until Running. Any error, such as an unknown service name, is swallowed.
+    ''' The start is skipped when the service is already running. WaitForStatus gives up after 30
+    ''' seconds if the service does not reach Running. Any error, such as an unknown service name or
+    ''' that timeout, is swallowed.
     ''' </summary>
     Public Function startService(ByVal servicename As String) As Boolean
         Try
@@ -411,7 +412,7 @@ Module modGeneral
             svc.Refresh()
             If svc.Status <> ServiceProcess.ServiceControllerStatus.Running Then
                 svc.Start()
-                svc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running)
+                svc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             End If
             svc.Refresh()
         Catch ex As Exception
@@ -925,22 +926,22 @@ Module modGeneral
                             returnStatus = True
                         End If
                     End If
-                    ' returnStatus becomes True when any of the calls exits 0; a later failure
-                    ' does not reset it.
+                    ' returnStatus becomes True when the first call exits 0; a later failure
+                    ' resets it, so True means all of the calls exited 0.
                     myProcessStartInfo.Arguments = """FTP CMD IN"" """ & enableFlag & """"
                     myProcess = Process.Start(myProcessStartInfo)
                     myProcess.WaitForExit()
                     If (myProcess.HasExited) Then
-                        If myProcess.ExitCode = 0 Then
-                            returnStatus = True
+                        If myProcess.ExitCode <> 0 Then
+                            returnStatus = False
                         End If
                     End If
                     myProcessStartInfo.Arguments = """FTP CMD OUT"" """ & enableFlag & """"
                     myProcess = Process.Start(myProcessStartInfo)
                     myProcess.WaitForExit()
                     If (myProcess.HasExited) Then
-                        If myProcess.ExitCode = 0 Then
-                            returnStatus = True
+                        If myProcess.ExitCode <> 0 Then
+                            returnStatus = False
                         End If
                     End If
                 Catch ex As Exception
@@ -975,8 +976,8 @@ Module modGeneral
                     myProcess = Process.Start(myProcessStartInfo)
                     myProcess.WaitForExit()
                     If (myProcess.HasExited) Then
-                        If myProcess.ExitCode = 0 Then
-                            returnStatus = True
+                        If myProcess.ExitCode <> 0 Then
+                            returnStatus = False
                         End If
                     End If
                 Catch ex As Exception
