@@ -180,7 +180,7 @@ Module Modgeneral
     End Sub
 
     ''' <summary>
-    ''' Starts a service if it is not running and waits until it reports Running.
+    ''' Starts a service if it is not running and waits up to 30 seconds for it to report Running.
     ''' </summary>
     Public Function startService(servicename As String) As Boolean
         Dim sc As System.ServiceProcess.ServiceController
@@ -190,11 +190,11 @@ Module Modgeneral
             sc.Refresh()
 
             ' Status throws InvalidOperationException when no service has this name, and that case
-            ' is logged as info rather than as a warning. WaitForStatus has no timeout, so a
-            ' service that never reaches Running blocks here.
+            ' is logged as info rather than as a warning. WaitForStatus gives up after 30 seconds
+            ' and throws, so a service that never reaches Running is logged as a warning.
             If sc.Status <> ServiceProcess.ServiceControllerStatus.Running Then
                 sc.Start()
-                sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running)
+                sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Running, TimeSpan.FromSeconds(30))
             End If
             sc.Refresh()
 
