@@ -99,7 +99,7 @@ Friend Class clsCleanSiteData
                 'Is there enough drive space to copy database (10GB extra)
                 If ComputerInfo.AvailablePhysicalMemory / 1073741824.0 < 1 And DbSize.Length / 1073741824.0 > 2 Then
                     Log("Vacuum -- Not enough available memory for vacuum of db " & Db.DBName & ". Continueing...")
-                ElseIf sysDrv.AvailableFreeSpace + 10000000000L < DbSize.Length Then
+                ElseIf sysDrv.AvailableFreeSpace < DbSize.Length + 10000000000L Then
                     Log("Vacuum -- Not enough available disk space for vacuum of db " & Db.DBName & ". Continueing...")
                 Else
                     Dim st As Date
