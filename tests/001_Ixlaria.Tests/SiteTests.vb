@@ -9,11 +9,16 @@ Public Class SiteTests
     <Fact>
     Public Sub LegacySite_RunsCaptureRttAndCallRecords_IntoItsTablesFilesAndQueue()
         Using ix As New Ix()
-            Dim dir As String = ix.Site("Site1", True)
+            Dim dir As String = ix.Site("Site1", True, "Password=pw4site1")
             Dim rtt As String = "oprtt_trace.raw." & Format(Ix.T0, "yyyyMMddHHmmss") & ".000.log"
             Inputs.Pcap(Path.Combine(dir, "rg", "rg_" & Format(Ix.T0, "yyMMddHHmmss") & ".cap"), Ix.T0, {"c1@x", "c2@x"})
             Inputs.Rtt(Path.Combine(dir, rtt), Ix.T0, "r1@x")
-            Inputs.Cdr(Path.Combine(dir, "cdr", "cdr-" & Format(Ix.T0, "yyyyMMdd\tHHmmss") & "-0000-000001.bf"), Ix.T0, 0, 1, 0)
+            Dim cdrFile As String = Path.Combine(dir, "cdr", "cdr-" & Format(Ix.T0, "yyyyMMdd\tHHmmss") & "-0000-000001.bf")
+            Inputs.Cdr(cdrFile, Ix.T0, 0, 1, 0)
+            ' A short record line after the first record: the records after it are still read.
+            Dim cdrLines As List(Of String) = File.ReadAllLines(cdrFile).ToList()
+            cdrLines.Insert(9, "9")
+            File.WriteAllLines(cdrFile, cdrLines)
             ix.Start("-auto", "-device=H8K,RG", "-timegapms=500")
             Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete with CDRs"), 60000), ix.Log())
 
@@ -42,6 +47,9 @@ Public Class SiteTests
             Assert.Equal(rtt.ToLower.GetHashCode.ToString, queued.Trim)
             Assert.Single(Directory.GetFiles(ix.Queue, "FileAgent_Site1_RG_processed_*.fa"))
             Assert.Single(Directory.GetFiles(ix.Queue, "FileAgent_Site1_CDR_processed_*.fa"))
+            ' The options are logged without the database password.
+            Assert.Contains("opts=", ix.Log())
+            Assert.DoesNotContain("pw4site1", ix.Log())
         End Using
     End Sub
 
