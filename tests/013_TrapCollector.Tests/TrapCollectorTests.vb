@@ -71,8 +71,8 @@ Public Class TrapCollectorTests
         Return opts
     End Function
 
-    ''' <summary>Answers the open file dialog (Mono's) with a file: its name typed in, then Open.</summary>
-    Private Sub ChooseFile(ByVal file As String)
+    ''' <summary>Answers the open file dialog (Mono's) with a file: its name typed in, then Open (or the button given).</summary>
+    Private Sub ChooseFile(ByVal file As String, Optional ByVal button As String = "Open")
         Dim dlg As Form = Nothing
         Assert.True(App.WaitUntil(Function()
                                       dlg = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form AndAlso f.Controls.OfType(Of ComboBox)().Any())
@@ -80,7 +80,7 @@ Public Class TrapCollectorTests
                                   End Function, 10000), String.Join("|", App.Seen) & LogText())
         App.OnUi(dlg, Sub()
                           dlg.Controls.OfType(Of ComboBox)().Last(Function(c) c.GetType() Is GetType(ComboBox)).Text = file
-                          dlg.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                          dlg.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button).PerformClick()
                       End Sub)
     End Sub
 
@@ -256,12 +256,16 @@ Public Class TrapCollectorTests
         Assert.Equal(second + 16 + BitConverter.ToInt32(cap, second + 8), cap.Length)
         Assert.Equal(New Byte() {127, 0, 0, 2}, cap.Skip(second + 16 + 26).Take(4))
         Assert.StartsWith("SIP/2.0 200 OK", Encoding.ASCII.GetString(cap, second + 16 + 42, 14))
+        ' Cancel in the file dialog keeps phone.cap as it is.
+        Menu("mnuTracetoCAP")
+        ChooseFile("", "Cancel")
 
         ' View > View Phone.cap opens it in WireShark, View > Program Log the log in the editor.
         Menu("mnuViewwPhoneCAP")
         Menu("mnuViewProgramLog")
         Assert.True(App.WaitUntil(Function() File.Exists(calls) AndAlso File.ReadAllLines(calls).Length = 2, 10000), String.Join("|", App.Seen))
         Assert.Equal({"notepad " & dir & "/ph_log.txt", "wireshark " & dir & "/phone.cap"}, File.ReadAllLines(calls).OrderBy(Function(l) l))
+        Assert.Equal(cap, File.ReadAllBytes(Path.Combine(dir, "phone.cap")))
     End Sub
 
     <Fact>
