@@ -3,7 +3,7 @@ Imports System.Reflection
 Imports System.Windows.Forms
 Imports PeldaRio
 
-''' <summary>Issue 22: nmon with other logs, skunk logs, Rapid Stat texts, the site menu, filters with brackets.</summary>
+''' <summary>Nmon with other logs, skunk logs, Rapid Stat texts, the site menu, filters with brackets.</summary>
 Partial Public Class PeldaRioTests
 
     <Fact>
