@@ -180,22 +180,7 @@ Public Class clsBranchInterval
             End If
             c_Branches = DataTables.InitDT(dbTable.Branch_Data)
             CSVtoDT(AppPath & "branches.csv", c_Branches)
-            Dim dr As DataRow, binfo As Branch
-            For Each dr In c_Branches.Rows
-                Dim IP As String = dr.Item(ColData.IP).ToString
-                Dim Type As String = dr.Item(ColData.Type).ToString.ToLower
-                If (Type.Equals("branch") Or Type.Equals("gw")) AndAlso Not c_BranchIP.ContainsKey(IP) Then
-                    binfo = New Branch
-                    binfo.IP = IP
-                    binfo.BranchIndex = dr(ColData.Idx)
-                    binfo.DT = MakeNewBranchDT(binfo.BranchIndex, IP)
-                    c_BranchIP.Add(IP, binfo)
-                End If
-                If Type.Equals("gw") AndAlso c_GWIP.Contains(IP) = False Then
-                    c_GWIP.Add(IP)
-                End If
-            Next
-            c_GWIP.Sort()
+            AddBranches(c_Branches, MyDay, Nothing)
         End If
 
         ' This also runs on the first call, while c_StartDay still holds its default value. It
@@ -229,6 +214,15 @@ Public Class clsBranchInterval
         Dim DT As DataTable = DataTables.InitDT(dbTable.Branch_Data)
         modGeneral.CSVtoDT(FileName, DT)
         c_LastBranchFile = Filetime
+        AddBranches(DT, StartDay, db)
+        Log("Read in all of the Branch Interval Table Branches =" & c_BranchIP.Count & " GW=" & c_GWIP.Count)
+
+    End Sub
+    ''' <summary>
+    ''' Adds the branch and gw rows of DT whose IP is new, with that day's interval rows from db, or
+    ''' blank rows without one.
+    ''' </summary>
+    Private Sub AddBranches(ByVal DT As DataTable, ByVal StartDay As DateTime, ByVal db As modDataBase.DataBase)
         Dim dr As DataRow, IP As String, Type As String, binfo As Branch, cnt As Integer, SQL As String
         For Each dr In DT.Rows
             IP = dr.Item(ColData.IP).ToString
@@ -264,8 +258,6 @@ Public Class clsBranchInterval
             End If
         Next
         c_GWIP.Sort()
-        Log("Read in all of the Branch Interval Table Branches =" & c_BranchIP.Count & " GW=" & c_GWIP.Count)
-
     End Sub
 
     Private Sub toDT(ByVal dt As DataTable)

@@ -991,13 +991,7 @@ Public Class LANTEBEXSetupMainScreen
                                     If Split(PHPInfo, ".").Length = 3 Then
                                         ' Parts are compared in order from major to build, and the
                                         ' first part that differs decides whether the box is ticked.
-                                        If CInt(Split(PHPInfo, ".")(0)) <> MajorVer Then
-                                            infoVer = CInt(Split(PHPInfo, ".")(0)) > MajorVer
-                                        ElseIf CInt(Split(PHPInfo, ".")(1)) <> MinorVer Then
-                                            infoVer = CInt(Split(PHPInfo, ".")(1)) > MinorVer
-                                        Else
-                                            infoVer = CInt(Split(PHPInfo, ".")(2)) > BuildVer
-                                        End If
+                                        infoVer = compareVersionText(PHPInfo, MajorVer & "." & MinorVer & "." & BuildVer) > 0
                                     End If
                                     If infoVer = True Then
                                         PHPChk.Enabled = True
