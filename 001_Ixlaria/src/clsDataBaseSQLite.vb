@@ -702,7 +702,6 @@ Public Class clsDataBaseSQLite
         Next
 
         NewFields = RemoveLast(NewFields)
-        NewFields = RemoveLast(CurFields)
 
         Return Valid
 

@@ -88,8 +88,11 @@ Public Class SiteTests
             Ix.Query(Path.Combine(ix.Sb.Folder("db", "Site1"), "site1_OSV_Files.db3"),
                      "create table Files (""Index"" integer primary key autoincrement, File text, File_Date datetime, Device text, HSCode integer, Status text); " &
                      "insert into Files (File, File_Date, Device, Status) values ('" & rtt & "', '" & Format(Ix.T0, "yyyy-MM-dd HH:mm:ss") & "', 'OSV', 'Pending')")
+            ' A table of an older layout, without its last column: it gets the column and keeps its row.
+            Ix.Query(ix.Db("Site1", "H8K"), "create table IPAddress (Idx integer primary key autoincrement, IPType varchar(16), IPName varchar(32)); insert into IPAddress (IPType, IPName) values ('Net', 'Branch1')")
             ix.Start("-auto", "-device=H8K")
             Assert.True(App.WaitUntil(Function() ix.Log().Contains("Complete Batch for H8K"), 60000), ix.Log())
+            Assert.Equal("Branch1|", String.Join("|", Ix.Query(ix.Db("Site1", "H8K"), "select IPName, Address from IPAddress").Single()))
             Assert.Equal("r1@x", Ix.Query(ix.Db("Site1", "H8K"), "select CallID from CallID").Single()(0))
             Assert.Equal(Path.GetFileName(rtt).ToLower.GetHashCode.ToString, File.ReadAllText(Directory.GetFiles(ix.Queue, "FileAgent_Site1_OSV_processed_*.fa")(0)).Trim)
         End Using
