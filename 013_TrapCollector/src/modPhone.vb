@@ -129,7 +129,7 @@ Module modPhone
                             Data = fromEP.Address.ToString
                         End If
                     Case "V"  'IPV6 address
-                        Data = ArtoIP(Ar, Cnt)
+                        Data = ArtoIPv6(Ar, Cnt, -1).Address.ToString
                         Cnt = Cnt + 16
                         If HeadColumn = "local_ip" Then
                             Data = fromEP.Address.ToString

@@ -118,7 +118,7 @@ Public Class TrapCollectorTests
     End Function
 
     ''' <summary>A version-1 report in the program's own IPv6 layout (modPhone.ctlV6): every number is
-    ''' 0 but those named, the remote address 10.1.2.3 in the first 4 of its 16 bytes.</summary>
+    ''' 0 but those named, the remote address 2001:db8::1.</summary>
     Private Shared Function V1Report(ByVal values As Dictionary(Of String, Object)) As Byte()
         Dim layout As String = CStr(GetType(TrapCollector.frmMain).Assembly.GetType("TrapCollector.modPhone").GetField("ctlV6").GetValue(Nothing))
         Dim r As New List(Of Byte)
@@ -130,7 +130,7 @@ Public Class TrapCollectorTests
                     Dim s As String = If(CStr(v), "")
                     r.Add(CByte(s.Length)) : r.AddRange(Encoding.ASCII.GetBytes(s)) : r.Add(0)
                 Case "V"
-                    r.AddRange(If(p(0) = "remote_ip", {10, 1, 2, 3}, {0, 0, 0, 0}).Select(Function(b) CByte(b)).Concat(New Byte(11) {}))
+                    r.AddRange(If(p(0) = "remote_ip", IPAddress.Parse("2001:db8::1").GetAddressBytes(), New Byte(15) {}))
                 Case "M"
                     r.AddRange({0, 1, 2, 3, 4, 5}.Select(Function(b) CByte(b)))
                 Case Else
@@ -179,7 +179,7 @@ Public Class TrapCollectorTests
         Assert.Contains("IP=127.0.0.1 Start=" & CStr(New Date(2020, 1, 1).Add(TimeZone.CurrentTimeZone.GetUtcOffset(Now))) & " Good=777 Bad=5 Sec=12 ", log)
         Assert.Contains(" Good=133 Bad=0 Sec=2.059 ", log)
         Assert.DoesNotContain("Bad Data", log)
-        Assert.Contains(",10.1.2.3,", File.ReadAllLines(Path.Combine(dir, "traps.csv"))(1))
+        Assert.Contains(",2001:db8::1,", File.ReadAllLines(Path.Combine(dir, "traps.csv"))(1))
         Assert.Contains(",OP420Std,V7 R2.3.0,", File.ReadAllLines(Path.Combine(dir, "traps.csv"))(2))
     End Sub
 
