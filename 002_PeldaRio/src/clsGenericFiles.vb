@@ -120,8 +120,7 @@ Public Class clsGenericFiles
     End Function
 
     ''' <summary>
-    ''' Only lines containing "TAG=MakeCall" are used. Empty and other lines add to TotalLines but
-    ''' not to the processed or ignored counts.
+    ''' Empty lines add to TotalLines but not to the processed or ignored counts.
     ''' </summary>
     Public Sub HandleGenericFile(File As clsFile_UC, StatusStr As String)
         Dim hl As List(Of EventCondition) = c_Batch.bt_GenericFileHandler.GetHandles(File)
@@ -142,8 +141,6 @@ Public Class clsGenericFiles
                 File.TotalLines += 1
                 Dim handled As Boolean = False
                 If s.Equals("") Then Continue For
-
-                If Not s.Contains("TAG=MakeCall") Then Continue For
 
                 EventType = ""
                 UserType = ""

@@ -180,6 +180,16 @@ Public Class PeldaRioTests
     End Sub
 
     <Fact>
+    Public Sub OpenLogDirectory_GenericLog_EachLineOfARulesFileConditionIsAnEvent()
+        File.WriteAllText(Path.Combine(res, "EventConditions.ini"), "Description=Logins" & vbLf & "FileMask=client" & vbLf & "QuickContains=login accepted" & vbLf & "Event=UserLogin" & vbLf)
+        File.WriteAllText(Path.Combine(logs, "client__node1.log"), "2024-03-05 10:00:00.100 INFO user1 login accepted" & vbLf & "2024-03-05 10:00:01.200 INFO user2 login accepted" & vbLf)
+        Start()
+        App.OnUi(form, Sub() form.ProcessBatch(logs, Nothing, modData.FileType.Unknown, False))
+
+        Assert.Equal({"UserLogin", "UserLogin"}, Column(Grid("Events"), "Event"))
+    End Sub
+
+    <Fact>
     Public Sub RestrictedOpen_KeepsOnlyTheChosenDays()
         File.WriteAllText(Path.Combine(logs, "oscuc_node1.log"), UcLog(#3/5/2024 10:00:00 AM#))
         File.WriteAllText(Path.Combine(logs, "oscuc_node3.log"), UcLog(#3/7/2024 10:00:00 AM#))
