@@ -149,7 +149,7 @@ Module Modgeneral
         'FENNOTIX Server Drive for Directories with paths depending were appended to a system drive value.
         'Some XP Systems Program files paths were changed.
         'Make sure FENNOTIX does not go away from system drive This should not be the case
-        progFilesDir = FENNOTIXInstallDrive & "\Program Files"
+        progFilesDir = FENNOTIXInstallDrive & If(IsAMD64, "\Program Files (x86)", "\Program Files")
         ' The config path always becomes <install drive>\LANTEBEX, replacing the ConfigPath read from
         ' the registry above. RapidstatDir and the ini lookup below depend on it.
         FENNOTIXConfigDir = FENNOTIXInstallDrive & "\LANTEBEX"
@@ -312,10 +312,10 @@ Module Modgeneral
                 startInfo.WindowStyle = ProcessWindowStyle.Normal
                 ' /l* without + rewrites uninstall.log on each run, so the file keeps only the
                 ' last msiexec removal.
-                startInfo.Arguments = "/norestart /passive /x {23170F69-40C1-2701-0465-000001000000} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+                startInfo.Arguments = "/norestart /passive /x {23170F69-40C1-2701-0465-000001000000} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
                 proc = Process.Start(startInfo)
                 proc.WaitForExit()
-                startInfo.Arguments = "/norestart /passive /x {23170F69-40C1-2701-0920-000001000000} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+                startInfo.Arguments = "/norestart /passive /x {23170F69-40C1-2701-0920-000001000000} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
                 proc = Process.Start(startInfo)
                 proc.WaitForExit()
                 log("7-Zip uninstalled.")
@@ -493,7 +493,7 @@ Module Modgeneral
                 wait(3)
                 startInfo.WindowStyle = ProcessWindowStyle.Normal
                 startInfo.FileName = "msiexec.exe"
-                startInfo.Arguments = "/norestart /passive /x {85262A06-2D8C-4BC1-B6ED-5A705D09CFFC} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+                startInfo.Arguments = "/norestart /passive /x {85262A06-2D8C-4BC1-B6ED-5A705D09CFFC} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
                 proc = Process.Start(startInfo)
                 proc.WaitForExit()
 
@@ -535,28 +535,28 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling PHP...")
-            startInfo.Arguments = "/norestart /passive /x {16372200-4B55-4C94-97B4-D904B3EC42AB} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {16372200-4B55-4C94-97B4-D904B3EC42AB} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             ' WaitForExit(-1) waits without limit, the same as WaitForExit().
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {4C3E9904-F9DC-4233-A4EA-251E24E039FC}  /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {4C3E9904-F9DC-4233-A4EA-251E24E039FC}  /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {F2C86A0B-9EC3-462B-AF76-638E7ED8A9ED} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {F2C86A0B-9EC3-462B-AF76-638E7ED8A9ED} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {0E82336E-5C77-4118-B0C3-30A5E05F28CE} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {0E82336E-5C77-4118-B0C3-30A5E05F28CE} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {824B2D45-4C0C-469A-9BE4-A29408CCF6E8} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {824B2D45-4C0C-469A-9BE4-A29408CCF6E8} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
 
 
-            startInfo.Arguments = "/norestart /passive /x {363973DB-33E3-4AA9-83DB-21401F78EFB9} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {363973DB-33E3-4AA9-83DB-21401F78EFB9} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {915B91B8-4001-4DCA-805C-177B29215643} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {915B91B8-4001-4DCA-805C-177B29215643} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
             If Not PHPUninstallString = Nothing AndAlso File.Exists(PHPUninstallString) Then
@@ -594,7 +594,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling RG8700 Listener...")
-            startInfo.Arguments = "/norestart /passive /x {360976A6-C9E1-4BEE-B4B0-9BFADCD9600A} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {360976A6-C9E1-4BEE-B4B0-9BFADCD9600A} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("RG8700 Listener Uninstalled.")
@@ -606,7 +606,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling IXLARIA...")
-            startInfo.Arguments = "/norestart /passive /x {57F5E512-F12E-4280-B7E7-3A07C6182633} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {57F5E512-F12E-4280-B7E7-3A07C6182633} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("IXLARIA Uninstalled.")
@@ -618,7 +618,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling PELDARIO...")
-            startInfo.Arguments = "/norestart /passive /x {F4498E66-6B11-4529-AB6E-E074A338B754} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {F4498E66-6B11-4529-AB6E-E074A338B754} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("PELDARIO Uninstalled.")
@@ -630,7 +630,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling FENNOTIX Monitor Service...")
-            startInfo.Arguments = "/norestart /passive /x {3BD515E8-5725-476F-B70B-204322A73AF3} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {3BD515E8-5725-476F-B70B-204322A73AF3} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("FENNOTIX Monitor Service Uninstalled.")
@@ -643,7 +643,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling Ixlaria File Agent Service...")
-            startInfo.Arguments = "/norestart /passive /x {5609586E-ABE8-4437-8447-EF6262425CE8} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {5609586E-ABE8-4437-8447-EF6262425CE8} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("FENNOTIX Ixlaria File Agent Uninstalled.")
@@ -656,7 +656,7 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling Phone Listener...")
-            startInfo.Arguments = "/norestart /passive /x {03C1EEAC-E958-4EDF-A618-677D09EA93A6} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {03C1EEAC-E958-4EDF-A618-677D09EA93A6} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit()
             log("Phone Listener Uninstalled.")
@@ -669,19 +669,19 @@ Module Modgeneral
             startInfo.FileName = "msiexec.exe"
             startInfo.WindowStyle = ProcessWindowStyle.Normal
             log("Uninstalling FADE...")
-            startInfo.Arguments = "/norestart /passive /x {BB369D25-7349-432E-A8D1-080DFF87E679} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {BB369D25-7349-432E-A8D1-080DFF87E679} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {2D4D5C70-F123-4AFF-BD9B-5249A2A738D7} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {2D4D5C70-F123-4AFF-BD9B-5249A2A738D7} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {64081A0A-2428-4A4E-A7BD-263915C1943B} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {64081A0A-2428-4A4E-A7BD-263915C1943B} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {AA74BAB5-086B-454D-B522-1E089DD4BBA8} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {AA74BAB5-086B-454D-B522-1E089DD4BBA8} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
-            startInfo.Arguments = "/norestart /passive /x {3A8060CD-7DEA-4E94-AE12-1AE69DBE9B29} /l* " & FENNOTIXInstallDir & "\Log\uninstall.log"
+            startInfo.Arguments = "/norestart /passive /x {3A8060CD-7DEA-4E94-AE12-1AE69DBE9B29} /l* """ & FENNOTIXInstallDir & "\Log\uninstall.log"""
             proc = Process.Start(startInfo)
             proc.WaitForExit(-1)
 

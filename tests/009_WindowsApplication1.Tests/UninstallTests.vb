@@ -170,6 +170,18 @@ Public Class UninstallTests
     End Sub
 
     <Fact>
+    Public Sub Uninstall_64Bit_FindsThe32BitUninstallersInTheX86Folder()
+        sb.Env("PROCESSOR_ARCHITECTURE", "AMD64")
+        sb.Reg(Soft & "Wow6432Node\FENNOTIX\Settings", "InstallDrive", drv)
+        sb.Reg(Soft & "Wow6432Node\FENNOTIX\Settings", "InstallPath", inst)
+        Uninstaller("drv/Program Files (x86)/7-Zip", "Uninstall.exe")
+
+        Uninstall()
+
+        Assert.Contains(Path.Combine(drv, "Program Files (x86)/7-Zip/Uninstall.exe") & " /S", Calls())
+    End Sub
+
+    <Fact>
     Public Sub Load_ImDiskMarkedForDelete_OffersNoDriverRemoval()
         sb.Reg("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\services\ImDisk", "DeleteFlag", 1)
         Start()
