@@ -30,7 +30,7 @@ Public Class clsIXLARIA
             If f.Length = 0 Then Continue For
 
             For Each s In f
-                Count = Process(File)
+                Count = Process(New clsFile_UC(s, c_Batch))
                 ProcessedCount += Count
                 s = IO.Path.GetFileNameWithoutExtension(s)
 
