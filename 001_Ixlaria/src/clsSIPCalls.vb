@@ -116,6 +116,7 @@ Public Class clsSIPCalls
 		c_CallIds.Clear()
 		c_ValidCallIds.Clear()
 		c_RemovedCalls = 0
+		c_Compress = False
 
 	End Sub
 

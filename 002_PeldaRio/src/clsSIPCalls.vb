@@ -98,6 +98,7 @@ Public Class clsSIPCalls
         c_CallIds.Clear()
         c_ValidCallIds.Clear()
         c_RemovedCalls = 0
+        c_Compress = False
     End Sub
     ''' <summary>
     ''' Counts both calls still held as valid records and calls being tracked.
@@ -307,7 +308,7 @@ Public Class clsSIPCalls
         Dim CC As ValidCase, CC2 As ValidCase
         Dim S As String
         Try
-            ' Runs at most once per instance. It rebuilds c_CallCases from copies, so counts
+            ' Runs at most once between Clears. It rebuilds c_CallCases from copies, so counts
             ' on c_ValidCases stay as they are.
             If c_Compress Then Exit Sub
             c_Compress = True
