@@ -618,12 +618,13 @@ Public Class clsBatch
         End Try
     End Sub
     ''' <summary>
-    ''' Rows hidden here are deleted from the same table that UpdateBatchData later writes to CSV
-    ''' and the database.
+    ''' Rows hidden here are deleted from a copy that only the grid shows, so UpdateBatchData still
+    ''' writes them to CSV and the database.
     ''' </summary>
     Private Sub DoDisplays(tbl As clsBatchData, DT As DataTable)
         With tbl
             Dim DG As DataGridView = Tabs.SetupTab(.DisplayName)
+            If Not .RowHideColumn.Equals("") Then DT = DT.Copy
             InitDGV(.Table.ToString, DataTables.GetControl(.Table), DG, DT, .DisplaySortColumn, .DisplaySortDirection)
             If Not .RowHideColumn.Equals("") Then
                 ' Walks backwards so deleting a row does not shift the rows still to visit.
